@@ -1,0 +1,26 @@
+Partial Class ctl_SelectParameter
+    Inherits System.Windows.Forms.ComboBox
+
+    'Required by the Windows Form Designer
+    Private components As System.ComponentModel.IContainer
+
+    Friend WithEvents ErrorProvider As System.Windows.Forms.ErrorProvider
+
+    Protected Overloads Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            If Not (components Is Nothing) Then
+                components.Dispose()
+            End If
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
+    'NOTE: The following procedure is required by the Windows Form Designer
+    'It can be modified using the Windows Form Designer.  
+    'Do not modify it using the code editor.
+    <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()
+        Me.ErrorProvider = New System.Windows.Forms.ErrorProvider()
+        Me.DropDownStyle = System.Windows.Forms.ComboBoxStyle.DropDownList
+    End Sub
+
+End Class
