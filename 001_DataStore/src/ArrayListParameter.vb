@@ -52,7 +52,7 @@ Imports System.Runtime.Serialization
 
         Exit Sub
 hError:
-        DataStore.ErrorHandler.SerializationError(Me, Err)
+        ErrorHandler.SerializationError(Me, Err)
 
 
         ' After the error is reported, execution continues after the failing statement, so the
@@ -74,7 +74,7 @@ hError:
         End With
         Exit Sub
 hError:
-        DataStore.ErrorHandler.DeserializationError(Me, Err)
+        ErrorHandler.DeserializationError(Me, Err)
 
 
         Resume Next
@@ -99,7 +99,7 @@ hError:
 
     Overrides Sub Copy()
 
-        DataStore.Utilities.CopyToClipboard(Me.Array)
+        Utilities.CopyToClipboard(Me.Array)
 
     End Sub
 

@@ -62,7 +62,7 @@ Imports System.Runtime.Serialization
 
         Exit Sub
 hError:
-        DataStore.ErrorHandler.SerializationError(Me, Err)
+        ErrorHandler.SerializationError(Me, Err)
 
 
         Resume Next
@@ -86,7 +86,7 @@ hError:
         End With
         Exit Sub
 hError:
-        DataStore.ErrorHandler.DeserializationError(Me, Err)
+        ErrorHandler.DeserializationError(Me, Err)
 
 
         Resume Next
@@ -142,7 +142,7 @@ hError:
 
     Overrides Sub Copy()
 
-        DataStore.Utilities.CopyToClipboard(Me.Value)
+        Utilities.CopyToClipboard(Me.Value)
 
     End Sub
 

@@ -32,6 +32,16 @@ Imports System.Runtime.Serialization
         mValue = Nothing
     End Sub
 
+    Protected Friend Sub New(ByVal _parameter As DataTableParameter)
+        MyBase.New(_parameter)
+        If (_parameter.Value Is Nothing) Then
+            mValue = Nothing
+        Else
+            mValue = _parameter.Value.Copy()
+        End If
+        mCurrentCell = _parameter.CurrentCell
+    End Sub
+
     Public Overrides Sub GetObjectData(ByVal _info As System.Runtime.Serialization.SerializationInfo, ByVal _context As System.Runtime.Serialization.StreamingContext)
         MyBase.GetObjectData(_info, _context)
         ' Base data is written first; a failure here is reported and skipped, so serialization of

@@ -1134,6 +1134,15 @@ Public Class RectangleParameter
         End Set
     End Property
 
+    Public Sub New()
+        MyBase.New()
+    End Sub
+
+    Protected Friend Sub New(ByVal _parameter As RectangleParameter)
+        MyBase.New(_parameter)
+        mValue = _parameter.Value
+    End Sub
+
 #Region " myInfo Interface "
 
     Public Overrides Sub GetObjectData(ByVal _info As SerializationInfo, ByVal _context As StreamingContext)

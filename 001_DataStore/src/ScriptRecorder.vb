@@ -74,7 +74,7 @@ Public Class ScriptRecorder
             End If
         Catch ex As Exception
             Msg = "Error opening or writing file" & vbCr & vbCr & ex.Message
-            MsgBox(Msg, MsgBoxStyle.Exclamation, caption:="Save Error")
+            MsgBox(Msg, MsgBoxStyle.Exclamation, Title:="Save Error")
         Finally
             If Not Sw Is Nothing Then
                 Sw.Close()
@@ -109,7 +109,7 @@ Public Class ScriptRecorder
                 End If
             Catch ex As Exception
                 Msg = "Error opening or writing file" & vbCr & vbCr & ex.Message
-                MsgBox(Msg, MsgBoxStyle.Exclamation, caption:="Save Error")
+                MsgBox(Msg, MsgBoxStyle.Exclamation, Title:="Save Error")
             Finally
                 If Not Sw Is Nothing Then
                     Sw.Close()
@@ -154,7 +154,7 @@ Public Class ScriptRecorder
             End If
         Catch ex As Exception
             Msg = "Error opening or reading file" & vbCr & vbCr & ex.Message
-            MsgBox(Msg, MsgBoxStyle.Exclamation, caption:="Open/Read Error")
+            MsgBox(Msg, MsgBoxStyle.Exclamation, Title:="Open/Read Error")
         Finally
             If Not Sr Is Nothing Then
                 Sr.Close()

@@ -120,7 +120,7 @@ Public Class SingleParameter
   End Sub
 
   Public Sub New(ByVal _default As Single, ByVal _unitsText As String)
-    Me.New(_default, DataStore.Units.Text)
+    Me.New(_default, Units.Text)
     ' The label is set after the delegated constructor, because that constructor only sets
     ' mTextUnits when the units are not Text.
     mTextUnits = _unitsText
