@@ -45,6 +45,8 @@ Partial Class IrrigationViewer
         Me.ViewerContextMenu = New System.Windows.Forms.ContextMenuStrip(Me.components)
         Me.ViewHydrographContextItem = New System.Windows.Forms.ToolStripMenuItem
         Me.ViewProfileContextItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.ViewStreamContextMenuItem = New System.Windows.Forms.ToolStripMenuItem
+        Me.ViewCellContextItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CopyStreamDataItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CopyStreamCellFvaluesItem = New System.Windows.Forms.ToolStripMenuItem
         Me.CopyStreamCellEquationValuesItem = New System.Windows.Forms.ToolStripMenuItem
@@ -187,9 +189,9 @@ Partial Class IrrigationViewer
         '
         'ViewerContextMenu
         '
-        Me.ViewerContextMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ViewHydrographContextItem, Me.ViewProfileContextItem, Me.CopyStreamDataItem, Me.CopyTimestepDataItem})
+        Me.ViewerContextMenu.Items.AddRange(New System.Windows.Forms.ToolStripItem() {Me.ViewHydrographContextItem, Me.ViewProfileContextItem, Me.ViewStreamContextMenuItem, Me.ViewCellContextItem, Me.CopyStreamDataItem, Me.CopyTimestepDataItem})
         Me.ViewerContextMenu.Name = "TimestepContextMenu"
-        Me.ViewerContextMenu.Size = New System.Drawing.Size(183, 92)
+        Me.ViewerContextMenu.Size = New System.Drawing.Size(183, 136)
         '
         'ViewHydrographContextItem
         '
@@ -202,6 +204,18 @@ Partial Class IrrigationViewer
         Me.ViewProfileContextItem.Name = "ViewProfileContextItem"
         Me.ViewProfileContextItem.Size = New System.Drawing.Size(182, 22)
         Me.ViewProfileContextItem.Text = "View Profile ..."
+        '
+        'ViewStreamContextMenuItem
+        '
+        Me.ViewStreamContextMenuItem.Name = "ViewStreamContextMenuItem"
+        Me.ViewStreamContextMenuItem.Size = New System.Drawing.Size(182, 22)
+        Me.ViewStreamContextMenuItem.Text = "View Stream ..."
+        '
+        'ViewCellContextItem
+        '
+        Me.ViewCellContextItem.Name = "ViewCellContextItem"
+        Me.ViewCellContextItem.Size = New System.Drawing.Size(182, 22)
+        Me.ViewCellContextItem.Text = "View Cell ..."
         '
         'CopyStreamDataItem
         '
@@ -281,6 +295,8 @@ Partial Class IrrigationViewer
     Friend WithEvents AnimationToolStripMenuItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ViewHydrographContextItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ViewProfileContextItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ViewStreamContextMenuItem As System.Windows.Forms.ToolStripMenuItem
+    Friend WithEvents ViewCellContextItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ViewHydrographItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents ViewProfileItem As System.Windows.Forms.ToolStripMenuItem
     Friend WithEvents CopyStreamDataItem As System.Windows.Forms.ToolStripMenuItem

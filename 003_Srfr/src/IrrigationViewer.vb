@@ -287,6 +287,7 @@ Public Class IrrigationViewer
             mStreamViewer = New StreamViewer
             mStreamViewer.IrrigationViewer = Me
             mStreamViewer.CellViewer = mCellViewer
+            mStreamViewer.Irrigation = mIrrigation
         End If
         mStreamViewer.Show()
         mStreamViewer.UpdateUI()
@@ -949,7 +950,7 @@ Public Class IrrigationViewer
     ''' The stream viewer must be shown before DisplaySelectedStream, which does nothing while
     ''' mStreamViewer is Nothing.
     ''' </summary>
-    Private Sub ViewStreamContextMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ViewStreamContextMenuItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ViewStreamContextMenuItem.Click
         mSelectedTimestep = mMouseTimestep
         mSelectedStream = mMouseStream
         mSelectedCell = mMouseCell
@@ -961,7 +962,7 @@ Public Class IrrigationViewer
     ''' <summary>
     ''' The cell viewer is created before DisplaySelectedCell so that it receives the selection.
     ''' </summary>
-    Private Sub ViewCellContextItem_Click(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub ViewCellContextItem_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles ViewCellContextItem.Click
         mSelectedTimestep = mMouseTimestep
         mSelectedStream = mMouseStream
         mSelectedCell = mMouseCell

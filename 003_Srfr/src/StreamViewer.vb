@@ -493,6 +493,7 @@ Partial Public Class StreamViewer
             For Each streamTimestep As Timestep In mIrrigation.Timesteps
                 If 0 < streamTimestep.Streams.Count Then
                     mStream = streamTimestep.Streams(0)
+                    Exit For
                 End If
             Next
         End If
@@ -516,6 +517,7 @@ Partial Public Class StreamViewer
             For Each streamTimestep As Timestep In mIrrigation.Timesteps
                 If 0 < streamTimestep.Streams.Count Then
                     mStream = streamTimestep.Streams(0)
+                    Exit For
                 End If
             Next
         End If
@@ -808,7 +810,7 @@ Partial Public Class StreamViewer
                     formula = formula & ") - E_ES(" & Format((CDbl(mSelectedIteration.E_ES)), OutputFormatE14)
                     formula = formula & ") * DY(" & Format((CDbl(mSelectedIteration.DY(arrayBound))), OutputFormatE14)
                     formula = formula & ") - F_ES(" & Format((CDbl(mSelectedIteration.F_ES)), OutputFormatE14)
-                    formula = formula & ")] / H+ES(" & Format((CDbl(mSelectedIteration.H_ES)), OutputFormatE14) & ")"
+                    formula = formula & ")] / H_ES(" & Format((CDbl(mSelectedIteration.H_ES)), OutputFormatE14) & ")"
                 Case Else
                     formula = ""
             End Select
@@ -908,6 +910,123 @@ Partial Public Class StreamViewer
         Catch ex As Exception
             Dim message As String = ex.Message
         End Try
+    End Sub
+
+    '   the first graph fills the upper half of the canvas, the second the lower half
+    Private Sub DrawSurfaceFlowByDepth()
+        mFirstRegion = New Rectangle(0, mCanvas.Height - mRegionHeight, mRegionWidth, mRegionHeight)
+        mFirstGraph = DrawIterationGraph(mFirstRegion, "Flow Depth (mm)", Function(n As Node) n.Y * 1000, 0, mMaxFlowDepth * 1000)
+    End Sub
+
+    '   the elevation graph fills the canvas; it also draws the bottom elevation
+    Private Sub DrawSurfaceFlowByElevation()
+        mFirstRegion = New Rectangle(0, 0, mRegionWidth, mCanvas.Height)
+        Dim minElevation As Double = 0
+        For Each timestepNode As Node In mTimestep.Nodes
+            minElevation = Math.Min(minElevation, timestepNode.Z0 * 1000)
+        Next
+        mFirstGraph = DrawIterationGraph(mFirstRegion, "Flow Elevation (mm)", Function(n As Node) n.H * 1000, minElevation, mMaxFlowElevation * 1000, Function(n As Node) n.Z0 * 1000)
+    End Sub
+
+    Private Sub DrawInfiltrationZ()
+        mSecondRegion = New Rectangle(0, 0, mRegionWidth, mCanvas.Height - mRegionHeight)
+        mSecondGraph = DrawIterationGraph(mSecondRegion, "Infiltration (mm)", Function(n As Node) n.Z * 1000, 0, mMaxInfiltratedDepth * 1000)
+    End Sub
+
+    Private Sub DrawInfiltrationZwp()
+        mSecondRegion = New Rectangle(0, 0, mRegionWidth, mCanvas.Height - mRegionHeight)
+        mSecondGraph = DrawIterationGraph(mSecondRegion, "Infiltration Zwp (mm)", Function(n As Node) n.Zwp * 1000, 0, mMaxInfiltratedDepth * 1000)
+    End Sub
+
+    Private Sub DrawVelocity()
+        mSecondRegion = New Rectangle(0, 0, mRegionWidth, mCanvas.Height - mRegionHeight)
+        mSecondGraph = DrawIterationGraph(mSecondRegion, "Velocity (m/s)", Function(n As Node) n.V, 0, Double.NaN)
+    End Sub
+
+    Private Sub DrawFlowRates()
+        mSecondRegion = New Rectangle(0, 0, mRegionWidth, mCanvas.Height - mRegionHeight)
+        mSecondGraph = DrawIterationGraph(mSecondRegion, "Flow Rate (l/s)", Function(n As Node) n.Q * 1000, 0, Double.NaN)
+    End Sub
+
+    ''' <summary>
+    ''' Graphs one node quantity over the timestep's nodes, those from KLB to KRB taken from the
+    ''' selected iteration as in CopyDataToClipboard, and shades the selected cell. A NaN maximum
+    ''' is taken from the values.
+    ''' </summary>
+    Private Function DrawIterationGraph(ByVal region As Rectangle, ByVal yTitle As String, ByVal value As Func(Of Node, Double), _
+                                        ByVal minY As Double, ByVal maxY As Double, Optional ByVal value2 As Func(Of Node, Double) = Nothing) As XYGraph
+        Dim graphTable As New DataTable
+        graphTable.Columns.Add("Distance (m)", GetType(Double))
+        graphTable.Columns.Add(yTitle, GetType(Double))
+        If value2 IsNot Nothing Then graphTable.Columns.Add("Bottom (mm)", GetType(Double))
+        Dim maxValue As Double = minY
+        For timestepNode As Integer = 0 To mTimestep.Nodes.Count - 1
+            Dim graphNode As Node = mTimestep.Nodes(timestepNode)
+            If (mSelectedIteration.KLB <= timestepNode) And (timestepNode <= mSelectedIteration.KRB) Then
+                graphNode = mSelectedIteration.Nodes(timestepNode - mSelectedIteration.KLB)
+            End If
+            Dim row As DataRow = graphTable.NewRow
+            row(0) = graphNode.X
+            row(1) = value(graphNode)
+            If value2 IsNot Nothing Then row(2) = value2(graphNode)
+            maxValue = Math.Max(maxValue, CDbl(row(1)))
+            graphTable.Rows.Add(row)
+        Next
+        If Double.IsNaN(maxY) Or Not (minY < maxY) Then maxY = maxValue
+        If Not (minY < maxY) Then maxY = minY + 1
+
+        Dim graph As New XYGraph(mCanvas, region)
+        graph.GraphTable = graphTable
+        graph.Window = New RectangleF(0, CSng(minY), CSng(mTimestep.Plat.Length), CSng(maxY - minY))
+        graph.Title = yTitle
+        graph.ShowXAxisLabel = True
+        graph.ShowYAxisLabel = True
+        If mSelectedCell IsNot Nothing Then
+            Dim selected As New XYGraph.Cell
+            selected.Frame = New RectangleF(CSng(mSelectedCell.L.X), CSng(minY), CSng(mSelectedCell.R.X - mSelectedCell.L.X), CSng(maxY - minY))
+            selected.FillFrame = True
+            selected.FillColor = Color.LightGray
+            graph.Cells = New List(Of XYGraph.Cell)
+            graph.Cells.Add(selected)
+        End If
+        graph.ScaleGraph()
+        Dim size As SizeF = mGraphics.MeasureString("0.00E+00", mFont)
+        graph.LeftMargin = CInt(size.Width)
+        graph.RightMargin = CInt(size.Width / 2)
+        graph.DrawGraph()
+        Return graph
+    End Function
+
+    ''' <summary>
+    ''' Finds the cell under the mouse in the first graph and shows its tooltip when tooltips are on.
+    ''' </summary>
+    Private Sub GraphicsFrame_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+        mMousePoint = e.Location
+        mMouseCell = Nothing
+        If (mFirstGraph IsNot Nothing) AndAlso (mFirstGraph.Viewport IsNot Nothing) AndAlso (mSelectedIteration IsNot Nothing) Then
+            Dim worldPoint As PointF = mFirstGraph.Viewport.BitmapToWorld(mMousePoint)
+            For Each iterationCell As Cell In mSelectedIteration.Cells
+                If (iterationCell.L.X <= worldPoint.X) And (worldPoint.X <= iterationCell.R.X) Then
+                    mMouseCell = iterationCell
+                    Exit For
+                End If
+            Next
+        End If
+        If mShowTooltips And (mMouseCell IsNot Nothing) Then
+            ToolTip.SetToolTip(GraphicsFrame, mMouseCell.Tooltip)
+        Else
+            ToolTip.SetToolTip(GraphicsFrame, String.Empty)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' A right click opens the context menu.
+    ''' </summary>
+    Private Sub GraphicsFrame_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs)
+        Select Case e.Button
+            Case MouseButtons.Right
+                ViewerContextMenu.Show(GraphicsFrame, e.Location)
+        End Select
     End Sub
 
     '   copies stream's profile values to clipboard
