@@ -312,7 +312,7 @@ Imports System.Collections.ObjectModel
 	''' properties are varying.</summary>
 	''' <returns>A List(Of Double) object upon success; otherwise, it returns an empty
 	''' list.</returns>
-	Public Function InfiltrationTimes() As ReadOnlyCollection(Of Double)
+	Public Overridable Function InfiltrationTimes() As ReadOnlyCollection(Of Double)
 		Dim times As ReadOnlyCollection(Of Double) = Nothing
 
 		If (mInfiltrationDataSet IsNot Nothing) Then
@@ -336,7 +336,7 @@ Imports System.Collections.ObjectModel
 	''' list.</returns>
 	''' <remarks>This function assumes that the first point at the first table matches
 	''' the location of all other tables in the data set.</remarks>
-	Public Function InfiltrationDists() As ReadOnlyCollection(Of Double)
+	Public Overridable Function InfiltrationDists() As ReadOnlyCollection(Of Double)
 		Dim dists As ReadOnlyCollection(Of Double) = Nothing
 
 		If (mInfiltrationDataSet IsNot Nothing) Then

@@ -2191,6 +2191,65 @@ Public Class SrfrAPI
     End Function
 #End Region
 
+#Region "Tabulated Rate"
+    ' The rate table: column 0 the opportunity time (s), column 1 the infiltration rate (m/s),
+    ' rows in ascending time. The rate is linear between rows and held at the first and last
+    ' rows' values outside them; the depth is its integral from Tau = 0.
+    Public Shared Sub InfiltrationPropertiesTabRate(ByVal Tau As Double, ByVal table As DataTable, _
+                                                    ByRef Z As Double, ByRef dZdT As Double)
+        Try
+            Z = 0
+            dZdT = CDbl(table.Rows(0).Item(1))
+            If Tau <= 0 Then Return
+            Dim t0 As Double = 0, r0 As Double = dZdT
+            For Each row As DataRow In table.Rows
+                Dim t1 As Double = CDbl(row.Item(0)), r1 As Double = CDbl(row.Item(1))
+                If t0 < t1 Then
+                    If Tau <= t1 Then
+                        dZdT = r0 + (r1 - r0) * (Tau - t0) / (t1 - t0)
+                        Z += (r0 + dZdT) / 2 * (Tau - t0)
+                        Return
+                    End If
+                    Z += (r0 + r1) / 2 * (t1 - t0)
+                    t0 = t1
+                End If
+                r0 = r1
+            Next
+            dZdT = r0
+            Z += r0 * (Tau - t0)
+        Catch ex As Exception
+            Throw New Exception("InfiltrationPropertiesTabRate()", ex)
+        End Try
+    End Sub
+
+    Public Shared Function InfiltrationTimeTabRate(ByVal Z As Double, ByVal table As DataTable) As Double
+        Dim Tau As Double = 0
+        Try
+            If Z <= 0 Then Return 0
+            Dim t0 As Double = 0, r0 As Double = CDbl(table.Rows(0).Item(1)), Z0 As Double = 0
+            For Each row As DataRow In table.Rows
+                Dim t1 As Double = CDbl(row.Item(0)), r1 As Double = CDbl(row.Item(1))
+                If t0 < t1 Then
+                    Dim Z1 As Double = Z0 + (r0 + r1) / 2 * (t1 - t0)
+                    If Z <= Z1 Then
+                        ' Solve Z - Z0 = r0*dt + (r1 - r0)/(t1 - t0)*dt^2/2 for dt
+                        Dim s As Double = (r1 - r0) / (t1 - t0)
+                        If s = 0 Then Return t0 + (Z - Z0) / r0
+                        Return t0 + (-r0 + Math.Sqrt(r0 * r0 + 2 * s * (Z - Z0))) / s
+                    End If
+                    Z0 = Z1
+                    t0 = t1
+                End If
+                r0 = r1
+            Next
+            Tau = t0 + (Z - Z0) / r0
+        Catch ex As Exception
+            Throw New Exception("InfiltrationTimeTabRate()", ex)
+        End Try
+        Return Tau
+    End Function
+#End Region
+
     Public Shared Sub InfiltrationPropertiesBF(ByVal Tau As Double, ByVal k As Double, ByVal a As Double, _
                                  ByVal b As Double, ByVal c As Double, ByRef Z As Double, ByRef dZdT As Double)
         'Compute the Infiltration Depth and Rate from the Branch Function

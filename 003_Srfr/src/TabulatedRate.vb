@@ -199,6 +199,12 @@ Public Class TabulatedRate
         Return InfiltrationDepth
     End Function
 
+   Public Overrides Overloads Function InfiltrationDepth(ByVal tau As Double) As Double
+        Dim d, r As Double
+        InfiltrationPropertiesTabRate(tau, mInfiltrationRateTable, d, r)
+        Return d
+   End Function
+
    Protected Friend Overrides Overloads Function InfiltrationDepth( _
        ByVal node As Node, _
        ByVal Urow As DataRow, _
