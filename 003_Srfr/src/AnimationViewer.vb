@@ -30,11 +30,11 @@ Public Class AnimationViewer
     ''' </summary>
     Public FrameNumber As Integer = 1
 
-    Private GraphicsFrame As New PictureBox
-    Private FramePanel As New Panel
-    Private WithEvents PrevFrameButton As New Button
-    Private WithEvents NextFrameButton As New Button
-    Private FrameLabel As New Label
+    Friend GraphicsFrame As New PictureBox
+    Friend FramePanel As New Panel
+    Friend WithEvents PrevFrameButton As New Button
+    Friend WithEvents NextFrameButton As New Button
+    Friend FrameLabel As New Label
 
     Public Sub New()
         Me.ClientSize = New Size(640, 480)
@@ -65,8 +65,7 @@ Public Class AnimationViewer
         Dim multiGraph As New XYmultiGraph(New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height))
         multiGraph.Title = frame.TableName
         multiGraph.Graphs = New List(Of XYmultiGraph.Graph)
-        ' XYmultiGraph puts the first graph at the bottom, so Graph2 comes first.
-        For Each frameGraph As Graph In New Graph() {Graph2, Graph1}
+        For Each frameGraph As Graph In New Graph() {Graph1, Graph2}
             Dim graphTable As DataTable = frame.DefaultView.ToTable(False, xName, frameGraph.Name)
             Dim window As New RectangleF(XMin, frameGraph.Min, XMax - XMin, frameGraph.Max - frameGraph.Min)
             multiGraph.Graphs.Add(New XYmultiGraph.Graph(graphTable, window))

@@ -413,6 +413,9 @@ Partial Public Class StreamViewer
         ' UpdateUI also builds the table lazily, so whichever runs first creates it. The Nothing
         ' check keeps it from being built twice.
         If mEQStable Is Nothing Then InitStreamViewer()
+        ' Under Mono the Resize events during InitializeComponent can leave the graph frame at
+        ' zero size, so the layout is taken again once the form loads.
+        ResizeView()
     End Sub
 
     ''' <summary>
