@@ -414,22 +414,22 @@ Public Class GreenAmpt
     Public Overrides Function ValidateProperties() As Boolean
         If Not MyBase.ValidateProperties() Then Return False
 
-        If SrfrAPI.ValidateTheta(mPhi) Then
+        If Not SrfrAPI.ValidateTheta(mPhi) Then
             SrfrAPI.SrfrErrorMsg = "Phi " + SrfrAPI.SrfrErrorMsg
             Return False
         End If
 
-        If SrfrAPI.ValidateTheta(mTheta0) Then
+        If Not SrfrAPI.ValidateTheta(mTheta0) Then
             SrfrAPI.SrfrErrorMsg = "Theta0 " + SrfrAPI.SrfrErrorMsg
             Return False
         End If
 
-        If SrfrAPI.ValidatePressure(mHf) Then
+        If Not SrfrAPI.ValidatePressure(mHf) Then
             SrfrAPI.SrfrErrorMsg = "hf " + SrfrAPI.SrfrErrorMsg
             Return False
         End If
 
-        If SrfrAPI.ValidateConductivity(mKs) Then
+        If Not SrfrAPI.ValidateConductivity(mKs) Then
             SrfrAPI.SrfrErrorMsg = "Ks " + SrfrAPI.SrfrErrorMsg
             Return False
         End If

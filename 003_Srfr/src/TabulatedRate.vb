@@ -122,14 +122,14 @@ Public Class TabulatedRate
        ByRef Dlimit As Double)
         C = mC
         Dlimit = LimitingDepth()
-        ' Location tables are always read at time 0. Later time entries are never used here.
-        Dim vblrow As VaryByLoc = InfiltrationDataSet.VaryByLocAtTime(0.0)
-        vblrow.BoundingRows(node.X, uRow, dRow)
         Dim urate, drate As Object
         Dim utable, dtable As DataTable
-        ' Any failure, such as a missing row or column, falls back to the field-wide table instead
-        ' of stopping the simulation.
+        ' Any failure, such as no location tables or a missing row or column, falls back to the
+        ' field-wide table instead of stopping the simulation.
         Try
+            ' Location tables are always read at time 0. Later time entries are never used here.
+            Dim vblrow As VaryByLoc = InfiltrationDataSet.VaryByLocAtTime(0.0)
+            vblrow.BoundingRows(node.X, uRow, dRow)
             urate = uRow.Item(sInfiltrationRateTable)
             drate = dRow.Item(sInfiltrationRateTable)
             ' And does not short-circuit, so both cells are tested. A null cell throws and is
@@ -255,9 +255,9 @@ Public Class TabulatedRate
        ByVal uRow As DataRow, ByVal dRow As DataRow) As Double
         ' Unlike InfiltrationProperties, this ignores mDistInterpolation and always interpolates
         ' linearly between the bounding samples, even in Upstream or Downstream mode.
-        Dim vblrow As VaryByLoc = InfiltrationDataSet.VaryByLocAtTime(0.0)
-        vblrow.BoundingRows(node.X, uRow, dRow)
         Try
+            Dim vblrow As VaryByLoc = InfiltrationDataSet.VaryByLocAtTime(0.0)
+            vblrow.BoundingRows(node.X, uRow, dRow)
             Dim urate, drate As Object
             urate = uRow.Item(sInfiltrationRateTable)
             drate = dRow.Item(sInfiltrationRateTable)
