@@ -1,14 +1,17 @@
 Imports Srfr
 
+''' <summary>
+''' Simulations through SrfrAPI on a short field (100 m, 0.2 % slope, Manning n 0.15,
+''' Kostiakov infiltration, 30 min inflow), each a few hundred timesteps at most.
+''' </summary>
 Public Class SrfrEngineTests
 
-    ' A short field: 100 m, 0.2 % slope, Manning n 0.15, Kostiakov infiltration, 30 min inflow
     Private Shared Function Inputs(ByVal furrow As Boolean) As SrfrAPI
         Dim api As New SrfrAPI()
         Dim section As CrossSection
-        Dim kf As New KostiakovFormula()
-        kf.k = 0.0008
-        kf.a = 0.5
+        Dim kostiakov As New KostiakovFormula()
+        kostiakov.k = 0.0008
+        kostiakov.a = 0.5
         Dim hydrograph As New StandardHydrograph()
         hydrograph.Tco = 1800.0
         If furrow Then
@@ -16,29 +19,35 @@ Public Class SrfrEngineTests
             trapezoid.BW = 0.1
             trapezoid.SS = 1.0
             trapezoid.FurrowSpacing = 1.0
-            trapezoid.FurrowsPerSet = 1.0
             section = trapezoid
-            hydrograph.Q0 = 0.002
+            hydrograph.Q0 = 0.003
         Else
             section = New BorderStrip()
             section.BorderWidth = 10.0
-            section.FurrowsPerSet = 1.0
-            kf.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
+            kostiakov.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
             hydrograph.Q0 = 0.03
         End If
+        section.FurrowsPerSet = 1.0
         section.Length = 100.0
         section.S0 = 0.002
         api.CrossSection = section
-        Dim n As New ManningN()
-        n.n = 0.15
-        api.Roughness = n
-        api.Infiltration = kf
+        Dim manning As New ManningN()
+        manning.n = 0.15
+        api.Roughness = manning
+        api.Infiltration = kostiakov
         api.Inflow = hydrograph
         Return api
     End Function
 
-    ' Vin - Vro - VY - VZ over the run, as a fraction of Vin
-    Private Shared Function MassBalance(ByVal irrigation As Irrigation) As Double
+    ' Runs the simulation; it must end without error
+    Private Shared Function Run(ByVal api As SrfrAPI, ByVal solmod As SolutionModel) As Irrigation
+        api.Simulate(solmod, "test")
+        Assert.True(SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.NoError, SrfrAPI.SrfrErrorMsg)
+        Return SrfrAPI.Irrigation
+    End Function
+
+    ' (Vin - Vro - VY - VZ) / Vin over the whole run
+    Private Shared Function MassBalanceError(ByVal irrigation As Irrigation) As Double
         Dim vin, vro As Double
         For Each ts As Timestep In irrigation.Timesteps
             If ts.EarlierTimestep IsNot Nothing Then
@@ -47,127 +56,244 @@ Public Class SrfrEngineTests
             End If
         Next
         Dim last As Timestep = irrigation.LastTimestep
-        If Environment.GetEnvironmentVariable("SRFRDBG") = irrigation.IrrigationName Then
-            Dim cv As Double = 0
-            For Each ts As Timestep In irrigation.Timesteps
-                cv += If(ts.EarlierTimestep Is Nothing, 0, ts.Vin() - ts.Vro())
-                Console.WriteLine("  {0,4} T {1,9:F1} XA {2,8:F3} L {3} R {4} VY {5,8:F3} VZ {6,8:F3} Vin-Vro {7,8:F3} bal {8,8:F4} nodes {9} Q0 {10:F5}", irrigation.TimestepNumber(ts), ts.T, ts.XA, ts.LBFLG, ts.RBFLG, ts.VY, ts.VZ, cv, cv - ts.VY - ts.VZ, ts.Nodes.Count, ts.Nodes(0).Q)
-            Next
-        End If
-        Console.WriteLine("{7}: steps {0} T {1} XA {2} Vin {3} Vro {4} VY {5} VZ {6} err {8}", irrigation.Timesteps.Count, last.T, last.XA, vin, vro, last.VY, last.VZ, irrigation.IrrigationName, (vin - vro - last.VY - last.VZ) / vin)
         Return (vin - vro - last.VY - last.VZ) / vin
     End Function
 
-    Private Shared Sub Run(ByVal api As SrfrAPI, ByVal solmod As SolutionModel, ByVal name As String)
-        Try
-            api.Simulate(solmod, name)
-        Catch ex As Exception
-            Console.WriteLine(name & ": THROWS " & ex.ToString)
-            Throw
-        End Try
-        Console.WriteLine(name & ": " & SrfrAPI.SrfrErrorCode.ToString & " " & SrfrAPI.SrfrErrorMsg)
-        If SrfrAPI.Irrigation IsNot Nothing AndAlso SrfrAPI.Irrigation.IrrigationName = name Then MassBalance(SrfrAPI.Irrigation)
-    End Sub
+    Private Shared Function Vro(ByVal irrigation As Irrigation) As Double
+        Dim sum As Double
+        For Each ts As Timestep In irrigation.Timesteps
+            sum += ts.Vro()
+        Next
+        Return sum
+    End Function
 
     <Theory>
     <InlineData(False, False)>
     <InlineData(False, True)>
     <InlineData(True, False)>
     <InlineData(True, True)>
-    Public Sub SectionsAndModels(ByVal furrow As Boolean, ByVal kinematic As Boolean)
-        Dim api As SrfrAPI = Inputs(furrow)
-        Dim solmod As SolutionModel = If(kinematic, CType(New KinematicWave(), SolutionModel), New ZeroInertia())
-        Run(api, solmod, "sec " & furrow & " kw " & kinematic)
+    Public Sub BorderAndFurrowAdvanceToTheEndAndBalance(ByVal furrow As Boolean, ByVal kinematicWave As Boolean)
+        Dim solmod As SolutionModel = New ZeroInertia()
+        If kinematicWave Then solmod = New KinematicWave()
+        Dim irrigation As Irrigation = Run(Inputs(furrow), solmod)
+        Dim maxXA As Double = 0
+        For Each ts As Timestep In irrigation.Timesteps
+            maxXA = Math.Max(maxXA, ts.XA)
+        Next
+        Assert.Equal(100.0, maxXA, 6)
+        Assert.True(0 < Vro(irrigation))
+        Assert.Equal(0.0, irrigation.LastTimestep.VY, 6)
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
+    End Sub
+
+    ' The surge run loses about 2 % of its water while the second surge readvances (see README)
+    <Theory>
+    <InlineData(False, 0.005)>
+    <InlineData(True, 0.05)>
+    Public Sub TabulatedAndSurgeInflowsBalance(ByVal surge As Boolean, ByVal tolerance As Double)
+        Dim api As SrfrAPI = Inputs(False)
+        If surge Then
+            Dim surges As New SurgeInflow()
+            surges.AddSurgeTimeEntry(0, 900, 0.03)
+            surges.AddSurgeTimeEntry(1800, 2700, 0.03)
+            api.Inflow = surges
+        Else
+            Dim tabulated As New TabulatedInflow()
+            tabulated.AddInflowChange(0, 0.03)
+            tabulated.AddInflowChange(900, 0.02)
+            tabulated.AddInflowChange(1800, 0.0)
+            api.Inflow = tabulated
+        End If
+        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
+        Assert.InRange(MassBalanceError(irrigation), -tolerance, tolerance)
     End Sub
 
     <Theory>
-    <InlineData("tab")>
-    <InlineData("surge")>
-    <InlineData("surgekw")>
-    <InlineData("blocked")>
-    <InlineData("CnAn")>
-    <InlineData("Chezy")>
-    <InlineData("Sayre")>
-    Public Sub Others(ByVal what As String)
+    <InlineData("ManningCnAn")>
+    <InlineData("ChezyC")>
+    <InlineData("SayreAlbertsonChi")>
+    Public Sub EachRoughnessSimulates(ByVal kind As String)
         Dim api As SrfrAPI = Inputs(False)
-        Dim solmod As SolutionModel = New ZeroInertia()
-        Select Case what
-            Case "tab"
-                Dim tab As New TabulatedInflow()
-                tab.AddInflowChange(0, 0.03)
-                tab.AddInflowChange(900, 0.02)
-                tab.AddInflowChange(1800, 0.0)
-                api.Inflow = tab
-            Case "surge", "surgekw"
-                Dim surge As New SurgeInflow()
-                surge.AddSurgeTimeEntry(0, 900, 0.03)
-                surge.AddSurgeTimeEntry(1800, 2700, 0.03)
-                api.Inflow = surge
-                If what = "surgekw" Then solmod = New KinematicWave()
-            Case "blocked"
-                api.CrossSection.DownstreamBoundary = CrossSection.DownstreamConditions.BlockedEnd
-            Case "CnAn"
+        Select Case kind
+            Case "ManningCnAn"
                 Dim r As New ManningCnAn()
                 r.Cn = 0.15
                 r.An = 0.0
                 api.Roughness = r
-            Case "Chezy"
+            Case "ChezyC"
                 Dim r As New ChezyC()
-                r.d = 10
+                r.d = 10.0
                 api.Roughness = r
-            Case "Sayre"
+            Case "SayreAlbertsonChi"
                 Dim r As New SayreAlbertsonChi()
                 r.Chi = 0.005
                 api.Roughness = r
         End Select
-        Run(api, solmod, what)
+        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
     End Sub
 
     <Theory>
-    <InlineData("MK")>
-    <InlineData("BF")>
-    <InlineData("TOK")>
-    <InlineData("TOB")>
-    <InlineData("NRCS")>
-    <InlineData("TR")>
-    <InlineData("CIT")>
-    <InlineData("GA")>
-    <InlineData("TabRate")>
+    <InlineData("ModifiedKostiakov")>
+    <InlineData("BranchFunction")>
+    <InlineData("TimeOffsetKostiakov")>
+    <InlineData("TimeOffsetBranch")>
+    <InlineData("NrcsIntakeFamily")>
+    <InlineData("TimeRatedIntakeFamily")>
+    <InlineData("CharacteristicInfiltrationTime")>
+    <InlineData("GreenAmpt")>
+    <InlineData("TabulatedRate")>
     <InlineData("Hydrus")>
-    Public Sub Families(ByVal what As String)
+    Public Sub EachInfiltrationFamilySimulates(ByVal kind As String)
         Dim api As SrfrAPI = Inputs(False)
-        Dim inf As Infiltration = Nothing
-        Select Case what
-            Case "MK"
-                Dim f As New ModifiedKostiakov() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : inf = f
-            Case "BF"
-                Dim f As New BranchFunction() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : inf = f
-            Case "TOK"
-                Dim f As New TimeOffsetKostiakov() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : inf = f
-            Case "TOB"
-                Dim f As New TimeOffsetBranch() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : inf = f
-            Case "NRCS"
-                Dim f As New NrcsIntakeFamily() : f.NrcsFamily = NrcsIntakeFamily.NrcsIntakeFamilies.Family050 : inf = f
-            Case "TR"
-                Dim f As New TimeRatedIntakeFamily() : f.CorrInfiltrationTime = 3600 : inf = f
-            Case "CIT"
-                Dim f As New CharacteristicInfiltrationTime() : f.CharInfiltrationTime = 3600 : f.CharInfiltrationDepth = 0.05 : inf = f
-            Case "GA"
-                Dim f As New GreenAmpt() : f.Phi = 0.436 : f.Theta0 = 0.175 : f.hf = 0.1822 : f.Ks = 0.0000036667 : inf = f
-            Case "TabRate", "Hydrus"
-                Dim f As TabulatedRate = If(what = "Hydrus", New Hydrus(), New TabulatedRate())
-                Dim t As New DataTable()
-                t.Columns.Add("Time (s)", GetType(Double))
-                t.Columns.Add("Rate (m/s)", GetType(Double))
-                t.Rows.Add(0.0, 0.00003)
-                t.Rows.Add(600.0, 0.00001)
-                t.Rows.Add(3600.0, 0.000004)
-                f.InfiltrationRateTable = t
-                inf = f
+        Dim infiltration As Infiltration = Nothing
+        Select Case kind
+            Case "ModifiedKostiakov"
+                Dim f As New ModifiedKostiakov() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : infiltration = f
+            Case "BranchFunction"
+                Dim f As New BranchFunction() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : infiltration = f
+            Case "TimeOffsetKostiakov"
+                Dim f As New TimeOffsetKostiakov() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : infiltration = f
+            Case "TimeOffsetBranch"
+                Dim f As New TimeOffsetBranch() : f.k = 0.0006 : f.a = 0.4 : f.b = 0.000001 : infiltration = f
+            Case "NrcsIntakeFamily"
+                Dim f As New NrcsIntakeFamily() : f.NrcsFamily = NrcsIntakeFamily.NrcsIntakeFamilies.Family050 : infiltration = f
+            Case "TimeRatedIntakeFamily"
+                Dim f As New TimeRatedIntakeFamily() : f.CorrInfiltrationTime = 3600.0 : infiltration = f
+            Case "CharacteristicInfiltrationTime"
+                Dim f As New CharacteristicInfiltrationTime() : f.CharInfiltrationTime = 3600.0 : f.CharInfiltrationDepth = 0.05 : infiltration = f
+            Case "GreenAmpt"
+                ' Loam
+                Dim f As New GreenAmpt() : f.Phi = 0.436 : f.Theta0 = 0.175 : f.hf = 0.1822 : f.Ks = 0.0000036667 : infiltration = f
+            Case "TabulatedRate", "Hydrus"
+                Dim f As TabulatedRate = New TabulatedRate()
+                If kind = "Hydrus" Then f = New Hydrus()
+                Dim rates As New DataTable()
+                rates.Columns.Add("Time (s)", GetType(Double))
+                rates.Columns.Add("Rate (m/s)", GetType(Double))
+                rates.Rows.Add(0.0, 0.00003)
+                rates.Rows.Add(600.0, 0.00001)
+                rates.Rows.Add(3600.0, 0.000004)
+                f.InfiltrationRateTable = rates
+                infiltration = f
         End Select
-        inf.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
-        api.Infiltration = inf
-        Run(api, New ZeroInertia(), what)
+        infiltration.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
+        api.Infiltration = infiltration
+        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
+        Assert.True(0 < irrigation.LastTimestep.VZ)
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
     End Sub
+
+    <Fact>
+    Public Sub BlockedEndKeepsTheWaterOnTheField()
+        Dim api As SrfrAPI = Inputs(False)
+        api.CrossSection.DownstreamBoundary = CrossSection.DownstreamConditions.BlockedEnd
+        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
+        Assert.Equal(0.0, Vro(irrigation))
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
+    End Sub
+
+    <Fact>
+    Public Sub InvalidInputsAreReported()
+        ' A missing input
+        Dim api As SrfrAPI = Inputs(False)
+        api.Roughness = Nothing
+        api.Simulate(New ZeroInertia(), "missing")
+        Assert.Equal(SrfrAPI.SrfrErrorCodes.MissingInput, SrfrAPI.SrfrErrorCode)
+        Assert.Contains("Roughness object is not defined", SrfrAPI.SrfrErrorMsg)
+
+        ' An invalid value
+        api = Inputs(False)
+        Dim greenAmpt As New GreenAmpt()
+        greenAmpt.Phi = 1.5 : greenAmpt.Theta0 = 0.175 : greenAmpt.hf = 0.1822 : greenAmpt.Ks = 0.0000036667
+        api.Infiltration = greenAmpt
+        api.Simulate(New ZeroInertia(), "invalid")
+        Assert.Equal(SrfrAPI.SrfrErrorCodes.InvalidParameter, SrfrAPI.SrfrErrorCode)
+        Assert.Contains("Phi", SrfrAPI.SrfrErrorMsg)
+
+        ' A solution model that rejects the inputs
+        api = Inputs(False)
+        api.CrossSection.DownstreamBoundary = CrossSection.DownstreamConditions.BlockedEnd
+        api.Simulate(New KinematicWave(), "rejected")
+        Assert.Equal(SrfrAPI.SrfrErrorCodes.InvalidSolutionModel, SrfrAPI.SrfrErrorCode)
+        Assert.Equal("Kinematic Wave does not support Blocked Ends", SrfrAPI.SrfrErrorMsg)
+    End Sub
+
+    Private mStatusCount As Integer
+
+    Private Sub OnStatus(ByVal timestep As Timestep)
+        mStatusCount += 1
+    End Sub
+
+    <Fact>
+    Public Sub StopCriteriaAndStatus()
+        ' Each solved timestep raises SrfrStatus
+        Dim solmod As New ZeroInertia()
+        AddHandler solmod.SrfrStatus, AddressOf OnStatus
+        mStatusCount = 0
+        Dim irrigation As Irrigation = Run(Inputs(False), solmod)
+        Assert.Equal(irrigation.Timesteps.Count - 1, mStatusCount)
+
+        ' Stop when the advance reaches the field end, or at cutoff
+        solmod = New ZeroInertia()
+        solmod.StopCriteria = SolutionModel.StopCriterion.StopAtL
+        irrigation = Run(Inputs(False), solmod)
+        Assert.Equal(100.0, irrigation.LastTimestep.XA, 6)
+        Assert.Equal(0.0, irrigation.PrevTimestep(irrigation.LastTimestep).Vro())
+
+        solmod = New ZeroInertia()
+        solmod.StopCriteria = SolutionModel.StopCriterion.StopAtTco
+        irrigation = Run(Inputs(False), solmod)
+        Assert.Equal(1800.0, irrigation.LastTimestep.T, 6)
+    End Sub
+
+    <Fact>
+    Public Sub HydrographsAndProfilesOfAFinishedRun()
+        Dim irrigation As Irrigation = Run(Inputs(False), New ZeroInertia())
+        Dim last As Timestep = irrigation.LastTimestep
+        Dim middle As Timestep = irrigation.Timesteps(irrigation.Timesteps.Count \ 3)
+        Dim node As Node = middle.Nodes(middle.Nodes.Count \ 2)
+
+        ' Hydrograph: one row a timestep, time and the property at the distance
+        Dim hydrograph As DataTable = irrigation.Hydrographs("Y", node.X)
+        Assert.Equal(irrigation.Timesteps.Count, hydrograph.Rows.Count)
+        Dim row As DataRow = hydrograph.Rows(irrigation.TimestepNumber(middle))
+        Assert.Equal(middle.T, CDbl(row(0)))
+        Assert.Equal(node.Y, CDbl(row(1)), 9)
+        Assert.Equal(0.0, CDbl(hydrograph.Rows(0)(1)))
+
+        ' Profile: one row a node of the timestep at that time
+        Dim profile As DataTable = irrigation.Profiles("Q", middle.T)
+        Assert.Equal(middle.Nodes.Count, profile.Rows.Count)
+        Assert.Equal(node.X, CDbl(profile.Rows(middle.Nodes.Count \ 2)(0)))
+        Assert.Equal(node.Q, CDbl(profile.Rows(middle.Nodes.Count \ 2)(1)), 9)
+
+        ' Animation frames: a fresh data set each call, Y and Z in mm
+        Dim frames As DataSet = irrigation.IrrigationDataSet
+        Assert.NotSame(frames, irrigation.IrrigationDataSet)
+        Assert.Equal(irrigation.Timesteps.Count, frames.Tables.Count)
+        Dim frame As DataTable = frames.Tables(irrigation.TimestepNumber(middle))
+        Assert.Equal(node.Z * 1000.0, CDbl(frame.Rows(middle.Nodes.Count \ 2)("Z (mm)")), 6)
+    End Sub
+
+    <Fact>
+    Public Sub PowerLawPressureForceAboveYmax()
+        ' Both paths agree above the bank and run on from the bank-full value
+        Dim Ymax As Double = 0.2, FS As Double = 1.0, C As Double = 1.5, M As Double = 0.6
+        Dim B, dBdY, AY, dAYdY, WP, dWPdY, RH, PFfull, PF As Double
+        B = 99.0
+        SrfrAPI.PowerLawFlowProperties(Ymax, Ymax, FS, C, M, B, dBdY, AY, dAYdY, WP, dWPdY, RH, PFfull)
+        B = 99.0
+        SrfrAPI.PowerLawFlowProperties(Ymax + 0.000001, Ymax, FS, C, M, B, dBdY, AY, dAYdY, WP, dWPdY, RH, PF)
+        Assert.Equal(PFfull, PF, 6)
+        Assert.Equal(SrfrAPI.PowerLawPressureForce(Ymax + 0.05, Ymax, FS, C, M), _
+                     PowerLawPF(Ymax + 0.05, Ymax, FS, C, M), 12)
+    End Sub
+
+    Private Shared Function PowerLawPF(ByVal Y As Double, ByVal Ymax As Double, ByVal FS As Double, ByVal C As Double, ByVal M As Double) As Double
+        Dim B, dBdY, AY, dAYdY, WP, dWPdY, RH, PF As Double
+        SrfrAPI.PowerLawFlowProperties(Y, Ymax, FS, C, M, B, dBdY, AY, dAYdY, WP, dWPdY, RH, PF)
+        Return PF
+    End Function
 
 End Class

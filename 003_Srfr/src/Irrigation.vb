@@ -76,7 +76,8 @@ Public Class Irrigation
 
     ''' <summary>
     ''' Solves timesteps from T = 0 until the surface is empty with no more inflow, a stop
-    ''' criterion is met or the timestep limit is reached and not raised.
+    ''' criterion is met or the timestep limit is reached and not raised. A timestep that fails
+    ''' ends the run with ErrCode and ErrMsg set; the timesteps solved so far are kept.
     ''' </summary>
     Public Sub Simulate(ByVal solmod As SolutionModel, ByVal name As String)
         mSolutionModel = solmod
@@ -128,7 +129,7 @@ Public Class Irrigation
                 End If
                 mErrMsg = ts.ErrMsg
                 If mErrMsg Is Nothing OrElse mErrMsg = String.Empty Then mErrMsg = ex.Message
-                Throw
+                Return
             End Try
 
             ' The first advance lasts while the front advances under the first inflow
@@ -164,6 +165,19 @@ Public Class Irrigation
                     Exit Do
                 End If
                 maxTimesteps = newLimit
+            End If
+
+            ' The time limit is the Continuum's last time (Double.MaxValue unless set)
+            If mContinuum.LastTime <= ts.T Then
+                Dim limit As Double = mContinuum.LastTime
+                Dim newTimeLimit As Double = limit
+                solmod.ThrowTimeLimitReachedEvent(limit, newTimeLimit)
+                If newTimeLimit <= limit Then
+                    mErrCode = SrfrAPI.SrfrErrorCodes.SimulationStopped
+                    mErrMsg = "Time limit reached: " & limit.ToString
+                    Exit Do
+                End If
+                mContinuum.LastTime = newTimeLimit
             End If
         Loop
 

@@ -492,9 +492,7 @@ Public NotInheritable Class Node
                 Me.T = T
             End If
             InfiltrateToT(Me.T)
-            ' Half the depth is removed after infiltrating to T, and InfiltrateAY then infiltrates
-            ' the rest.
-            mFlowY = mFlowY / 2   'Do we need to recalculate everything after we change Y directly?
+            ' After infiltrating to T, InfiltrateAY infiltrates the rest of the surface water.
             InfiltrateAY()
         End If
     End Sub

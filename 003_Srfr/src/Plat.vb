@@ -541,6 +541,7 @@ Friend Class Plat
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
+                    mCacheDist = dist : mCacheTime = time
                     Return mRoughness.DragCoefficient(AY, WP, dist, _
                                                       mUErow, mDErow)
 
@@ -590,6 +591,7 @@ Friend Class Plat
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
+                    mCacheDist = dist : mCacheTime = time
                     Return mRoughness.DragCoefficientDY(B, AY, WP, dWPdY, dist, _
                                                         mUErow, mDErow)
 
@@ -637,6 +639,7 @@ Friend Class Plat
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
+                    mCacheDist = dist : mCacheTime = time
                     Return mRoughness.Conveyance(AY, WP, dist, _
                                                  mUErow, mDErow)
 
@@ -686,6 +689,7 @@ Friend Class Plat
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
+                    mCacheDist = dist : mCacheTime = time
                     Return mRoughness.ConveyanceDY(B, AY, WP, dWPdY, dist, _
                                                mUErow, mDErow)
 

@@ -682,7 +682,8 @@ Public Class SrfrAPI
 
                 PSub = PowerLawWettedPerimeter(Ymax, Ymax, FS, C, M)
 
-                PF = (B * Ymax ^ 2 / ((M + 1) * (M + 2))) + YDelta * (ASub + YDelta * FS / 2)
+                ' Bank-full first moment plus the strip above it, as in TrapezoidFlowProperties.
+                PF = (BSub * Ymax ^ 2 / ((M + 1) * (M + 2))) + YDelta * (ASub + YDelta * FS / 2)
                 B = FS
                 dBdY = 0
                 AY = (ASub + FS * YDelta)
@@ -1206,7 +1207,7 @@ Public Class SrfrAPI
         ElseIf Ymax < Y Then
             Dim ASub As Double, YDelta As Double = Y - Ymax
             ASub = PowerLawFlowArea(Ymax, Ymax, FS, C, M)
-            PF = B * Ymax ^ 2 / ((M + 1) * (M + 2)) + YDelta * (ASub + YDelta * FS / 2)
+            PF = C * Ymax ^ M * Ymax ^ 2 / ((M + 1) * (M + 2)) + YDelta * (ASub + YDelta * FS / 2)
         End If
         Return PF
     End Function

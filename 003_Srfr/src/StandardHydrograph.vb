@@ -474,7 +474,7 @@ Public Class StandardHydrograph
                Case CutbackMethods.NoCutback
                   a = mQ0
                Case Else
-                  a = mQ0 * (1.0 + Qcb) / 2.0
+                  a = mQ0 * (1.0 + mRQcb) / 2.0
             End Select
 
          Case Else
