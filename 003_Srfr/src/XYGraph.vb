@@ -204,10 +204,13 @@ Partial Public Class XYGraph
         End Set
     End Property
 
-    Public ReadOnly Property GraphTable() As DataTable
+    Public Property GraphTable() As DataTable
         Get
             Return mGraphTable
         End Get
+        Set(ByVal Value As DataTable)
+            mGraphTable = Value
+        End Set
     End Property
 
     Public Property CurveTable2() As DataTable
@@ -717,6 +720,27 @@ Partial Public Class XYGraph
 
         End Try
 
+    End Sub
+
+    ''' <summary>
+    ''' Prepares a drawing from GraphTable and the limits: the point count, 1-2-5 tick sizes, a
+    ''' text line of margin above the plot and one below it for the X labels, and the viewport
+    ''' mapping the limits onto Region inside the margins. A PosDown graph maps -MaxY to -MinY,
+    ''' so its negative values hang down from the top of the plot.
+    ''' </summary>
+    Public Sub ScaleGraph()
+        mNoPts = mGraphTable.Rows.Count
+        mRangeX = mMaxX - mMinX
+        mRangeY = mMaxY - mMinY
+        Scale125(mRangeX, mMajorTickX, mMinorTickX)
+        Scale125(mRangeY, mMajorTickY, mMinorTickY)
+        mTopMargin = CInt(mGraphics.MeasureString("0", mFont).Height)
+        mBottomMargin = mTopMargin + 5
+        Dim worldRect As New RectangleF(mMinX, mMinY, mRangeX, mRangeY)
+        If Not mPosUp Then worldRect.Y = -mMaxY
+        Dim viewRect As New Rectangle(mRegion.X + mLeftMargin, mRegion.Y + mBottomMargin, _
+            mRegion.Width - mLeftMargin - mRightMargin, mRegion.Height - mTopMargin - mBottomMargin)
+        mViewport = New Viewport(mCanvas, worldRect, viewRect)
     End Sub
 
     Public Overridable Sub DrawZeroLine(ByVal pen As Pen)
