@@ -263,6 +263,54 @@ Partial Public Class HydrographViewer
 
     End Sub
 
+    ''' <summary>
+    ''' Draws the hydrograph of the selected property at the selected distance on the scale
+    ''' UpdatePropertyDetails prepared: time in hours, the values in the same display units as
+    ''' mMinY and mMaxY, and the end labels on the axes.
+    ''' </summary>
+    Private Sub UpdateUI()
+
+        If mIrrigation Is Nothing Or Me.NodeProperties.SelectedItem Is Nothing Or Me.Distances.SelectedIndex < 0 Then Exit Sub
+        If GraphicsFrame.Width < 1 Or GraphicsFrame.Height < 1 Then Exit Sub
+
+        Dim sProperty As String = Me.NodeProperties.SelectedItem
+        Dim hydrograph As DataTable = mIrrigation.Hydrographs(sProperty, mDistances(Me.Distances.SelectedIndex))
+        Dim scale As Double = 1
+        Select Case Globals.GetPropertyDetail(sProperty).SiUnits
+            Case "mm", "m³/s" : scale = 1000.0!
+            Case "m/s" : scale = 3600.0!
+            Case "mm/s" : scale = 3600.0! * 1000.0!
+            Case "s" : scale = 1 / 3600.0!
+        End Select
+        For Each row As DataRow In hydrograph.Rows
+            row(0) = row(0) / 3600
+            row(1) = row(1) * scale
+        Next
+
+        mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
+        mGraphics = Graphics.FromImage(mCanvas)
+        mGraph = New XYGraph(mCanvas, New Rectangle(0, 0, mCanvas.Width, mCanvas.Height), True, True)
+        With mGraph
+            .GraphTable = hydrograph
+            .MinX = 0
+            .MaxX = mMaxX
+            .MinY = mMinY
+            .MaxY = mMaxY
+            .CurvePen = PenDarkBlue2
+            .ShowXAxisLabel = True
+            .XAxisLabelMax = mXlabel
+            .ShowYAxisLabel = True
+            .YAxisLabelMin = mYminLabel
+            .YAxisLabelMax = mYmaxLabel
+            .LeftMargin = Max(mGraphics.MeasureString(mYminLabel, .Font).Width, mGraphics.MeasureString(mYmaxLabel, .Font).Width) + 10
+            .RightMargin = mGraphics.MeasureString(mXlabel, .Font).Width / 2 + 5
+            .ScaleGraph()
+            .DrawGraph()
+        End With
+        GraphicsFrame.Image = CloneCanvas()
+
+    End Sub
+
     Private Sub CopyBitmapToClipboard()
 
         ' Passing True keeps the data on the clipboard after the program exits.

@@ -429,6 +429,7 @@ Public Class IrrigationViewer
         mHydrographViewer.Irrigation = mIrrigation
         mHydrographViewer.IrrigationViewer = Me
         mHydrographViewer.Show()
+        DisplaySelectedHydrograph()
         UpdateStatusBar()
     End Sub
 
@@ -467,6 +468,7 @@ Public Class IrrigationViewer
         mProfileViewer.Irrigation = mIrrigation
         mProfileViewer.IrrigationViewer = Me
         mProfileViewer.Show()
+        DisplaySelectedProfile()
         UpdateStatusBar()
     End Sub
 
@@ -492,6 +494,42 @@ Public Class IrrigationViewer
             GraphIrrigation()
             AddHighlights()
         End If
+    End Sub
+
+    ''' <summary>
+    ''' Draws the irrigation on a new base canvas the size of the frame: every timestep's cells in
+    ''' the distance-time plane (X from 0 to the field length, T from 0 to the last time, inside
+    ''' the margins), then the advance and recession lines, the frame and the axis labels. The
+    ''' canvas itself is never shown; AddHighlights shows a copy of it.
+    ''' </summary>
+    Private Sub GraphIrrigation()
+        If GraphicsFrame.Width < 1 Or GraphicsFrame.Height < 1 Then Exit Sub
+        mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
+        mGraphics = Graphics.FromImage(mCanvas)
+        mGraphics.Clear(Color.White)
+        mWinRectF = New RectangleF(0, 0, mIrrigation.Plat.Length, mIrrigation.LastTimestep.T)
+        mViewRect = New Rectangle(mLeftMargin, mBottomMargin, mCanvas.Width - mLeftMargin - mRightMargin, mCanvas.Height - mTopMargin - mBottomMargin)
+        mView = New Viewport(mCanvas, mWinRectF, mViewRect)
+        For Each tStep As Timestep In mIrrigation.Timesteps
+            tStep.Draw(PenDarkGray1, BrushLightCoral, mView)
+        Next
+        For Each tStep As Timestep In mIrrigation.Timesteps
+            tStep.DrawAdvance(PenDarkBlue2, mView)
+            tStep.DrawRecession(PenBrown2, mView)
+        Next
+        mView.DrawFrame(PenBlack1)
+        ' Labels: 0 and the length under the ends of the X axis, 0 and the last time beside the
+        ' ends of the T axis, and the axis titles in the middle.
+        Dim frame As Rectangle = mView.WorldToBitmap(mWinRectF)
+        Dim xMax As String = Utilities.DistString(mWinRectF.Width, 0)
+        Dim tMax As String = Utilities.HHMMSS(mWinRectF.Height, 0)
+        Dim xSize As SizeF = mGraphics.MeasureString(mXtitle, mFont)
+        mGraphics.DrawString("0", mFont, BrushBlack, frame.Left, frame.Bottom + 2)
+        mGraphics.DrawString(xMax, mFont, BrushBlack, frame.Right - mGraphics.MeasureString(xMax, mFont).Width, frame.Bottom + 2)
+        mGraphics.DrawString(mXtitle, mFont, BrushBlack, frame.Left + (frame.Width - xSize.Width) / 2, frame.Bottom + 2)
+        mGraphics.DrawString("0", mFont, BrushBlack, frame.Left - mGraphics.MeasureString("0", mFont).Width - 2, frame.Bottom - xSize.Height)
+        mGraphics.DrawString(tMax, mFont, BrushBlack, frame.Left - mGraphics.MeasureString(tMax, mFont).Width - 2, frame.Top)
+        mGraphics.DrawString(mTtitle, mFont, BrushBlack, frame.Left - xSize.Height - 4, frame.Top + (frame.Height - mGraphics.MeasureString(mTtitle, mFont).Width) / 2, Vertical)
     End Sub
 
     ''' <summary>
@@ -650,7 +688,7 @@ Public Class IrrigationViewer
 #Region " Methods - Selection Objects "
 
     Private Function TimestepAtMousePoint(ByVal MousePoint As Point) As Timestep
-        Dim worldPoint As PointF = mView.BitmapToWorld(mMousePoint)
+        Dim worldPoint As PointF = mView.BitmapToWorld(MousePoint)
         Return TimestepAtWorldPoint(worldPoint)
     End Function
 
@@ -668,7 +706,7 @@ Public Class IrrigationViewer
     End Function
 
     Private Function StreamAtMousePoint(ByVal tStep As Timestep, ByVal MousePoint As Point) As Stream
-        Dim worldPoint As PointF = mView.BitmapToWorld(mMousePoint)
+        Dim worldPoint As PointF = mView.BitmapToWorld(MousePoint)
         Return StreamAtWorldPoint(tStep, worldPoint)
     End Function
 
@@ -686,7 +724,7 @@ Public Class IrrigationViewer
     End Function
 
     Private Function CellAtMousePoint(ByVal tStream As Stream, ByVal MousePoint As Point) As Cell
-        Dim worldPoint As PointF = mView.BitmapToWorld(mMousePoint)
+        Dim worldPoint As PointF = mView.BitmapToWorld(MousePoint)
         Return Cell.CellInStream(tStream, worldPoint)
     End Function
 
@@ -867,6 +905,34 @@ Public Class IrrigationViewer
     End Sub
 
     ''' <summary>
+    ''' Keeps the point and the timestep, stream and cell under the mouse for MouseDown and the
+    ''' context menu, and shows their tooltips while tooltips are on. Moving with Ctrl held
+    ''' selects as a left click does, as the status bar tells.
+    ''' </summary>
+    Private Sub GraphicsFrame_MouseMove(ByVal sender As Object, ByVal e As System.Windows.Forms.MouseEventArgs)
+        If mView Is Nothing Then Exit Sub
+        mMousePoint = e.Location
+        mMouseTimestep = TimestepAtMousePoint(mMousePoint)
+        mMouseStream = StreamAtMousePoint(mMouseTimestep, mMousePoint)
+        mMouseCell = Nothing
+        If mMouseStream IsNot Nothing Then
+            mMouseCell = CellAtMousePoint(mMouseStream, mMousePoint)
+        ElseIf mMouseTimestep IsNot Nothing Then
+            mMouseCell = Cell.CellInTimestep(mMouseTimestep, mView.BitmapToWorld(mMousePoint))
+        End If
+        Dim tip As String = String.Empty
+        If mShowTooltips And mMouseTimestep IsNot Nothing Then
+            tip = sTimestep & ": " & mMouseTimestep.Tooltip
+            If mMouseStream IsNot Nothing Then tip &= vbLf & sStream & ": " & mMouseStream.Tooltip
+            If mMouseCell IsNot Nothing Then tip &= vbLf & vbLf & sCell & ":" & vbLf & mMouseCell.Tooltip
+        End If
+        If ToolTip.GetToolTip(GraphicsFrame) <> tip Then ToolTip.SetToolTip(GraphicsFrame, tip)
+        If Control.ModifierKeys = Keys.Control Then
+            GraphicsFrame_MouseDown(sender, New MouseEventArgs(MouseButtons.Left, 1, e.X, e.Y, 0))
+        End If
+    End Sub
+
+    ''' <summary>
     ''' The mMouse fields hold the result of the last hit test. The first branch needs a stream and
     ''' a cell; the second covers a point with a timestep and a cell but no stream. Left click
     ''' selects, right click opens the context menu, and middle click does nothing. The hydrograph
@@ -881,10 +947,12 @@ Public Class IrrigationViewer
                         mSelectedStream = mMouseStream
                         mSelectedCell = mMouseCell
                         ' The field is set directly, not through ProfileTime, so AddHighlights
-                        ' runs once, from the display call below.
+                        ' runs once, from the display call below or, with no stream viewer open
+                        ' (where that call does nothing), from here.
                         mProfileTime = mSelectedCell.L.T
                         mHydrographDist = mSelectedCell.L.X
                         DisplaySelectedStream()
+                        If mStreamViewer Is Nothing Then AddHighlights()
                     Case MouseButtons.Middle
                     Case MouseButtons.Right
                         Dim pbFrame As PictureBox = CType(sender, PictureBox)
@@ -972,7 +1040,8 @@ Public Class IrrigationViewer
 
     ''' <summary>
     ''' Unlike ShowHydrographViewer, this sets only Irrigation. IrrigationViewer and the status bar
-    ''' are left as they are. The profile item below does the same.
+    ''' are left as they are. Then the right-clicked cell is selected as a left click selects it,
+    ''' so the viewer shows its distance. The profile item below does the same for its time.
     ''' </summary>
     Private Sub ViewHydrographContextItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewHydrographContextItem.Click
         If mHydrographViewer IsNot Nothing Then
@@ -982,6 +1051,7 @@ Public Class IrrigationViewer
         mHydrographViewer = New HydrographViewer
         mHydrographViewer.Irrigation = mIrrigation
         mHydrographViewer.Show()
+        GraphicsFrame_MouseDown(GraphicsFrame, New MouseEventArgs(MouseButtons.Left, 1, mMousePoint.X, mMousePoint.Y, 0))
     End Sub
 
     Private Sub ViewProfileContextItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewProfileContextItem.Click
@@ -992,6 +1062,7 @@ Public Class IrrigationViewer
         mProfileViewer = New ProfileViewer
         mProfileViewer.Irrigation = mIrrigation
         mProfileViewer.Show()
+        GraphicsFrame_MouseDown(GraphicsFrame, New MouseEventArgs(MouseButtons.Left, 1, mMousePoint.X, mMousePoint.Y, 0))
     End Sub
 
     ''' <summary>

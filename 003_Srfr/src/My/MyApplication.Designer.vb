@@ -2,6 +2,25 @@ Namespace My
 
     Partial Friend Class MyApplication
 
+        ''' <summary>
+        ''' Simulates the engine's default irrigation (border strip, Manning n, Kostiakov
+        ''' infiltration, a standard hydrograph cut off at its default time, zero inertia) and
+        ''' shows it in the IrrigationViewer, the main window.
+        ''' </summary>
+        Protected Overrides Sub OnCreateMainForm()
+            Dim api As New SrfrAPI()
+            api.CrossSection = New BorderStrip()
+            api.Roughness = New ManningN()
+            api.Infiltration = New KostiakovFormula()
+            Dim inflow As New StandardHydrograph()
+            inflow.Tco = StandardHydrograph.DefaultTco
+            api.Inflow = inflow
+            api.Simulate(New ZeroInertia(), "Default Irrigation")
+            Dim viewer As New IrrigationViewer()
+            viewer.Irrigation = SrfrAPI.Irrigation
+            Me.MainForm = viewer
+        End Sub
+
     End Class
 
 End Namespace
