@@ -1015,11 +1015,10 @@ Partial Public Class StreamViewer
                 End If
             Next
         End If
-        If mShowTooltips And (mMouseCell IsNot Nothing) Then
-            ToolTip.SetToolTip(GraphicsFrame, mMouseCell.Tooltip)
-        Else
-            ToolTip.SetToolTip(GraphicsFrame, String.Empty)
-        End If
+        Dim tip As String = String.Empty
+        If mShowTooltips And (mMouseCell IsNot Nothing) Then tip = mMouseCell.Tooltip
+        ' Setting the same text again would restart the tooltip's delay on every move.
+        If ToolTip.GetToolTip(GraphicsFrame) <> tip Then ToolTip.SetToolTip(GraphicsFrame, tip)
     End Sub
 
     ''' <summary>
