@@ -529,7 +529,7 @@ Public Class IrrigationViewer
         mGraphics.DrawString(mXtitle, mFont, BrushBlack, frame.Left + (frame.Width - xSize.Width) / 2, frame.Bottom + 2)
         mGraphics.DrawString("0", mFont, BrushBlack, frame.Left - mGraphics.MeasureString("0", mFont).Width - 2, frame.Bottom - xSize.Height)
         mGraphics.DrawString(tMax, mFont, BrushBlack, frame.Left - mGraphics.MeasureString(tMax, mFont).Width - 2, frame.Top)
-        mGraphics.DrawString(mTtitle, mFont, BrushBlack, frame.Left - xSize.Height - 4, frame.Top + (frame.Height - mGraphics.MeasureString(mTtitle, mFont).Width) / 2, Vertical)
+        mGraphics.DrawString(mTtitle, mFont, BrushBlack, 2, frame.Top + (frame.Height - xSize.Height) / 2)
     End Sub
 
     ''' <summary>
