@@ -1,8 +1,5 @@
 Imports Srfr
 
-' SrfrAPI keeps one shared Irrigation and deletes it on the next Simulate, so no two tests may run at once
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class SrfrViewerTests
 
     ' The program's start: the engine's default inputs, simulated
