@@ -1118,12 +1118,12 @@ Public Module Utilities
                                ByRef edge() As Point) As Boolean
     ' From vertex edx, collects the run of vertices, wrapping past the end, that report the same
     ' edge as polygon(edx). It stops before the first vertex that differs. Returns False when edx
-    ' is out of range, when polygon(edx) reports Edge.None, or when every vertex reports the same
+    ' is out of range, when polygon(edx) reports Edge.NoEdge, or when every vertex reports the same
     ' edge.
     If 0 <= edx And edx < polygon.Length Then
       Dim point As Point = polygon(edx)
       Dim pointEdge As ContourCell.Edge = IsBoundingPoint(bound, point)
-      If ContourCell.Edge.None <> pointEdge Then
+      If ContourCell.Edge.NoEdge <> pointEdge Then
         Dim ndx As Integer
         For idx As Integer = 1 To polygon.Length - 1
           ndx = (idx + edx) Mod polygon.Length
@@ -1153,16 +1153,16 @@ Public Module Utilities
                                 ByVal bound As Rectangle, _
                                 ByRef cdx As Integer, _
                                 ByRef curve() As Point) As Boolean
-    ' Collects the run of vertices reporting Edge.None, stopping before the first vertex on an
+    ' Collects the run of vertices reporting Edge.NoEdge, stopping before the first vertex on an
     ' edge. Returns False when every vertex is interior.
     If 0 <= cdx And cdx < polygon.Length Then
       Dim point As Point = polygon(cdx)
-      If ContourCell.Edge.None = IsBoundingPoint(bound, point) Then
+      If ContourCell.Edge.NoEdge = IsBoundingPoint(bound, point) Then
         Dim ndx As Integer
         For idx As Integer = 1 To polygon.Length - 1
           ndx = (idx + cdx) Mod polygon.Length
           point = polygon(ndx)
-          If ContourCell.Edge.None <> IsBoundingPoint(bound, point) Then
+          If ContourCell.Edge.NoEdge <> IsBoundingPoint(bound, point) Then
             Dim _curve(idx - 1) As Point
             For idy As Integer = 0 To idx - 1
               ndx = (idy + cdx) Mod polygon.Length
@@ -1188,9 +1188,9 @@ Public Module Utilities
       Dim memoryStream As System.IO.MemoryStream = New System.IO.MemoryStream
       image.Save(memoryStream, Imaging.ImageFormat.Gif)
       length = CType(memoryStream.Length, Integer)
-      ' A VB array bound is the upper index, so result has length + 1 bytes and the last one stays
-      ' 0. GetBuffer can be longer than Length, so only Length bytes are copied.
-      Dim result(length) As Byte
+      ' A VB array bound is the upper index, so length - 1 gives exactly length bytes. GetBuffer
+      ' can be longer than Length, so only Length bytes are copied.
+      Dim result(length - 1) As Byte
       Array.Copy(memoryStream.GetBuffer, 0, result, 0, length)
       Return result
     Catch ex As Exception
@@ -1215,15 +1215,14 @@ Public Module Utilities
     Dim lzwData() As Byte = GetGifLzwData(gif)
     ' Patches the block extracted from this frame's GIF, not the gif buffer itself.
     SetDelayTime(graphicControlExtension, delayTime)
-    ' Sized with the same upper-bound rule, so the result is one byte longer than the sum of the
-    ' parts and ends in a 0 byte.
+    ' Sized to the sum of the parts; the upper bound is one less than the length.
     Dim result(header.Length + _
       logicalScreenDescriptor.Length + _
       globalColorTable.Length + _
       NetAppEx.Length + _
       graphicControlExtension.Length + _
       imageDescriptor.Length + _
-      lzwData.Length) As Byte
+      lzwData.Length - 1) As Byte
     Dim idx As Integer = 0
     Array.Copy(header, 0, result, idx, header.Length)
     idx = idx + header.Length
@@ -1265,10 +1264,10 @@ Public Module Utilities
     ' again ends with a trailer. The old animation's header, screen descriptor, color table and
     ' NetAppEx block are kept; the new frame's header, screen descriptor and color table are not
     ' copied.
-    Dim result(gifAnimation.Length + _
+    Dim result(idx + _
       graphicControlExtension.Length + _
       imageDescriptor.Length + _
-      lzwData.Length) As Byte
+      lzwData.Length - 1) As Byte
     Array.Copy(gifAnimation, 0, result, 0, idx)
     Array.Copy(graphicControlExtension, 0, result, idx, graphicControlExtension.Length)
     idx = idx + graphicControlExtension.Length

@@ -326,7 +326,7 @@ Public Class ctl_Contour2D
                 mClipboardText &= grid.RowName & _
                  " (" & UnitsDefinition.UnitsText(yUnits) & ")" & ControlChars.Tab
                 mClipboardText &= mParameterName & _
-                 " (" & UnitsDefinition.UnitsText(zUnits) & ")" & ControlChars.LineFeed
+                 " (" & UnitsDefinition.UnitsText(zUnits) & ")" & ControlChars.Lf
 
                 Dim row As Integer
                 Dim col As Integer
@@ -341,7 +341,7 @@ Public Class ctl_Contour2D
                             Dim zSingle As SingleParameter = .Z(mParameterIndex)
                             mClipboardText &= xSingle.Text() & ControlChars.Tab
                             mClipboardText &= ySingle.Text() & ControlChars.Tab
-                            mClipboardText &= zSingle.Text() & ControlChars.LineFeed
+                            mClipboardText &= zSingle.Text() & ControlChars.Lf
                         End With
                     Next
                 Next
@@ -1363,6 +1363,85 @@ Public Class ctl_Contour2D
 
 #End Region
 
+#Region " Draw Axes and Key "
+
+    ''' <summary>
+    ''' Frames the contour plot and marks both axes with major ticks labelled in display units,
+    ''' at the steps ScaleAxes chose. The frame is kept in mContourRect for the tooltip.
+    ''' </summary>
+    Protected Overridable Sub DrawAxes()
+
+        ' Calculates the coordinates of the contour plot
+        Dim plotTop As Integer = CInt(Height * ContourTop / 100)
+        Dim plotWidth As Integer = CInt(Width * ContourWidth / 100)
+
+        Dim plotHeight As Integer = CInt(Height * ContourHeight / 100)
+        Dim plotLeft As Integer
+
+        plotLeft = CInt(Width * ContourMargin / 100)
+
+        mContourRect = New Drawing.Rectangle(plotLeft, plotTop, plotWidth, plotHeight)
+        mGraphics.DrawRectangle(mBlackPen2, mContourRect)
+
+        Dim minX As Double = UnitsDefinition.UnitValue(mMinX, mContourGrid.XDisplayUnits)
+        Dim rangeX As Double = UnitsDefinition.UnitValue(mRangeX, mContourGrid.XDisplayUnits)
+        Dim n As Integer
+        For n = CInt(Ceiling(minX / mMajorTickX - 0.001)) To CInt(Floor((minX + rangeX) / mMajorTickX + 0.001))
+            Dim canvasX As Single = plotLeft + (n * mMajorTickX - minX) / rangeX * plotWidth
+            Dim text As String = Format(n * mMajorTickX, "0.###")
+            Dim size As Drawing.SizeF = mGraphics.MeasureString(text, mFont)
+            mGraphics.DrawLine(mBlackPen2, canvasX, plotTop + plotHeight, canvasX, plotTop + plotHeight + 5)
+            mGraphics.DrawString(text, mFont, mBlackBrush, canvasX - size.Width / 2, plotTop + plotHeight + 5)
+        Next
+
+        Dim minY As Double = UnitsDefinition.UnitValue(mMinY, mContourGrid.YDisplayUnits)
+        Dim rangeY As Double = UnitsDefinition.UnitValue(mRangeY, mContourGrid.YDisplayUnits)
+        For n = CInt(Ceiling(minY / mMajorTickY - 0.001)) To CInt(Floor((minY + rangeY) / mMajorTickY + 0.001))
+            Dim canvasY As Single = plotTop + plotHeight - (n * mMajorTickY - minY) / rangeY * plotHeight
+            Dim text As String = Format(n * mMajorTickY, "0.###")
+            Dim size As Drawing.SizeF = mGraphics.MeasureString(text, mFont)
+            mGraphics.DrawLine(mBlackPen2, plotLeft - 5, canvasY, plotLeft, canvasY)
+            mGraphics.DrawString(text, mFont, mBlackBrush, plotLeft - 6 - size.Width, canvasY - size.Height / 2)
+        Next
+
+    End Sub
+
+    ''' <summary>
+    ''' Draws a row of filled boxes, one per major contour of this parameter, each labelled with
+    ''' the band's lower bound in display units. The row is centred under the title, in the room
+    ''' ContourTop leaves above the plot when the key is displayed.
+    ''' </summary>
+    Private Sub DrawKey()
+
+        Dim boxSize As Integer = mFont.Height
+        Dim keys As New ArrayList
+        Dim texts As New ArrayList
+        Dim rowWidth As Single = 0
+        For Each contourN As ContourPolygons In mContourGrid.MajorContours
+            If contourN.Name = mParameterName Then
+                Dim text As String = UnitsDefinition.UnitText(contourN.LoValue, _
+                 mUnitsSystem.DisplayUnits(contourN.Units), 2, "")
+                keys.Add(contourN)
+                texts.Add(text)
+                rowWidth += boxSize + 4 + mGraphics.MeasureString(text, mFont).Width + 12
+            End If
+        Next
+
+        Dim startX As Single = (Width - rowWidth) / 2
+        Dim startY As Single = mBold.Height * 3 / 2
+        For k As Integer = 0 To keys.Count - 1
+            Dim fillBrush As New SolidBrush(FillColorN(CType(keys(k), ContourPolygons).Level))
+            mGraphics.FillRectangle(fillBrush, startX, startY, boxSize, boxSize)
+            mGraphics.DrawRectangle(mBlackPen1, startX, startY, boxSize, boxSize)
+            mGraphics.DrawString(CStr(texts(k)), mFont, mBlackBrush, startX + boxSize + 4, startY)
+            startX += boxSize + 4 + mGraphics.MeasureString(CStr(texts(k)), mFont).Width + 12
+            fillBrush.Dispose()
+        Next
+
+    End Sub
+
+#End Region
+
 #Region " Draw Text "
 
     ' Draw the text of the graph to modify: color, font etc.
@@ -1412,7 +1491,7 @@ Public Class ctl_Contour2D
             If (Not mTitle Is Nothing) AndAlso (mTitle <> "") Then
                 title = mTitle
             End If
-            If Not units = UnitsDefinition.Units.Undefined Then
+            If Not units = UnitsDefinition.Units.None Then
                 title = title & " (" & _
                  UnitsDefinition.UnitsText(units) & ")"
             End If
@@ -1438,7 +1517,7 @@ Public Class ctl_Contour2D
 
             ' Horizontal Axis Title
             textString = mContourGrid.ColName
-            If Not unitsX = UnitsDefinition.Units.Undefined Then
+            If Not unitsX = UnitsDefinition.Units.None Then
                 textString = textString & " (" & _
                  UnitsDefinition.UnitsText(unitsX) & ")"
             End If
@@ -1451,7 +1530,7 @@ Public Class ctl_Contour2D
 
             ' Vertical Axis Title
             textString = mContourGrid.RowName
-            If Not unitsY = UnitsDefinition.Units.Undefined Then
+            If Not unitsY = UnitsDefinition.Units.None Then
                 textString = textString & " (" & _
                  UnitsDefinition.UnitsText(unitsY) & ")"
             End If

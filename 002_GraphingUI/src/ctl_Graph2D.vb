@@ -45,8 +45,8 @@ Partial Public Class ctl_Graph2D
   Protected mPosDirX As PositiveDirection = PositiveDirection.PosRight
   Protected mPosDirY As PositiveDirection = PositiveDirection.PosUp
 
-  Private mUnitsX As Units = Units.unitsNone
-  Private mUnitsY As Units = Units.unitsNone
+  Private mUnitsX As Units = Units.None
+  Private mUnitsY As Units = Units.None
 
   Protected mMinX As Double
   Protected mMaxX As Double
@@ -245,9 +245,9 @@ Partial Public Class ctl_Graph2D
 
   Protected Function LabelY(ByVal _labelY As String) As String
     ' A Y label naming its own units keeps them, converted to their display form. Only labels
-    ' without units, or with the "all" units, take UnitsY.
+    ' without units take UnitsY.
     Dim textUnits As Units = UnitsFromString(DataStore.Utilities.ParseUnits(_labelY))
-    If textUnits = Units.unitsNone Or textUnits = Units.unitsAll Then
+    If textUnits = Units.None Then
       Return LabelUnits(_labelY, mUnitsSystem.DisplayUnits(Me.UnitsY))
     End If
     Return LabelUnits(_labelY, mUnitsSystem.DisplayUnits(textUnits))
@@ -329,7 +329,7 @@ Partial Public Class ctl_Graph2D
           Next
         End If
       Next
-      If mMinX < mMaxX * 0.1 Then
+      If 0.0# < mMinX And mMinX < mMaxX * 0.1 Then
         mMinX = 0.0#
       End If
       If 0.0F < mMinY And mMinY < mMaxY * 0.1 Then
@@ -747,6 +747,37 @@ Partial Public Class ctl_Graph2D
         End If
       End If
     End If
+  End Sub
+
+#End Region
+#Region "Draw Axes"
+
+  ''' <summary>
+  ''' Draws the titles and the four axes. Labels and axis titles go on the sides where the axes
+  ''' start: left and bottom for PosRight and PosUp, right or top when a direction is flipped.
+  ''' </summary>
+  Protected Overridable Sub DrawAxes()
+    DrawGraphTitles()
+    DrawLeftAxis(True)
+    DrawRightAxis(True)
+    DrawTopAxis(True)
+    DrawBottomAxis(True)
+    If mPosDirX = PositiveDirection.PosRight Then
+      DrawLeftAxisLabels(mDataTable, True)
+      If Not mDataTable Is Nothing Then DrawLeftAxisTitle(mDataTable)
+    Else
+      DrawRightAxisLabels(mDataTable, True)
+      If Not mDataTable Is Nothing Then DrawRightAxisTitle(mDataTable)
+    End If
+    If mPosDirY = PositiveDirection.PosUp Then
+      DrawBottomAxisLabels(mDataTable, True)
+      If Not mDataTable Is Nothing Then DrawBottomAxisTitle(mDataTable)
+    Else
+      DrawTopAxisLabels(mDataTable, True)
+      If Not mDataTable Is Nothing Then DrawTopAxisTitle(mDataTable)
+    End If
+    mGraphRect = New Rectangle(CInt(mLeft + mWidth * GraphMargin / 100), CInt(mTop + mHeight * GraphTop / 100), _
+      CInt(mWidth * GraphWidth / 100), CInt(mHeight * GraphHeight / 100))
   End Sub
 
 #End Region
