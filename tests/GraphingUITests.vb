@@ -1,0 +1,227 @@
+Imports DataStore
+Imports GraphingUI
+
+Public Class GraphingUITests
+
+  ' One curve y = 100 * (x - x0) / 100 for x from x0 to x0 + 100, in red.
+  Private Shared Function Curve(ByVal name As String, ByVal x0 As Double, ByVal maxY As Double) As DataTable
+    Dim table As New DataTable(name)
+    table.Columns.Add("Distance (m)", GetType(Double))
+    table.Columns.Add("Depth (mm)", GetType(Double))
+    table.ExtendedProperties.Add("Color", Color.Red)
+    For x As Double = 0 To 100 Step 10
+      table.Rows.Add(x0 + x, maxY * x / 100)
+    Next
+    Return table
+  End Function
+
+  Private Shared Function NewGraph(ByVal ParamArray tables() As DataTable) As ctl_Graph2D
+    Dim data As New DataSet("Graph")
+    For Each table As DataTable In tables
+      data.Tables.Add(table)
+    Next
+    Dim graph As New ctl_Graph2D(data)
+    graph.Size = New Size(500, 400)
+    graph.UnitsY = UnitsDefinition.Units.Millimeters
+    graph.DrawImage()
+    Return graph
+  End Function
+
+  Private Shared Function IsRed(ByVal image As Image, ByVal x As Integer, ByVal y As Integer) As Boolean
+    Dim bitmap As Bitmap = CType(image, Bitmap)
+    For dx As Integer = -2 To 2
+      For dy As Integer = -2 To 2
+        Dim pixel As Color = bitmap.GetPixel(x + dx, y + dy)
+        If 200 < pixel.R And pixel.G < 80 And pixel.B < 80 Then Return True
+      Next
+    Next
+    Return False
+  End Function
+
+  ' Shows the context menu the way a right click does and returns its item texts.
+  Private Shared Function PopupTexts(ByVal control As Control) As String()
+    Dim onPopup As Reflection.MethodInfo = GetType(Menu).Assembly.GetType("System.Windows.Forms.ContextMenu") _
+      .GetMethod("OnPopup", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public)
+    onPopup.Invoke(control.ContextMenu, New Object() {EventArgs.Empty})
+    Dim texts As New List(Of String)
+    For Each item As MenuItem In control.ContextMenu.MenuItems
+      texts.Add(item.Text)
+    Next
+    Return texts.ToArray()
+  End Function
+
+  Private Shared Sub ClickItem(ByVal control As Control, ByVal text As String)
+    For Each item As MenuItem In control.ContextMenu.MenuItems
+      If item.Text = text Then item.PerformClick()
+    Next
+  End Sub
+
+  <Theory>
+  <InlineData(0.0)>
+  <InlineData(-50.0)>
+  <InlineData(-200.0)>
+  Public Sub GraphDrawsCurveWhereDataSay(ByVal x0 As Double)
+    Dim graph As ctl_Graph2D = NewGraph(Curve("Line", x0, 0.1))
+    Assert.Equal(x0, graph.MinX)
+    Dim plot As Rectangle = graph.GraphRect
+    ' Y runs from 0 to 105% of the highest value.
+    For Each fraction As Double In New Double() {0.2, 0.5, 0.8}
+      Dim x As Integer = CInt(plot.Left + fraction * plot.Width)
+      Dim y As Integer = CInt(plot.Bottom - fraction / 1.05 * plot.Height)
+      Assert.True(IsRed(graph.Image, x, y), "curve at " & fraction)
+      Assert.False(IsRed(graph.Image, x, y - 40), "no curve above " & fraction)
+    Next
+  End Sub
+
+  <Fact>
+  Public Sub GraphRescalesWhenDataAreAddedAndRemoved()
+    Dim graph As ctl_Graph2D = NewGraph(Curve("Small", 0, 0.1))
+    Dim firstImage As Image = graph.Image
+    graph.AddData(Curve("Large", 100, 0.4))
+    Assert.Equal(200.0, graph.MaxX)
+    Assert.Equal(0.42, graph.MaxY, 6)
+    Assert.NotSame(firstImage, graph.Image)
+    Dim plot As Rectangle = graph.GraphRect
+    Assert.True(IsRed(graph.Image, CInt(plot.Left + 0.75 * plot.Width), CInt(plot.Bottom - 0.2 / 0.42 * plot.Height)))
+    graph.RemoveData("Large")
+    Assert.Equal(100.0, graph.MaxX)
+    Assert.Equal(0.105, graph.MaxY, 6)
+  End Sub
+
+  <Fact>
+  Public Sub GraphOfEmptySetShowsOnlyTheNoDataMessage()
+    Dim graph As ctl_Graph2D = NewGraph()
+    Dim bitmap As Bitmap = CType(graph.Image, Bitmap)
+    Dim darkRows As New List(Of Integer)
+    For y As Integer = 4 To bitmap.Height - 5
+      For x As Integer = 4 To bitmap.Width - 5
+        If bitmap.GetPixel(x, y).GetBrightness() < 0.5 Then darkRows.Add(y)
+      Next
+    Next
+    ' The message is one line of text starting at half height; no axes or curves.
+    Assert.NotEmpty(darkRows)
+    Assert.True(bitmap.Height \ 2 - 2 <= darkRows.Min() And darkRows.Max() <= bitmap.Height \ 2 + 30)
+  End Sub
+
+  <Fact>
+  Public Sub GraphMenuOffersCopyDataOnceDrawnAndCopiesText()
+    Dim graph As New ctl_Graph2D(New DataSet("Graph"))
+    Assert.DoesNotContain("Copy data", PopupTexts(graph))
+    graph.Size = New Size(500, 400)
+    graph.UnitsX = UnitsDefinition.Units.Meters
+    graph.UnitsY = UnitsDefinition.Units.Millimeters
+    graph.AddData(Curve("Line", 0, 0.1))
+    Assert.Contains("Copy data", PopupTexts(graph))
+    ClickItem(graph, "Copy data")
+    Dim lines() As String = Clipboard.GetText().Split(ControlChars.Lf)
+    Assert.Equal("Line", lines(0))
+    Assert.Equal("Distance (m)" & ControlChars.Tab & "Depth (cm)", lines(1))
+    Assert.Equal("100.00" & ControlChars.Tab & "10.00", lines(12))
+  End Sub
+
+  ' A 4 by 4 grid, X and Y from 0 to 30 m, depth rising with X from 0 to 3 cm, with two
+  ' contour levels: from 0 and from 1.5 cm.
+  Private Shared Function NewContour() As ctl_Contour2D
+    Dim grid As New ContourGrid(4, 4)
+    grid.ColName = "Length"
+    grid.RowName = "Width"
+    grid.ValueName(0) = "Depth"
+    For row As Integer = 0 To 3
+      For col As Integer = 0 To 3
+        Dim point As New ContourPoint
+        point.X = New SingleParameter(col * 10, UnitsDefinition.Units.Meters)
+        point.Y = New SingleParameter(row * 10, UnitsDefinition.Units.Meters)
+        point.Z.Add(New SingleParameter(CSng(col * 0.01), UnitsDefinition.Units.Millimeters))
+        grid.Point(row, col) = point
+      Next
+    Next
+    For row As Integer = 0 To 2
+      For col As Integer = 0 To 2
+        Dim cell As New ContourCell(row, col, grid.Point(row + 1, col), grid.Point(row + 1, col + 1), _
+          grid.Point(row, col), grid.Point(row, col + 1))
+        cell.CellEdge = If(row = 0, ContourCell.Edge.Bottom, 0) Or If(row = 2, ContourCell.Edge.Top, 0) _
+          Or If(col = 0, ContourCell.Edge.Left, 0) Or If(col = 2, ContourCell.Edge.Right, 0)
+        grid.Cell(row, col) = cell
+      Next
+    Next
+    For level As Integer = 1 To 2
+      grid.MajorContours.Add(grid.BuildValueContours("Depth", "D", 0, 0.015F * (level - 1), 0.015F * level, _
+        0, UnitsDefinition.Units.Millimeters, level, True))
+    Next
+    Dim contour As New ctl_Contour2D(New ContourParameter(grid), "Depth", 0)
+    contour.Size = New Size(500, 400)
+    Return contour
+  End Function
+
+  <Fact>
+  Public Sub ContourDrawsItsBandsAndCopiesTheGrid()
+    Dim contour As ctl_Contour2D = NewContour()
+    contour.DrawImage()
+    Dim bitmap As Bitmap = CType(contour.Image, Bitmap)
+    Dim plot As Rectangle = contour.ContourRect
+    ' Below 1.5 cm (X under 15 m) the band of level 1, above it the band of level 2.
+    Dim y As Integer = CInt(plot.Bottom - plot.Height * 15 / 30)
+    Assert.Equal(contour.FillColorN(1).ToArgb(), bitmap.GetPixel(CInt(plot.Left + plot.Width * 5 / 30), y).ToArgb())
+    Assert.Equal(contour.FillColorN(2).ToArgb(), bitmap.GetPixel(CInt(plot.Left + plot.Width * 25 / 30), y).ToArgb())
+    Assert.Contains("Copy grid", PopupTexts(contour))
+    ClickItem(contour, "Copy grid")
+    Dim lines() As String = Clipboard.GetText().Split(ControlChars.Lf)
+    Assert.Equal("Length (m)" & ControlChars.Tab & "Width (m)" & ControlChars.Tab & "Depth (cm)", lines(0))
+    Assert.Equal(17, lines.Count(Function(line) line <> ""))
+    Assert.Contains("30" & ControlChars.Tab & "20" & ControlChars.Tab & "3", lines)
+  End Sub
+
+  <Fact>
+  Public Sub ContourToolTipShowsTheValuesUnderTheCursor()
+    Dim contour As ctl_Contour2D = NewContour()
+    contour.DrawImage()
+    Dim plot As Rectangle = contour.ContourRect
+    GetType(Control).GetMethod("OnMouseMove", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic) _
+      .Invoke(contour, New Object() {New MouseEventArgs(MouseButtons.None, 0, plot.Left + plot.Width \ 2, plot.Bottom - plot.Height \ 3, 0)})
+    Dim toolTip As ToolTip = CType(GetType(ctl_Canvas2D).GetField("ToolTip", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic).GetValue(contour), ToolTip)
+    Assert.Equal("Length = 15 m" & ControlChars.Lf & "Width = 10 m", toolTip.GetToolTip(contour))
+  End Sub
+
+  <Fact>
+  Public Sub UnitsChangeRedrawsShownGraph()
+    Dim form As New Form
+    Dim graph As ctl_Graph2D = NewGraph(Curve("Line", 0, 0.1))
+    form.Controls.Add(graph)
+    form.Show()
+    Try
+      Dim shown As Image = graph.Image
+      ' The setter raises UpdateUnits even when the value stays the same.
+      Dim units As UnitsSystem = UnitsSystem.Instance()
+      units.MetricDepthUnits = units.MetricDepthUnits
+      Assert.NotSame(shown, graph.Image)
+    Finally
+      form.Close()
+      form.Dispose()
+    End Try
+  End Sub
+
+  <Fact>
+  Public Sub GifHelpersWriteWholeGifs()
+    ' 256 colours, so the GIF holds a full colour table and is longer than the fixed offsets.
+    Dim frame As New Bitmap(64, 64)
+    Using graphics As Graphics = Graphics.FromImage(frame)
+      For n As Integer = 0 To 255
+        Using brush As New SolidBrush(Color.FromArgb(n, 255 - n, (n * 7) Mod 256))
+          graphics.FillRectangle(brush, (n Mod 16) * 4, (n \ 16) * 4, 4, 4)
+        End Using
+      Next
+    End Using
+    Dim gif() As Byte = GraphingUI.Utilities.ImageToGif(frame)
+    Using image As Image = Image.FromStream(New IO.MemoryStream(gif))
+      Assert.Equal(New Size(64, 64), image.Size)
+    End Using
+    Dim animation() As Byte = GraphingUI.Utilities.CreateGifAnimation(frame, 10)
+    Dim appended() As Byte = GraphingUI.Utilities.AppendToGifAnimation(frame, 10, animation)
+    For Each bytes As Byte() In New Byte()() {gif, animation, appended}
+      Assert.Equal(GraphingUI.Utilities.GifTrailer, bytes(bytes.Length - 1))
+    Next
+    ' The new frame replaces the old trailer: its control extension, descriptor and data follow.
+    Assert.Equal(animation.Length - 1 + gif.Length - GraphingUI.Utilities.GifGraphicControlExtension, appended.Length)
+  End Sub
+
+End Class
