@@ -3,7 +3,7 @@ Imports GraphingUI
 
 Public Class GraphingUITests
 
-  ' One curve y = 100 * (x - x0) / 100 for x from x0 to x0 + 100, in red.
+  ' One red straight line from (x0, 0) to (x0 + 100, maxY).
   Private Shared Function Curve(ByVal name As String, ByVal x0 As Double, ByVal maxY As Double) As DataTable
     Dim table As New DataTable(name)
     table.Columns.Add("Distance (m)", GetType(Double))
@@ -40,8 +40,8 @@ Public Class GraphingUITests
 
   ' Shows the context menu the way a right click does and returns its item texts.
   Private Shared Function PopupTexts(ByVal control As Control) As String()
-    Dim onPopup As Reflection.MethodInfo = GetType(Menu).Assembly.GetType("System.Windows.Forms.ContextMenu") _
-      .GetMethod("OnPopup", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public)
+    Dim onPopup As Reflection.MethodInfo = GetType(ContextMenu).GetMethod("OnPopup", _
+      Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Public)
     onPopup.Invoke(control.ContextMenu, New Object() {EventArgs.Empty})
     Dim texts As New List(Of String)
     For Each item As MenuItem In control.ContextMenu.MenuItems
