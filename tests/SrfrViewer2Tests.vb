@@ -1,9 +1,5 @@
 Imports Srfr
 
-' SrfrAPI keeps the last run in a Shared field, and each Simulate deletes the run before it, so the
-' tests that simulate must not run at the same time.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' The stream, cell and animation viewers over a finished run (the program's default inputs,
 ''' ZeroInertia with diagnostics so that streams keep their iterations).
