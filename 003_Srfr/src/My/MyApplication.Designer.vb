@@ -5,7 +5,8 @@ Namespace My
         ''' <summary>
         ''' Simulates the engine's default irrigation (border strip, Manning n, Kostiakov
         ''' infiltration, a standard hydrograph cut off at its default time, zero inertia) and
-        ''' shows it in the IrrigationViewer, the main window.
+        ''' shows it in the IrrigationViewer, the main window. Diagnostics keep each stream's
+        ''' iterations for the StreamViewer.
         ''' </summary>
         Protected Overrides Sub OnCreateMainForm()
             Dim api As New SrfrAPI()
@@ -15,7 +16,7 @@ Namespace My
             Dim inflow As New StandardHydrograph()
             inflow.Tco = StandardHydrograph.DefaultTco
             api.Inflow = inflow
-            api.Simulate(New ZeroInertia(), "Default Irrigation")
+            api.Simulate(New ZeroInertia() With {.EnableDiagnostics = True}, "Default Irrigation")
             Dim viewer As New IrrigationViewer()
             viewer.Irrigation = SrfrAPI.Irrigation
             Me.MainForm = viewer
