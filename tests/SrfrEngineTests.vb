@@ -86,11 +86,12 @@ Public Class SrfrEngineTests
         Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
     End Sub
 
-    ' The surge run loses about 2 % of its water while the second surge readvances (see README)
+    ' The second surge readvances into water the first one left on the field
     <Theory>
-    <InlineData(False, 0.005)>
-    <InlineData(True, 0.05)>
-    Public Sub TabulatedAndSurgeInflowsBalance(ByVal surge As Boolean, ByVal tolerance As Double)
+    <InlineData(False, False)>
+    <InlineData(True, False)>
+    <InlineData(True, True)>
+    Public Sub TabulatedAndSurgeInflowsBalance(ByVal surge As Boolean, ByVal kinematicWave As Boolean)
         Dim api As SrfrAPI = Inputs(False)
         If surge Then
             Dim surges As New SurgeInflow()
@@ -104,8 +105,10 @@ Public Class SrfrEngineTests
             tabulated.AddInflowChange(1800, 0.0)
             api.Inflow = tabulated
         End If
-        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
-        Assert.InRange(MassBalanceError(irrigation), -tolerance, tolerance)
+        Dim solmod As SolutionModel = New ZeroInertia()
+        If kinematicWave Then solmod = New KinematicWave()
+        Dim irrigation As Irrigation = Run(api, solmod)
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
     End Sub
 
     <Theory>

@@ -113,7 +113,8 @@ Public Class Irrigation
             Dim T As Double = earlier.T
             mContinuum.LocateNextDisturbance(earlier.DXA, earlier.DT, XA, T)
 
-            Dim newSurge As Boolean = (mInflow.SurgeNumber(earlier.T) < mInflow.SurgeNumber(earlier.T + 1.0R))
+            ' A new surge starts when inflow resumes after a step without inflow
+            Dim newSurge As Boolean = (earlier.Qin() <= 0.0R AndAlso 0.0R < mInflow.InflowRate(earlier.T + 1.0R))
             Dim ts As New Timestep(earlier, newSurge)
             ' Solving reads TimestepNumber and PrevTimestep of the new step
             mTimesteps.Add(ts)

@@ -880,7 +880,15 @@ Public MustInherit Class SolutionModel
                If 1 < rightStream.Nodes.Count Then
                   Dim rightFirstNode As Node = rightStream.Node0
                   Dim rightSecondNode As Node = timestep.NextNode(rightFirstNode)
-                  If (stream.LastNode Is rightFirstNode) Then
+                  ' A dry first node one cell past the readvance tip is reached in this timestep, so
+                  ' the streams are joined over that cell too.
+                  Dim gapCell As Cell = timestep.Cells(stream.KRB)
+                  Dim overGap As Boolean = gapCell.R Is rightFirstNode AndAlso rightFirstNode.Y <= 0
+                  If (stream.LastNode Is rightFirstNode) OrElse overGap Then
+                     If overGap Then
+                        gapCell.Stream = stream
+                        stream.Cells.Add(gapCell)
+                     End If
                      ' join the two adjacent readvancing streams
                      For Each item In rightStream.Nodes
                         stream.Nodes.Add(item)

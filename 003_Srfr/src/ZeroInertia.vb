@@ -900,7 +900,10 @@ Done:
                                     If KRB < NodeCount - 2 Then
                                         NodeP2 = Nodes(KRB + 1)
                                         If NodeP2.Y < 0.01 Then
-                                            NodeP2.InfiltrateY(Tk)
+                                            ' Shallow water there stays on the surface. The
+                                            ' readvance makes NodeP2 its tip in this timestep, and
+                                            ' CHNLGZ rebuilds the tip's infiltration from its earlier
+                                            ' node, so water soaked in here would be lost.
                                             Exit For
                                         Else
                                             timestep.StreamsMerged = True
