@@ -111,6 +111,19 @@ Public Class SrfrEngineTests
         Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
     End Sub
 
+    ' The field drains dry between the surges; the run goes on to apply the second one
+    <Fact>
+    Public Sub SurgeAfterTheFieldDrainsIsApplied()
+        Dim api As SrfrAPI = Inputs(False)
+        Dim surges As New SurgeInflow()
+        surges.AddSurgeTimeEntry(0, 600, 0.03)
+        surges.AddSurgeTimeEntry(3000, 3600, 0.03)
+        api.Inflow = surges
+        Dim irrigation As Irrigation = Run(api, New ZeroInertia())
+        Assert.True(3600 < irrigation.LastTimestep.T)
+        Assert.InRange(MassBalanceError(irrigation), -0.005, 0.005)
+    End Sub
+
     <Theory>
     <InlineData("ManningCnAn")>
     <InlineData("ChezyC")>

@@ -149,8 +149,10 @@ Public Class Irrigation
                 Debugger.Break()
             End If
 
-            ' Natural end: no stream left, no water on the surface and no more inflow
-            If Not ok AndAlso ts.VY <= 0.0R AndAlso mInflow.InflowRate(ts.T + 1.0R) <= 0.0R Then Exit Do
+            ' Natural end: no stream left, no water on the surface and no more inflow, now or at
+            ' the next inflow time (a later surge)
+            If Not ok AndAlso ts.VY <= 0.0R AndAlso mInflow.InflowRate(ts.T + 1.0R) <= 0.0R _
+                AndAlso mInflow.InflowRate(mContinuum.LocateNextTimeDisturbance(ts.T)) <= 0.0R Then Exit Do
 
             If (stops And SolutionModel.StopCriterion.StopAtL) <> 0 AndAlso mPlat.Length <= ts.XA Then Exit Do
             If (stops And SolutionModel.StopCriterion.StopAtTco) <> 0 AndAlso mInflow.Tco <= ts.T Then Exit Do
