@@ -275,38 +275,14 @@ Partial Public Class HydrographViewer
 
         Dim sProperty As String = Me.NodeProperties.SelectedItem
         Dim hydrograph As DataTable = mIrrigation.Hydrographs(sProperty, mDistances(Me.Distances.SelectedIndex))
-        Dim scale As Double = 1
-        Select Case Globals.GetPropertyDetail(sProperty).SiUnits
-            Case "mm", "m³/s" : scale = 1000.0!
-            Case "m/s" : scale = 3600.0!
-            Case "mm/s" : scale = 3600.0! * 1000.0!
-            Case "s" : scale = 1 / 3600.0!
-        End Select
+        Dim scale As Double = DisplayScale(Globals.GetPropertyDetail(sProperty).SiUnits)
         For Each row As DataRow In hydrograph.Rows
             row(0) = row(0) / 3600
             row(1) = row(1) * scale
         Next
 
         mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
-        mGraphics = Graphics.FromImage(mCanvas)
-        mGraph = New XYGraph(mCanvas, New Rectangle(0, 0, mCanvas.Width, mCanvas.Height), True, True)
-        With mGraph
-            .GraphTable = hydrograph
-            .MinX = 0
-            .MaxX = mMaxX
-            .MinY = mMinY
-            .MaxY = mMaxY
-            .CurvePen = PenDarkBlue2
-            .ShowXAxisLabel = True
-            .XAxisLabelMax = mXlabel
-            .ShowYAxisLabel = True
-            .YAxisLabelMin = mYminLabel
-            .YAxisLabelMax = mYmaxLabel
-            .LeftMargin = Max(mGraphics.MeasureString(mYminLabel, .Font).Width, mGraphics.MeasureString(mYmaxLabel, .Font).Width) + 10
-            .RightMargin = mGraphics.MeasureString(mXlabel, .Font).Width / 2 + 5
-            .ScaleGraph()
-            .DrawGraph()
-        End With
+        mGraph = DrawPropertyGraph(mCanvas, hydrograph, PenDarkBlue2, mMaxX, mMinY, mMaxY, mXlabel, mYminLabel, mYmaxLabel)
         GraphicsFrame.Image = CloneCanvas()
 
     End Sub

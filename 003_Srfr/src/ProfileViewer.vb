@@ -267,37 +267,13 @@ Public Class ProfileViewer
 
         Dim Symbol As String = NodeProperties.SelectedItem
         Dim ProfileTable As DataTable = mIrrigation.Profiles(Symbol, mTimes(Times.SelectedIndex))
-        Dim Scale As Double = 1
-        Select Case Globals.GetPropertyDetail(Symbol).SiUnits
-            Case Is = "mm", "m³/s" : Scale = 1000
-            Case Is = "m/s" : Scale = 3600
-            Case Is = "mm/s" : Scale = 3600 * 1000
-            Case Is = "s" : Scale = 1 / (60 * 60)
-        End Select
+        Dim Scale As Double = DisplayScale(Globals.GetPropertyDetail(Symbol).SiUnits)
         For Each Entry As DataRow In ProfileTable.Rows
             Entry(1) = Entry(1) * Scale
         Next
 
         mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
-        mGraphics = Graphics.FromImage(mCanvas)
-        mGraph = New XYGraph(mCanvas, New Rectangle(0, 0, mCanvas.Width, mCanvas.Height), True, True)
-        With mGraph
-            .GraphTable = ProfileTable
-            .MinX = 0
-            .MaxX = mMaxX
-            .MinY = mMinY
-            .MaxY = mMaxY
-            .CurvePen = PenDarkBlue2
-            .ShowXAxisLabel = True
-            .XAxisLabelMax = mXlabel
-            .ShowYAxisLabel = True
-            .YAxisLabelMin = mYminLabel
-            .YAxisLabelMax = mYmaxLabel
-            .LeftMargin = Math.Max(mGraphics.MeasureString(mYminLabel, .Font).Width, mGraphics.MeasureString(mYmaxLabel, .Font).Width) + 10
-            .RightMargin = mGraphics.MeasureString(mXlabel, .Font).Width / 2 + 5
-            .ScaleGraph()
-            .DrawGraph()
-        End With
+        mGraph = DrawPropertyGraph(mCanvas, ProfileTable, PenDarkBlue2, mMaxX, mMinY, mMaxY, mXlabel, mYminLabel, mYmaxLabel)
         GraphicsFrame.Image = CloneCanvas()
 
     End Sub

@@ -355,6 +355,55 @@ Public Module Utilities
 
 #End Region
 
+#Region " Property graphs "
+
+    ''' <summary>
+    ''' The factor from a node property's SI units to the units the hydrograph and profile
+    ''' viewers show (mm, l/s, m/h, mm/h, h), as their UpdatePropertyDetails scale mMinY and mMaxY.
+    ''' </summary>
+    Friend Function DisplayScale(ByVal siUnits As String) As Double
+        Select Case siUnits
+            Case "mm", "m³/s" : Return 1000.0
+            Case "m/s" : Return 3600.0
+            Case "mm/s" : Return 3600.0 * 1000.0
+            Case "s" : Return 1 / 3600.0
+        End Select
+        Return 1
+    End Function
+
+    ''' <summary>
+    ''' Draws column 1 of table over column 0 on the whole canvas, X from 0 to maxX and Y from
+    ''' minY to maxY, with the end labels on the axes, as the hydrograph and profile viewers show a
+    ''' node property.
+    ''' </summary>
+    Friend Function DrawPropertyGraph(ByVal canvas As Bitmap, ByVal table As DataTable, ByVal curvePen As Pen, ByVal maxX As Double, _
+            ByVal minY As Double, ByVal maxY As Double, ByVal xLabel As String, _
+            ByVal yMinLabel As String, ByVal yMaxLabel As String) As XYGraph
+        Dim graph As New XYGraph(canvas, New Rectangle(0, 0, canvas.Width, canvas.Height), True, True)
+        Using g As Graphics = Graphics.FromImage(canvas)
+            With graph
+                .GraphTable = table
+                .MinX = 0
+                .MaxX = maxX
+                .MinY = minY
+                .MaxY = maxY
+                .CurvePen = curvePen
+                .ShowXAxisLabel = True
+                .XAxisLabelMax = xLabel
+                .ShowYAxisLabel = True
+                .YAxisLabelMin = yMinLabel
+                .YAxisLabelMax = yMaxLabel
+                .LeftMargin = Math.Max(g.MeasureString(yMinLabel, .Font).Width, g.MeasureString(yMaxLabel, .Font).Width) + 10
+                .RightMargin = g.MeasureString(xLabel, .Font).Width / 2 + 5
+            End With
+        End Using
+        graph.ScaleGraph()
+        graph.DrawGraph()
+        Return graph
+    End Function
+
+#End Region
+
 #Region " GDI "
 
     ''' <summary>
