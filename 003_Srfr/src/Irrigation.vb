@@ -243,7 +243,7 @@ Public Class Irrigation
         If ts Is Nothing Then Return LastTimestep.XA
         Dim prev As Timestep = PrevTimestep(ts)
         If prev Is Nothing OrElse ts.T <= prev.T Then Return ts.XA
-        Return prev.XA + (ts.XA - prev.XA) * (t - prev.T) / (ts.T - prev.T)
+        Return Interpolate(prev.XA, ts.XA, (t - prev.T) / (ts.T - prev.T))
     End Function
     ''' <summary>
     ''' Time and advance position, one row a timestep.
@@ -289,9 +289,7 @@ Public Class Irrigation
         For Each node As Node In ts.Nodes
             If dist <= node.X Then
                 If prevNode Is Nothing OrElse dist = node.X Then Return NodeValue(node, symbol)
-                Dim v0 As Double = NodeValue(prevNode, symbol)
-                Dim v1 As Double = NodeValue(node, symbol)
-                Return v0 + (v1 - v0) * (dist - prevNode.X) / (node.X - prevNode.X)
+                Return Interpolate(NodeValue(prevNode, symbol), NodeValue(node, symbol), (dist - prevNode.X) / (node.X - prevNode.X))
             End If
             prevNode = node
         Next

@@ -2207,7 +2207,7 @@ Public Class SrfrAPI
                 Dim t1 As Double = CDbl(row.Item(0)), r1 As Double = CDbl(row.Item(1))
                 If t0 < t1 Then
                     If Tau <= t1 Then
-                        dZdT = r0 + (r1 - r0) * (Tau - t0) / (t1 - t0)
+                        dZdT = Interpolate(r0, r1, (Tau - t0) / (t1 - t0))
                         Z += (r0 + dZdT) / 2 * (Tau - t0)
                         Return
                     End If
