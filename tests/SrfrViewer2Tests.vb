@@ -8,8 +8,8 @@ Public Class SrfrViewer2Tests
 
     Private Shared mIrrigation As Irrigation
 
-    ' The run is simulated again when another test's Simulate has replaced it
-    Private Shared Function FinishedRun() As Irrigation
+    ' The program's start, simulated again when another test's Simulate has replaced it
+    Friend Shared Function FinishedRun() As Irrigation
         If mIrrigation Is Nothing OrElse SrfrAPI.Irrigation IsNot mIrrigation Then
             Dim api As New SrfrAPI()
             api.CrossSection = New BorderStrip()

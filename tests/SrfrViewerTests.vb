@@ -2,19 +2,6 @@ Imports Srfr
 
 Public Class SrfrViewerTests
 
-    ' The program's start: the engine's default inputs, simulated
-    Private Shared Function Simulated() As Irrigation
-        Dim api As New SrfrAPI()
-        api.CrossSection = New BorderStrip()
-        api.Roughness = New ManningN()
-        api.Infiltration = New KostiakovFormula()
-        Dim hydrograph As New StandardHydrograph()
-        hydrograph.Tco = StandardHydrograph.DefaultTco
-        api.Inflow = hydrograph
-        api.Simulate(New ZeroInertia(), "viewer test")
-        Return SrfrAPI.Irrigation
-    End Function
-
     ' A Friend control or Private field of a form, by name
     Private Shared Function Member(Of T)(ByVal owner As Object, ByVal name As String) As T
         Dim flags As Reflection.BindingFlags = Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance
@@ -51,7 +38,7 @@ Public Class SrfrViewerTests
     <Fact>
     Public Sub IrrigationViewerDrawsTheIrrigation()
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = Simulated()
+        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
         Dim counts As Dictionary(Of Integer, Integer) = ColourCounts(Member(Of PictureBox)(viewer, "GraphicsFrame").Image)
         ' The cells in dark grey, the advance line in dark blue and the recession line in brown
         For Each colour As Color In {Color.DarkGray, Color.DarkBlue, Color.Brown}
@@ -65,7 +52,7 @@ Public Class SrfrViewerTests
     <InlineData(False)>
     Public Sub HydrographAndProfileViewersDrawTheChosenProperty(ByVal hydrograph As Boolean)
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = Simulated()
+        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
         viewer.Show()
         Dim graphViewer As Form
         If hydrograph Then
@@ -90,7 +77,7 @@ Public Class SrfrViewerTests
     <Fact>
     Public Sub ViewInputsFillsTheFourGrids()
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = Simulated()
+        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
         viewer.Show()
         Member(Of ToolStripMenuItem)(viewer, "ViewInputsToolStripMenuItem").PerformClick()
         For Each grid As String In {"CrossSectionGridView", "InfiltrationGridView", "RoughnessGridView", "VariationsGridView"}
@@ -101,7 +88,7 @@ Public Class SrfrViewerTests
 
     <Fact>
     Public Sub MouseMoveAndClickSelectTheCellUnderTheMouse()
-        Dim irrigation As Irrigation = Simulated()
+        Dim irrigation As Irrigation = SrfrViewer2Tests.FinishedRun()
         Dim viewer As New IrrigationViewer()
         viewer.Irrigation = irrigation
         viewer.Show()
