@@ -57,9 +57,7 @@ Public Module ErrorHandler
             _item.Type = _type
             _item.Source = _source
             _item.Description = _description
-            ' Count starts at 0, so ErrorCount counts repeats only. One error adds 0, and three
-            ' identical errors add 2.
-            _item.Count = 0
+            _item.Count = 1
             ErrorStack.Add(_item)
         Else
             _item.Count += 1

@@ -240,6 +240,8 @@ End Class
         On Error GoTo Finished
         With _info
             .AddValue(sValue, mValue, GetType(Integer))
+            .AddValue(sMinValue, mMinValue, GetType(Integer))
+            .AddValue(sMaxValue, mMaxValue, GetType(Integer))
         End With
         Exit Sub
 Finished:
@@ -256,6 +258,8 @@ Finished:
         On Error GoTo Finished
         With _info
             mValue = .GetValue(sValue, GetType(Integer))
+            mMinValue = .GetValue(sMinValue, GetType(Integer))
+            mMaxValue = .GetValue(sMaxValue, GetType(Integer))
         End With
         Exit Sub
 Finished:

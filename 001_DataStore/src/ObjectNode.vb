@@ -351,7 +351,7 @@ compact:
 			SplitLast(_path, id, subpath)
 			Dim o As ObjectNode = GetObject(id)
 			If o IsNot Nothing Then
-				Return o.AddProperty(subpath, _symbol, _parameter)
+				Return o.AddProperty(subpath, _symbol, _parameter, _queryOnly)
 			End If
 		ElseIf IsID(_path) Then
 			Dim p As PropertyNode = GetProperty(_path)
@@ -1066,7 +1066,7 @@ compact1:
 
 		End If
 
-		Return Globals.ParseError.NotEnoughTokens
+		Return Globals.ParseError.UnknownObject
 
 	End Function
 
@@ -1129,7 +1129,7 @@ compact1:
 
 		End If
 
-		Return Globals.ParseError.NotEnoughTokens
+		Return Globals.ParseError.UnknownObject
 
 	End Function
 
@@ -1193,7 +1193,7 @@ compact1:
 
 		End If
 
-		Return Globals.ParseError.NotEnoughTokens
+		Return Globals.ParseError.UnknownObject
 
 	End Function
 

@@ -1162,6 +1162,21 @@ RectangleParameterSerializationError:
         Resume Next
     End Sub
 
+    Public Sub New(ByVal _info As SerializationInfo, ByVal _context As StreamingContext)
+        MyBase.New(_info, _context)
+        On Error GoTo RectangleParameterDeserializationError
+
+        With _info
+            mValue = CType(.GetValue(sValue, GetType(System.Drawing.Rectangle)), System.Drawing.Rectangle)
+        End With
+        Exit Sub
+
+RectangleParameterDeserializationError:
+        ErrorHandler.DeserializationError(Me, Err)
+
+        Resume Next
+    End Sub
+
 #End Region
 
 #Region " myValue "

@@ -224,8 +224,9 @@ Public Class ScriptRecorder
 
         If mObjectNode Is Nothing Then Exit Sub
 
-        ' Recording is forced on so RecordCommand writes the listing into the script. It is
-        ' switched off again at the end.
+        ' Recording is forced on so RecordCommand writes the listing into the script. Its state is
+        ' restored at the end.
+        Dim Recording As Boolean = EnableScriptRecording
         EnableScriptRecording = True
         For Each ONode In mObjectNode.mObjectList
             If 0 < ONode.mPropertyList.Count Then
@@ -277,7 +278,7 @@ Public Class ScriptRecorder
                 Next
             End If
         Next
-        EnableScriptRecording = False
+        EnableScriptRecording = Recording
     End Sub
 
     Private Sub ViewQueryLanguageItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles ViewQueryLanguageItem.Click
@@ -290,6 +291,7 @@ Public Class ScriptRecorder
 
         If mObjectNode Is Nothing Then Exit Sub
 
+        Dim Recording As Boolean = EnableScriptRecording
         EnableScriptRecording = True
         For Each ONode In mObjectNode.mObjectList
             If 0 < ONode.mPropertyList.Count Then
@@ -325,7 +327,7 @@ Public Class ScriptRecorder
                 Next
             End If
         Next
-        EnableScriptRecording = False
+        EnableScriptRecording = Recording
     End Sub
 
     Private Sub CommandLineScriptsItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CommandLineScriptsItem.Click

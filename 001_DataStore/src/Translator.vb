@@ -760,12 +760,7 @@ Public Class Translator
     End If
 
     Try
-      Dim Language1 As String
-      Dim Language2 As String
-
-      Language1 = mNativeLanguage.Substring(0, "English".Length)
-      Language2 = mNativeLanguage.Substring("English".Length, 4)
-      If Language1 = "English" And Language2 = ".txt" Then
+      If Not Language.StartsWith("English") Then
         Code = SaveTranslationAsBin(Path, Language, False, mForeignControlSet, mForeignPhraseTable)
       Else
         Code = SaveTranslationAsTxt(Path, Language, False, mForeignControlSet, mForeignPhraseTable)
@@ -950,7 +945,7 @@ Public Class Translator
       Path = Path + "\" + Language + ".bin"
 
       Try
-        If File.Exists(Path) Then
+        If File.Exists(Path) And Not Overwrite Then
           Dim Title As String
           Dim Message As String
 
@@ -972,7 +967,7 @@ Public Class Translator
 
           Dim Hash() As Byte = Hasher.ComputeHash(MemoryStream)
 
-          Stream = New FileStream(Path, FileMode.CreateNew)
+          Stream = New FileStream(Path, FileMode.Create)
           Dim Formatter As New BinaryFormatter
           Formatter.TypeFormat = FormatterTypeStyle.TypesAlways
           Formatter.Serialize(Stream, Hash)

@@ -13,9 +13,7 @@ Public Class db_NewLanguage
     ''' <remarks>Set to "English" if value is not in Stock option list.</remarks>
     Public Property LanguageFamily As String
         Get
-            ' Requires a selected family. SelectedItem is Nothing until the user picks one or the
-            ' setter runs, and ToString would then throw.
-            Return SelectLanguageFamilyControl.SelectedItem.ToString
+            Return CStr(SelectLanguageFamilyControl.SelectedItem)
         End Get
         Set(ByVal Value As String)
             SelectLanguageFamilyControl.SelectedItem = Value
