@@ -9,6 +9,151 @@ Public Class DataStoreTests
         Return store.AddRoot(id)
     End Function
 
+    Private Class DoubleBox
+        Inherits ctl_DoubleParameter
+        Public Sub Type(ByVal text As String)
+            ValueText = text
+            SaveNewValue()
+        End Sub
+    End Class
+
+    Private Class IntegerBox
+        Inherits ctl_IntegerParameter
+        Public Sub Type(ByVal text As String)
+            Controls.OfType(Of TextBox)().First().Text = text
+            SaveNewValue()
+        End Sub
+    End Class
+
+    ' A host's form: a field object with a length, a cell count, a kind and a wet flag, each bound
+    ' to its control, the root keeping undo.
+    Private Class FieldForm
+        Inherits Form
+        Public Root As ObjectNode = NewRoot("FormRoot")
+        Public Field As ObjectNode
+        Public Length As New DoubleBox
+        Public Count As New IntegerBox
+        Public Kind As New ctl_SelectParameter
+        Public Wet As New ctl_CheckParameter
+
+        Public Sub New()
+            Root.EnableUndoRedo = True
+            Field = Root.AddObject("Field")
+            Field.AddProperty("Length", "L", New DoubleParameter(100.0, UnitsDefinition.Units.Meters))
+            Field.AddProperty("Count", "N", New IntegerParameter(20))
+            Field.AddProperty("Kind", "K", New IntegerParameter(1))
+            Field.AddProperty("Wet", "W", New BooleanParameter(False))
+            Count.Top = 30
+            Kind.Top = 60
+            Wet.Top = 90
+            Controls.AddRange(New Control() {Length, Count, Kind, Wet})
+            Show()
+            Length.LinkToModel(Root, Field.GetProperty("Length"))
+            Count.LinkToModel(Root, Field.GetProperty("Count"))
+            Kind.LinkToModel(Root, Field.GetProperty("Kind"))
+            Kind.Add("Border", 1)
+            Kind.Add("Furrow", 2)
+            Kind.UpdateUI()
+            Wet.LinkToModel(Root, Field.GetProperty("Wet"))
+        End Sub
+    End Class
+
+    Private Shared Function ScriptText(ByVal recorder As ScriptRecorder) As String
+        Return recorder.Controls.Find("Script", True)(0).Text
+    End Function
+
+    <Fact>
+    Public Sub ControlsShowAndWriteBackValuesAndRecordThem()
+        Using form As New FieldForm, recorder As New ScriptRecorder
+            recorder.Show()
+            DataStore.DataStore.EnableScriptRecording = True
+            Try
+                Assert.Equal("100", form.Length.ValueText)
+                Assert.Equal("Border", form.Kind.Text)
+                Assert.False(form.Wet.Checked)
+
+                form.Length.Type("150")
+                form.Count.Type("25")
+                form.Kind.SelectedIndex = 1
+                form.Wet.Checked = True
+
+                Assert.Equal(150.0, form.Field.GetDoubleParameter("Length").Value)
+                Assert.Equal(25, form.Field.GetIntegerParameter("Count").Value)
+                Assert.Equal(2, form.Field.GetIntegerParameter("Kind").Value)
+                Assert.True(form.Field.GetProperty("Wet").GetBooleanParameter().Value)
+                Assert.Equal({"Length 150m", "Count 25", "Kind Furrow", "Wet True"},
+                             ScriptText(recorder).Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries))
+            Finally
+                DataStore.DataStore.EnableScriptRecording = False
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub UndoAndRedoFollowTheControls()
+        Using form As New FieldForm
+            form.Length.Type("150")
+            form.Wet.Checked = True
+            Assert.True(form.Root.CanUndo())
+
+            form.Root.Undo()
+            Assert.False(form.Wet.Checked)
+            Assert.Equal("150", form.Length.ValueText)
+            form.Root.Undo()
+            Assert.Equal("100", form.Length.ValueText)
+            Assert.Equal(100.0, form.Field.GetDoubleParameter("Length").Value)
+            Assert.False(form.Root.CanUndo())
+
+            form.Root.Redo()
+            Assert.Equal("150", form.Length.ValueText)
+            ' A new edit after an undo drops what could be redone
+            form.Count.Type("30")
+            Assert.False(form.Root.CanRedo())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecordedScriptPlaysBackThroughTheHost()
+        Using form As New FieldForm, recorder As New ScriptRecorder
+            recorder.Show()
+            recorder.ObjectNode = form.Root
+            Dim menu As ToolStripItemCollection = CType(recorder.Controls.Find("MenuStrip", True)(0), MenuStrip).Items
+            Dim scripting As ToolStripItemCollection = CType(menu("ScriptingMenu"), ToolStripMenuItem).DropDownItems
+            scripting("ScriptRecordStopItem").PerformClick()
+            form.Length.Type("150")
+            form.Kind.SelectedIndex = 1
+            form.Wet.Checked = True
+            scripting("ScriptRecordStopItem").PerformClick()
+            Assert.False(DataStore.DataStore.EnableScriptRecording)
+
+            form.Field.SetParameter("Length", New DoubleParameter(100.0, UnitsDefinition.Units.Meters))
+            form.Field.SetParameter("Kind", New IntegerParameter(1))
+            form.Field.SetParameter("Wet", New BooleanParameter(False))
+            Dim results As New List(Of Integer)
+            AddHandler recorder.RemoteCommand,
+                Sub(command As String, ByRef result As Integer)
+                    If command <> String.Empty Then
+                        result = form.Root.ParseCommand(command, True)
+                        results.Add(result)
+                    End If
+                End Sub
+            scripting("ScriptPlayItem").PerformClick()
+
+            Assert.Equal({0, 0, 0}, results.ToArray())
+            Assert.Equal(150.0, form.Field.GetDoubleParameter("Length").Value)
+            Assert.Equal("150", form.Length.ValueText)
+            Assert.Equal("Furrow", form.Kind.Text)
+            Assert.True(form.Wet.Checked)
+
+            ' Listing the command language while recording keeps recording on
+            scripting("ScriptRecordStopItem").PerformClick()
+            scripting("ViewCommandLanguageItem").PerformClick()
+            Assert.True(DataStore.DataStore.EnableScriptRecording)
+            Assert.Contains("Kind Border | Furrow", ScriptText(recorder))
+            scripting("ScriptRecordStopItem").PerformClick()
+        End Using
+    End Sub
+
     <Fact>
     Public Sub TreeHoldsTypedValues()
         Dim root As ObjectNode = NewRoot("TypedRoot")
@@ -32,46 +177,74 @@ Public Class DataStoreTests
         Assert.Equal(12.5, CDbl(same.GetProperty("Table").GetDataTableParameter().Value.Rows(0)(0)))
         ' A missing intermediate object is not created
         Assert.Null(root.AddObject("Missing.Child"))
+        ' A dotted path keeps the query-only flag
+        Assert.True(root.AddProperty("Field.Area", "A", New DoubleParameter(5.0), True))
+        Assert.True(field.GetProperty("Area").QueryOnly)
     End Sub
 
     <Fact>
-    Public Sub UndoAndRedoRestoreAChange()
-        Dim root As ObjectNode = NewRoot("UndoRoot")
-        root.EnableUndoRedo = True
-        Dim field As ObjectNode = root.AddObject("Field")
-        field.AddProperty("Depth", "D", New DoubleParameter(1.0, UnitsDefinition.Units.Meters))
-
-        root.MarkForUndo("Set depth")
-        field.SetParameter("Depth", New DoubleParameter(2.0, UnitsDefinition.Units.Meters))
-        Assert.Equal(2.0, field.GetDoubleParameter("Depth").Value)
-
-        root.Undo()
-        Assert.Equal(1.0, field.GetDoubleParameter("Depth").Value)
-        Assert.Equal("Set depth", CStr(root.RedoList()(0)))
-
-        root.Redo()
-        Assert.Equal(2.0, field.GetDoubleParameter("Depth").Value)
-        Assert.Null(root.RedoList())
-    End Sub
-
-    <Fact>
-    Public Sub TreeIsWrittenToAFileAndReadBack()
+    Public Sub TreeWithEveryParameterTypeIsSavedAndReopened()
         Dim store As DataStore.DataStore = DataStore.DataStore.Instance
         Dim root As ObjectNode = NewRoot("FileRoot")
+        Dim table As New DataTable("Inflow")
+        table.Columns.Add("Q", GetType(Double))
+        table.Rows.Add(0.25)
+        Dim tables As New DataSet("Inflows")
+        tables.Tables.Add(table.Copy())
+        Dim list As New ArrayList From {"a", 2}
+        Dim count As New IntegerParameter(7)
+        count.MinValue = 1
+        count.MaxValue = 50
+        Dim listParameter As New ArrayListParameter()
+        listParameter.Array.AddRange(list)
+        Dim tableParameter As New DataTableParameter()
+        tableParameter.Value = table
+        Dim box As New RectangleParameter()
+        box.Value = New Rectangle(1, 2, 30, 40)
+        root.AddProperty("Wet", New BooleanParameter(True))
+        root.AddProperty("Count", count)
+        root.AddProperty("Width", New SingleParameter(2.5F, UnitsDefinition.Units.Meters))
         root.AddProperty("Slope", "S0", New DoubleParameter(0.005))
+        root.AddProperty("Name", New StringParameter("North"))
+        root.AddProperty("Start", New DateTimeParameter(New Date(2020, 5, 1)))
+        root.AddProperty("List", listParameter)
+        root.AddProperty("Table", tableParameter)
+        root.AddProperty("Tables", New DataSetParameter(tables))
+        root.AddProperty("Box", box)
         Dim path As String = System.IO.Path.GetTempFileName()
         Try
             Using fs As New FileStream(path, FileMode.Create)
                 store.WriteToFile(fs)
             End Using
             root.SetParameter("Slope", New DoubleParameter(0.5))
+            ErrorHandler.ClearErrors()
             Using fs As New FileStream(path, FileMode.Open)
                 store.ReadFromFile(fs)
             End Using
-            Assert.Equal(0.005, store.GetObject("FileRoot").GetDoubleParameter("Slope").Value)
+            Assert.Equal(0, ErrorHandler.ErrorCount)
         Finally
             File.Delete(path)
         End Try
+
+        Dim read As ObjectNode = store.GetObject("FileRoot")
+        Assert.True(read.GetProperty("Wet").GetBooleanParameter().Value)
+        Dim readCount As IntegerParameter = read.GetIntegerParameter("Count")
+        Assert.Equal({7, 1, 50}, {readCount.Value, readCount.MinValue, readCount.MaxValue})
+        Assert.Equal(2.5F, CType(read.GetProperty("Width").GetParameter(), SingleParameter).Value)
+        Assert.Equal(0.005, read.GetDoubleParameter("Slope").Value)
+        Assert.Equal("North", read.GetStringParameter("Name").Value)
+        Assert.Equal(New Date(2020, 5, 1), read.GetProperty("Start").GetDateTimeParameter().Value)
+        Assert.Equal(list.ToArray(), read.GetProperty("List").GetArrayListParameter().Array.ToArray())
+        Assert.Equal(0.25, CDbl(read.GetProperty("Table").GetDataTableParameter().Value.Rows(0)(0)))
+        Assert.Equal(0.25, CDbl(read.GetProperty("Tables").GetDataSetParameter().Value.Tables(0).Rows(0)(0)))
+        Assert.Equal(New Rectangle(1, 2, 30, 40), read.GetProperty("Box").GetRectangleParameter().Value)
+
+        ' The error log counts each error, repeats included
+        ErrorHandler.DeserializationError(read, "Member not found")
+        Assert.Equal(1, ErrorHandler.ErrorCount)
+        ErrorHandler.DeserializationError(read, "Member not found")
+        Assert.Equal(2, ErrorHandler.ErrorCount)
+        ErrorHandler.ClearErrors()
     End Sub
 
     <Fact>
@@ -83,18 +256,161 @@ Public Class DataStoreTests
     End Sub
 
     <Fact>
-    Public Sub ParsedCommandsSetValuesOrReportErrors()
+    Public Sub SwitchingTheUnitSystemRaisesUpdateUnitsAndConverts()
+        Dim units As UnitsSystem = UnitsSystem.Instance()
+        Dim reasons As New List(Of UnitsSystem.Reason)
+        Dim handler As UnitsSystem.UpdateUnitsEventHandler = Sub(reason) reasons.Add(reason)
+        Using form As New FieldForm
+            AddHandler units.UpdateUnits, handler
+            Try
+                units.UnitSystem = UnitsDefinition.UnitSystems.English
+                Assert.Equal({UnitsSystem.Reason.UnitsSystem}, reasons.ToArray())
+                Assert.Equal("328.08", form.Length.ValueText)
+                Assert.Equal("ft", form.Length.Controls.Find("UnitsLabel", True)(0).Text)
+                ' A length typed in feet is stored in meters
+                form.Length.Type("10")
+                Assert.Equal(3.048, form.Field.GetDoubleParameter("Length").Value, 9)
+            Finally
+                units.UnitSystem = UnitsDefinition.UnitSystems.Metric
+                RemoveHandler units.UpdateUnits, handler
+            End Try
+            Assert.Equal("3.05", form.Length.ValueText)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CommandsAndQueriesSetAndReadValuesOrReportErrors()
         Dim root As ObjectNode = NewRoot("ParseRoot")
         root.AddProperty("Count", "C", New IntegerParameter(1))
+        Dim field As ObjectNode = root.AddObject("Field")
+        field.AddProperty("Slope", "S0", New DoubleParameter(0.001))
+        field.AddProperty("Width", New SingleParameter(2.0F))
+        field.AddProperty("Name", New StringParameter("North"))
 
         Assert.Equal(Globals.ParseError.ParseOK, root.ParseCommand("ParseRoot.Count 7"))
         Assert.Equal(7, root.GetIntegerParameter("Count").Value)
         Assert.Equal(Globals.ParseError.ParseOK, root.ParseCommand("c 9"))
-        Assert.Equal(9, root.GetIntegerParameter("Count").Value)
+        Assert.Equal(Globals.ParseError.ParseOK, root.ParseCommand("Field.S0 0.002"))
+        Assert.Equal(0.002, field.GetDoubleParameter("Slope").Value)
 
         Assert.Equal(Globals.ParseError.UnknownProperty, root.ParseCommand("NoSuchObject.Count 3"))
         Assert.Equal(Globals.ParseError.NotEnoughTokens, root.ParseCommand("Count"))
         Assert.Equal(9, root.GetIntegerParameter("Count").Value)
+
+        Dim i As Integer, s As Single, d As Double, t As String = Nothing
+        Assert.Equal(Globals.ParseError.ParseOK, root.ParseIntegerQuery("ParseRoot.Count", i))
+        Assert.Equal(Globals.ParseError.ParseOK, root.ParseSingleQuery("Field.Width", s))
+        Assert.Equal(Globals.ParseError.ParseOK, root.ParseDoubleQuery("Field.S0", d))
+        Assert.Equal(Globals.ParseError.ParseOK, root.ParseStringQuery("Field.Name", t))
+        Assert.Equal({9.0, 2.0, 0.002}, {CDbl(i), CDbl(s), d})
+        Assert.Equal("North", t)
+        ' Every query names an unknown object alike
+        Assert.Equal(Globals.ParseError.UnknownObject, root.ParseIntegerQuery("Nowhere.Count", i))
+        Assert.Equal(Globals.ParseError.UnknownObject, root.ParseSingleQuery("Nowhere.Width", s))
+        Assert.Equal(Globals.ParseError.UnknownObject, root.ParseDoubleQuery("Nowhere.S0", d))
+        Assert.Equal(Globals.ParseError.UnknownObject, root.ParseStringQuery("Nowhere.Name", t))
+        Assert.Equal(Globals.ParseError.UnknownProperty, root.ParseDoubleQuery("Missing", d))
+    End Sub
+
+    <Fact>
+    Public Sub TranslationIsSavedAndLoadedAsTextAndBinary()
+        Dim translator As Translator = Translator.Instance()
+        Dim folder As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "Translations" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Using form As New Form With {.Name = "FieldForm"}
+            Dim caption As New ctl_Label With {.Name = "LengthLabel"}
+            caption.Text = "Length"
+            form.Controls.Add(caption)
+            translator.DefineNativeControlSet("English (United States)")
+            translator.AddNativeControlTable(form)
+            Try
+                ' An English variant is saved as text, to be translated by hand
+                Assert.Equal(Translator.ErrorCode.OK, translator.SaveForeignLanuage(folder, "English (Canada)"))
+                Dim text As String = System.IO.Path.Combine(folder, "English (Canada).txt")
+                File.WriteAllLines(text, File.ReadAllLines(text).Select(
+                    Function(line) If(line.StartsWith("LengthLabel" & ControlChars.Tab), "LengthLabel" & ControlChars.Tab & "Span", line)))
+                ' The translator reads the language from a backslash path, as written on Windows
+                Assert.Equal(Translator.ErrorCode.OK, translator.OpenForeignLanguage(folder & "\English (Canada).txt"))
+                DataStore.DataStore.UpdateTranslation(form, "English (Canada)")
+                Assert.Equal("Span", caption.Text)
+
+                ' Another language, named in the new-language dialog, is saved as binary
+                Dim name As String
+                Using dialog As New db_NewLanguage
+                    dialog.Show()
+                    dialog.Controls.Find("EnterLanguageVariantControl", True)(0).Text = "Swiss"
+                    dialog.LanguageFamily = "German"
+                    name = dialog.NewLanguage
+                End Using
+                Assert.Equal("German (Swiss)", name)
+                Assert.Equal(Translator.ErrorCode.OK, translator.SaveForeignLanuage(folder, name))
+                Assert.False(File.Exists(System.IO.Path.Combine(folder, name & ".txt")))
+                DataStore.DataStore.UpdateTranslation(form, "English (United States)")
+                Assert.Equal("Length", caption.Text)
+                Assert.Equal(Translator.ErrorCode.OK, translator.OpenForeignLanguage(folder & "\" & name & ".bin"))
+                DataStore.DataStore.UpdateTranslation(form, name)
+                Assert.Equal("Span", caption.Text)
+            Finally
+                DataStore.DataStore.UpdateTranslation(form, "English (United States)")
+                translator.DefineNativeControlSet("English (United States)")
+                Directory.Delete(folder, True)
+            End Try
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ContourGridTracesTheBandAboveAValue()
+        ' Values rise from 0 to 2 across three columns, so the band from 1 up covers the right half
+        Dim grid As New ContourGrid(3, 3)
+        grid.ValueName(0) = "Depth"
+        For row As Integer = 0 To 2
+            For col As Integer = 0 To 2
+                Dim point As New ContourPoint
+                point.X = New SingleParameter(col * 10.0F)
+                point.Y = New SingleParameter(row * 10.0F)
+                point.Z.Add(New SingleParameter(CSng(col)))
+                grid.Point(row, col) = point
+            Next
+        Next
+        For row As Integer = 0 To 1
+            For col As Integer = 0 To 1
+                Dim cell As New ContourCell(row, col, grid.Point(row + 1, col), grid.Point(row + 1, col + 1), _
+                    grid.Point(row, col), grid.Point(row, col + 1))
+                cell.CellEdge = If(row = 0, ContourCell.Edge.Bottom, 0) Or If(row = 1, ContourCell.Edge.Top, 0) _
+                    Or If(col = 0, ContourCell.Edge.Left, 0) Or If(col = 1, ContourCell.Edge.Right, 0)
+                grid.Cell(row, col) = cell
+            Next
+        Next
+
+        Dim band As ContourPolygons = grid.BuildValueContours("Depth", "D", 0, 1.0F, 2.0F, 0, UnitsDefinition.Units.Meters, 1, True)
+        Assert.Equal(1, band.Polygons.Count)
+        Dim corners = CType(band.Polygons(0), ArrayList).Cast(Of ContourPoint)().Select(Function(p) New PointF(p.X.Value, p.Y.Value)).ToList()
+        Assert.Equal(10.0F, corners.Min(Function(p) p.X))
+        Assert.Equal(20.0F, corners.Max(Function(p) p.X))
+        Assert.Equal(0.0F, corners.Min(Function(p) p.Y))
+        Assert.Equal(20.0F, corners.Max(Function(p) p.Y))
+        ' No point reaches a value above the grid, so nothing is traced
+        Assert.Empty(grid.BuildValueContours("Depth", "D", 0, 3.0F, 4.0F, 0, UnitsDefinition.Units.Meters, 2, True).Polygons)
+    End Sub
+
+    <Fact>
+    Public Sub ExplorerListsTheTree()
+        Using form As New FieldForm
+            Dim explorer As DataStoreExplorer = DataStoreExplorer.Instance()
+            explorer.DisplayObjectNode(form.Root)
+            Dim tree As TreeView = CType(explorer.Controls.Find("DataStoreTreeView", True)(0), TreeView)
+            Dim names As New List(Of String)
+            Dim walk As Action(Of TreeNodeCollection) = Sub(nodes)
+                                                            For Each node As TreeNode In nodes
+                                                                names.Add(node.Text)
+                                                                walk(node.Nodes)
+                                                            Next
+                                                        End Sub
+            walk(tree.Nodes)
+            Assert.Contains(names, Function(n) n.Contains("Field"))
+            Assert.Contains(names, Function(n) n.Contains("Length"))
+            Assert.Contains(names, Function(n) n.Contains("Value = "))
+        End Using
     End Sub
 
     Private Class TableControl

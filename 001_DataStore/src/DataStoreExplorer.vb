@@ -151,7 +151,7 @@ Public Class DataStoreExplorer
             intParam = CType(_parameter, IntegerParameter)
             ' An integer that the parent property maps to an enum name is shown by that name
             ' instead of the number.
-            enumName = parentNode.EnumName(intParam.Value)
+            enumName = parentNode.EnumName(CObj(intParam.Value))
             If Not (enumName Is Nothing) Then
                 valueStr = enumName
             End If

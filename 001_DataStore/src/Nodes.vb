@@ -320,7 +320,7 @@ Finished:
     End Function
 
     Public Overrides Function EnumString() As String
-        Return Parent.EnumName(Value)
+        Return Parent.EnumName(CObj(Value))
     End Function
 
     Public Overrides Function ParseAndSetValue(ByVal _value As String) As Boolean

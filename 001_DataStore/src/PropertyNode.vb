@@ -919,7 +919,7 @@ PropertyNodeDeserializationError:
             ElseIf CurrentValue.GetType Is GetType(IntegerParameter) Then
                 Dim IntegerParameter As IntegerParameter = CType(CurrentValue, IntegerParameter)
                 'Check if a named option is returned
-                value = EnumName(IntegerParameter.Value)
+                value = EnumName(CObj(IntegerParameter.Value))
                 'No named options defined, return the numeric value
                 If value Is Nothing Then
                     value = IntegerParameter.Value.ToString

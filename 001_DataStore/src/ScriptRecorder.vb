@@ -37,9 +37,9 @@ Public Class ScriptRecorder
     End Property
     Public Sub RecordCommand(ByVal Command As String)
         If EnableScriptRecording = True Then
-            ' Commands are appended only while recording is on. Each is ended with a carriage
-            ' return, so Script.Lines later yields one entry per command.
-            Script.AppendText(Command & ControlChars.Cr)
+            ' Commands are appended only while recording is on. Each is ended with a line feed, so
+            ' Script.Lines later yields one entry per command.
+            Script.AppendText(Command & ControlChars.Lf)
         End If
     End Sub
     Public Sub PlayCommands()
@@ -140,11 +140,11 @@ Public Class ScriptRecorder
                         Line = Sr.ReadLine()
                         Do Until Line Is Nothing
                             ' Tabs become spaces and the line is trimmed. Blank lines are dropped,
-                            ' and each kept line is re-ended with a carriage return like a
-                            ' recorded command.
+                            ' and each kept line is re-ended with a line feed like a recorded
+                            ' command.
                             Line = Line.Replace(ControlChars.Tab, " ").Trim()
                             If Line <> String.Empty Then
-                                Script.AppendText(Line & ControlChars.Cr)
+                                Script.AppendText(Line & ControlChars.Lf)
                             End If
                             Line = Sr.ReadLine
                         Loop
