@@ -513,6 +513,7 @@ Public Class ctl_DataTableParameter
                 mTableStyle.GridColumnStyles.Add(cs)
             Next
 
+            mAdjustingColumnSizes = True    ' Widths set by the binding below are not user resizes
             Me.TableStyles.Clear()
             Me.TableStyles.Add(mTableStyle)
             Me.DataSource = mDataView
