@@ -183,10 +183,7 @@ Public Class ExampleForm
 
   Private Sub Recorder_RemoteCommand(ByVal command As String, ByRef result As Integer) Handles mRecorder.RemoteCommand
     ' Recorded lines name only the property, so each command drills down to the object holding it.
-    ' The recorder ends lines with a CR, which Mono's RichTextBox keeps inside one line.
-    For Each line As String In command.Split(ControlChars.Cr)
-      result = mRoot.ParseCommand(line, True)
-    Next
+    result = mRoot.ParseCommand(command, True)
   End Sub
 
   Private Sub Recorder_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles mRecorder.FormClosed
