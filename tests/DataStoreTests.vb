@@ -358,29 +358,35 @@ Public Class DataStoreTests
         End Using
     End Sub
 
-    <Fact>
-    Public Sub ContourGridTracesTheBandAboveAValue()
-        ' Values rise from 0 to 2 across three columns, so the band from 1 up covers the right half
-        Dim grid As New ContourGrid(3, 3)
+    ' An n by n grid, X and Y 10 m apart, its one value rising by zStep a column, and its cells.
+    Friend Shared Function RisingGrid(ByVal n As Integer, ByVal zStep As Single, ByVal units As UnitsDefinition.Units) As ContourGrid
+        Dim grid As New ContourGrid(n, n)
         grid.ValueName(0) = "Depth"
-        For row As Integer = 0 To 2
-            For col As Integer = 0 To 2
+        For row As Integer = 0 To n - 1
+            For col As Integer = 0 To n - 1
                 Dim point As New ContourPoint
-                point.X = New SingleParameter(col * 10.0F)
-                point.Y = New SingleParameter(row * 10.0F)
-                point.Z.Add(New SingleParameter(CSng(col)))
+                point.X = New SingleParameter(col * 10, UnitsDefinition.Units.Meters)
+                point.Y = New SingleParameter(row * 10, UnitsDefinition.Units.Meters)
+                point.Z.Add(New SingleParameter(col * zStep, units))
                 grid.Point(row, col) = point
             Next
         Next
-        For row As Integer = 0 To 1
-            For col As Integer = 0 To 1
+        For row As Integer = 0 To n - 2
+            For col As Integer = 0 To n - 2
                 Dim cell As New ContourCell(row, col, grid.Point(row + 1, col), grid.Point(row + 1, col + 1), _
                     grid.Point(row, col), grid.Point(row, col + 1))
-                cell.CellEdge = If(row = 0, ContourCell.Edge.Bottom, 0) Or If(row = 1, ContourCell.Edge.Top, 0) _
-                    Or If(col = 0, ContourCell.Edge.Left, 0) Or If(col = 1, ContourCell.Edge.Right, 0)
+                cell.CellEdge = If(row = 0, ContourCell.Edge.Bottom, 0) Or If(row = n - 2, ContourCell.Edge.Top, 0) _
+                    Or If(col = 0, ContourCell.Edge.Left, 0) Or If(col = n - 2, ContourCell.Edge.Right, 0)
                 grid.Cell(row, col) = cell
             Next
         Next
+        Return grid
+    End Function
+
+    <Fact>
+    Public Sub ContourGridTracesTheBandAboveAValue()
+        ' Values rise from 0 to 2 across three columns, so the band from 1 up covers the right half
+        Dim grid As ContourGrid = RisingGrid(3, 1.0F, UnitsDefinition.Units.Meters)
 
         Dim band As ContourPolygons = grid.BuildValueContours("Depth", "D", 0, 1.0F, 2.0F, 0, UnitsDefinition.Units.Meters, 1, True)
         Assert.Equal(1, band.Polygons.Count)

@@ -122,28 +122,9 @@ Public Class GraphingUITests
   ' A 4 by 4 grid, X and Y from 0 to 30 m, depth rising with X from 0 to 3 cm, with two
   ' contour levels: from 0 and from 1.5 cm.
   Private Shared Function NewContour() As ctl_Contour2D
-    Dim grid As New ContourGrid(4, 4)
+    Dim grid As ContourGrid = DataStoreTests.RisingGrid(4, 0.01F, UnitsDefinition.Units.Millimeters)
     grid.ColName = "Length"
     grid.RowName = "Width"
-    grid.ValueName(0) = "Depth"
-    For row As Integer = 0 To 3
-      For col As Integer = 0 To 3
-        Dim point As New ContourPoint
-        point.X = New SingleParameter(col * 10, UnitsDefinition.Units.Meters)
-        point.Y = New SingleParameter(row * 10, UnitsDefinition.Units.Meters)
-        point.Z.Add(New SingleParameter(CSng(col * 0.01), UnitsDefinition.Units.Millimeters))
-        grid.Point(row, col) = point
-      Next
-    Next
-    For row As Integer = 0 To 2
-      For col As Integer = 0 To 2
-        Dim cell As New ContourCell(row, col, grid.Point(row + 1, col), grid.Point(row + 1, col + 1), _
-          grid.Point(row, col), grid.Point(row, col + 1))
-        cell.CellEdge = If(row = 0, ContourCell.Edge.Bottom, 0) Or If(row = 2, ContourCell.Edge.Top, 0) _
-          Or If(col = 0, ContourCell.Edge.Left, 0) Or If(col = 2, ContourCell.Edge.Right, 0)
-        grid.Cell(row, col) = cell
-      Next
-    Next
     For level As Integer = 1 To 2
       grid.MajorContours.Add(grid.BuildValueContours("Depth", "D", 0, 0.015F * (level - 1), 0.015F * level, _
         0, UnitsDefinition.Units.Millimeters, level, True))
