@@ -11,17 +11,7 @@ Public Class SrfrViewer2Tests
     ' The program's start, simulated again when another test's Simulate has replaced it
     Friend Shared Function FinishedRun() As Irrigation
         If mIrrigation Is Nothing OrElse SrfrAPI.Irrigation IsNot mIrrigation Then
-            Dim api As New SrfrAPI()
-            api.CrossSection = New BorderStrip()
-            api.Roughness = New ManningN()
-            api.Infiltration = New KostiakovFormula()
-            Dim q As New StandardHydrograph()
-            q.Tco = StandardHydrograph.DefaultTco
-            api.Inflow = q
-            Dim solmod As New ZeroInertia()
-            solmod.EnableDiagnostics = True
-            api.Simulate(solmod, "viewers")
-            mIrrigation = SrfrAPI.Irrigation
+            mIrrigation = Global.Srfr.My.MyApplication.SimulateDefaultIrrigation()
         End If
         Return mIrrigation
     End Function

@@ -9,6 +9,12 @@ Namespace My
         ''' iterations for the StreamViewer.
         ''' </summary>
         Protected Overrides Sub OnCreateMainForm()
+            Dim viewer As New IrrigationViewer()
+            viewer.Irrigation = SimulateDefaultIrrigation()
+            Me.MainForm = viewer
+        End Sub
+
+        Friend Shared Function SimulateDefaultIrrigation() As Irrigation
             Dim api As New SrfrAPI()
             api.CrossSection = New BorderStrip()
             api.Roughness = New ManningN()
@@ -17,10 +23,8 @@ Namespace My
             inflow.Tco = StandardHydrograph.DefaultTco
             api.Inflow = inflow
             api.Simulate(New ZeroInertia() With {.EnableDiagnostics = True}, "Default Irrigation")
-            Dim viewer As New IrrigationViewer()
-            viewer.Irrigation = SrfrAPI.Irrigation
-            Me.MainForm = viewer
-        End Sub
+            Return SrfrAPI.Irrigation
+        End Function
 
     End Class
 
