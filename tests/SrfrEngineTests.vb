@@ -235,6 +235,72 @@ Public Class SrfrEngineTests
         Assert.Equal("Kinematic Wave does not support Blocked Ends", SrfrAPI.SrfrErrorMsg)
     End Sub
 
+    ' A table that doesn't start at 0, or whose times go back, fails VaryByTime's check
+    <Fact>
+    Public Sub InvalidInflowTablesAreReported()
+        For Each times As Double() In {New Double() {300, 1800, 2400}, New Double() {0, 1800, 900}}
+            Dim api As SrfrAPI = Inputs(False)
+            Dim tabulated As New TabulatedInflow()
+            tabulated.AddInflowChange(times(0), 0.05)
+            tabulated.AddInflowChange(times(1), 0.03)
+            tabulated.AddInflowChange(times(2), 0.0)
+            api.Inflow = tabulated
+            api.Simulate(New ZeroInertia(), "table")
+            Assert.Equal(SrfrAPI.SrfrErrorCodes.InvalidVaryByTime, SrfrAPI.SrfrErrorCode)
+            Assert.NotEqual(String.Empty, SrfrAPI.SrfrErrorMsg)
+        Next
+    End Sub
+
+    ' An exception before the first timestep is reported as a failed simulation
+    <Fact>
+    Public Sub FailureBeforeTheFirstTimestepIsReported()
+        Dim api As SrfrAPI = Inputs(False)
+        api.Infiltration = New TabulatedRate()
+        api.Simulate(New ZeroInertia(), "no rate table")
+        Assert.Equal(SrfrAPI.SrfrErrorCodes.SimulationFailed, SrfrAPI.SrfrErrorCode)
+        Assert.NotEqual(String.Empty, SrfrAPI.SrfrErrorMsg)
+    End Sub
+
+    ' Each derivative agrees with a central difference of its own function below Ymax
+    <Theory>
+    <InlineData("TrapezoidHydraulicRadius")>
+    <InlineData("PowerLawHydraulicRadius")>
+    <InlineData("PowerLawPressureForce")>
+    <InlineData("ManningConveyance")>
+    Public Sub DerivativesMatchTheirFunctions(ByVal name As String)
+        Dim f As Func(Of Double, Double), dfdY As Func(Of Double, Double)
+        Dim Ymax As Double = 0.2, FS As Double = 1.0, BW As Double = 0.2, SS As Double = 1.0, C As Double = 1.5, M As Double = 0.5
+        Select Case name
+            Case "TrapezoidHydraulicRadius"
+                f = Function(Y) SrfrAPI.TrapezoidHydraulicRadius(Y, Ymax, FS, BW, SS)
+                dfdY = Function(Y) SrfrAPI.TrapezoidHydraulicRadiusDY(Y, Ymax, FS, BW, SS)
+            Case "PowerLawHydraulicRadius"
+                f = Function(Y) SrfrAPI.PowerLawHydraulicRadius(Y, Ymax, FS, C, M)
+                dfdY = Function(Y) SrfrAPI.PowerLawHydraulicRadiusDY(Y, Ymax, FS, C, M)
+            Case "PowerLawPressureForce"
+                f = Function(Y) SrfrAPI.PowerLawPressureForce(Y, Ymax, FS, C, M)
+                dfdY = Function(Y) SrfrAPI.PowerLawPressureForceDY(Y, Ymax, FS, C, M)
+            Case Else
+                f = Function(Y) SrfrAPI.ManningConveyance(SrfrAPI.TrapezoidFlowArea(Y, Ymax, FS, BW, SS), _
+                        SrfrAPI.TrapezoidWettedPerimeter(Y, Ymax, FS, BW, SS), 0.04, 0.0, 0.3)
+                dfdY = Function(Y) SrfrAPI.ManningConveyanceDY(SrfrAPI.TrapezoidFlowWidth(Y, Ymax, FS, BW, SS), _
+                        SrfrAPI.TrapezoidFlowArea(Y, Ymax, FS, BW, SS), SrfrAPI.TrapezoidWettedPerimeter(Y, Ymax, FS, BW, SS), _
+                        SrfrAPI.TrapezoidWettedPerimeterDY(Y, Ymax, FS, BW, SS), 0.04, 0.0, 0.3)
+        End Select
+        Dim expected As Double = (f(0.08 + 0.000001) - f(0.08 - 0.000001)) / 0.000002
+        Assert.Equal(expected, dfdY(0.08), 5)
+    End Sub
+
+    ' The branch function's time, offset for c, gives back its depth
+    <Fact>
+    Public Sub BranchFunctionTimeGivesBackItsDepth()
+        Dim k As Double = 0.003, a As Double = 0.4, b As Double = 0.000004, c As Double = 0.006
+        For Each Z As Double In {0.06, 0.2}
+            Dim Tau As Double = SrfrAPI.InfiltrationTimeBFTO(Z, k, a, b, c)
+            Assert.Equal(Z, SrfrAPI.InfiltrationDepthBFTO(Tau, k, a, b, c), 5)
+        Next
+    End Sub
+
     Private mStatusCount As Integer
 
     Private Sub OnStatus(ByVal timestep As Timestep)

@@ -92,16 +92,22 @@ Public Class Irrigation
             Return
         End If
 
-        ' Disturbances closer than a quarter cell or one second coalesce
-        Dim distProximity As Double = mContinuum.CellWidth / 4.0R
-        Dim timeProximity As Double = 1.0R
-        mContinuum.CoalesceDisturbances(distProximity, timeProximity)
-        mPlat.CoalesceDisturbances(distProximity, timeProximity)
+        Try
+            ' Disturbances closer than a quarter cell or one second coalesce
+            Dim distProximity As Double = mContinuum.CellWidth / 4.0R
+            Dim timeProximity As Double = 1.0R
+            mContinuum.CoalesceDisturbances(distProximity, timeProximity)
+            mPlat.CoalesceDisturbances(distProximity, timeProximity)
 
-        ' Initial timestep at T = 0
-        Dim ts0 As New Timestep(Me, mPlat, mContinuum, mInflow, solmod)
-        mTimesteps.Add(ts0)
-        mContinuum.AddTimeDisturbance(mInflow.TimestepComplete(ts0))
+            ' Initial timestep at T = 0
+            Dim ts0 As New Timestep(Me, mPlat, mContinuum, mInflow, solmod)
+            mTimesteps.Add(ts0)
+            mContinuum.AddTimeDisturbance(mInflow.TimestepComplete(ts0))
+        Catch ex As Exception
+            mErrCode = SrfrAPI.SrfrErrorCodes.SimulationFailed
+            mErrMsg = ex.Message
+            Return
+        End Try
 
         Dim maxTimesteps As Integer = solmod.MaxTimesteps
         Dim stops As SolutionModel.StopCriterion = solmod.StopCriteria

@@ -1101,7 +1101,7 @@ Public Class SrfrAPI
 
         Dim dRHdY As Double = 0           'local value of hydraulic radius derivative w.r.t. depth
         If 0 < Y And Y <= Ymax Then
-            dRHdY = (BW ^ 2 + 2 * BW * SS * Y) / (BW + Math.Sqrt(SS ^ 2 + 1) * Y) ^ 2
+            dRHdY = (BW ^ 2 + 2 * BW * SS * Y + 2 * SS * Math.Sqrt(SS ^ 2 + 1) * Y ^ 2) / (BW + 2 * Math.Sqrt(SS ^ 2 + 1) * Y) ^ 2
         ElseIf Ymax < Y Then
             ' Above Ymax the perimeter is constant, so dRH/dY reduces to (dA/dY)/P.
             Dim dAdY As Double = TrapezoidFlowAreaDY(Y, Ymax, FS, BW, SS)
@@ -1132,7 +1132,8 @@ Public Class SrfrAPI
                                              ByVal C As Double, ByVal M As Double) As Double
         Dim dRHdY As Double = 0           'local value of hydraulic radius derivative w.r.t. depth
         If 0 < Y And Y <= Ymax Then
-            dRHdY = Double.NaN
+            Dim P As Double = PowerLawWettedPerimeter(Y, Ymax, FS, C, M)
+            dRHdY = (PowerLawFlowWidth(Y, Ymax, FS, C, M) * P - PowerLawFlowArea(Y, Ymax, FS, C, M) * PowerLawWettedPerimeterDY(Y, Ymax, FS, C, M)) / P ^ 2
         ElseIf Ymax < Y Then
 
             ' Same reduction as for the trapezoid above the bank.
@@ -1218,7 +1219,7 @@ Public Class SrfrAPI
         Dim dPFdY As Double = 0
         Dim B As Double = PowerLawFlowWidth(Y, Ymax, FS, C, M)
         If 0 < Y And Y <= Ymax Then
-            dPFdY = (2 * B * Y) / ((M + 1) * (M + 2))
+            dPFdY = B * Y / (M + 1)
         ElseIf Ymax < Y Then
             Dim ASub As Double, YDelta As Double = Y - Ymax
             ASub = PowerLawFlowArea(Ymax, Ymax, FS, C, M)
@@ -1715,7 +1716,7 @@ Public Class SrfrAPI
             ReF = (RH ^ t3) / Cn
 
             Dim CD As Double = (1 / (ReF ^ 2 * AY * RH))
-            Dim CnVdY As Double = CD * ReFdY
+            Dim CnVdY As Double = CD * (BdY - 2 * ReFdY)
 
             Dim myCNV As Double = Math.Sqrt(AY / CD)
             myCNVdY = myCNV * ReFdY
@@ -2497,10 +2498,10 @@ Public Class SrfrAPI
                                         ByVal b As Double, ByVal c As Double) As Double
         'Compute the Infiltration Time from the Branch Function
         Dim Tau As Double = Double.NaN
+        Dim Tauoffset As Double = 0
         Try
             If c > 0 Then
-                Dim Tauoffset As Double = InfiltrationTimeBFTO(c, k, a, b, 0)
-                Tau += Tauoffset
+                Tauoffset = InfiltrationTimeBFTO(c, k, a, b, 0)
                 c = 0.0
             End If
 
@@ -2520,7 +2521,7 @@ Public Class SrfrAPI
         Catch ex As Exception
             Throw New Exception("InfiltrationTimeBFTO()", ex)
         End Try
-        Return Tau
+        Return Tau - Tauoffset
     End Function
 
     Public Shared Sub InfiltrationPropertiesGA(ByVal Tau As Double, ByVal SWD As Double, ByVal h0 As Double, _

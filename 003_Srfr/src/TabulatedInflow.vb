@@ -354,6 +354,8 @@ Public Class TabulatedInflow : Inherits Inflow
                 SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidVaryByTime
                 Return False
             End If
+        Else
+            Return False
         End If
         inflowTable.Validated = True
         SrfrAPI.ClearSrfrErrors()
