@@ -89,6 +89,34 @@ Public Class GraphingUITests
   End Sub
 
   <Fact>
+  Public Sub GraphDrawsTheGridAddedAsATable()
+    Dim graph As ctl_Graph2D = NewGraph(Curve("Line", -200, 0.1))
+    Dim grid As New DataTable("Grid")
+    grid.Columns.Add("X", GetType(Double))
+    grid.Rows.Add(-150.0)
+    graph.AddGrid(grid)
+    Dim plot As Rectangle = graph.GraphRect
+    ' A black vertical line at half width, above the curve.
+    Dim x As Integer = plot.Left + plot.Width \ 2
+    Assert.True(Enumerable.Range(x - 1, 3).Any(Function(n) CType(graph.Image, Bitmap).GetPixel(n, plot.Top + 20).GetBrightness() < 0.5))
+  End Sub
+
+  <Fact>
+  Public Sub GraphOfNegativeCurveHasHeadroomAboveIt()
+    ' Y from -5 to -3.75 cm.
+    Dim table As DataTable = Curve("Line", 0, 0.0125)
+    For Each row As DataRow In table.Rows
+      row(1) = CDbl(row(1)) - 0.05
+    Next
+    Dim graph As ctl_Graph2D = NewGraph(table)
+    Assert.Equal(-0.0375 * 0.95, graph.MaxY, 9)
+    Dim plot As Rectangle = graph.GraphRect
+    Assert.True(IsRed(graph.Image, CInt(plot.Left + 0.9 * plot.Width), CInt(plot.Bottom - 0.01125 / (graph.MaxY + 0.05) * plot.Height)))
+    graph.MaxY = -0.03
+    Assert.Equal(-0.0285, graph.MaxY, 9)
+  End Sub
+
+  <Fact>
   Public Sub GraphOfEmptySetShowsOnlyTheNoDataMessage()
     Dim graph As ctl_Graph2D = NewGraph()
     Dim bitmap As Bitmap = CType(graph.Image, Bitmap)
@@ -164,6 +192,31 @@ Public Class GraphingUITests
   End Sub
 
   <Fact>
+  Public Sub MainMenuItemsFindControlsListedByName()
+    Dim form As New Form
+    form.Menu = New MainMenu
+    Dim copyData As MenuItem = form.Menu.MenuItems.Add("Copy data")
+    Dim graph As ctl_Graph2D = NewGraph(Curve("Line", 0, 0.1))
+    graph.Name = "Profile"
+    Dim contour As ctl_Contour2D = NewContour()
+    contour.Name = "Contour"
+    form.Controls.AddRange(New Control() {graph, contour})
+    form.Show()
+    Try
+      GraphingUI.Utilities.AddCtlGraph2DCopyItems(copyData, form)
+      Assert.Equal("Profile", copyData.MenuItems(0).Text)
+      Clipboard.SetText("none")
+      copyData.MenuItems(0).PerformClick()
+      Assert.StartsWith("Line" & ControlChars.Lf, Clipboard.GetText())
+      Assert.Same(graph, GraphingUI.Utilities.FindPictureBox("Profile", form))
+      Assert.Same(contour, GraphingUI.Utilities.FindCtlContour2D("Contour", form))
+    Finally
+      form.Close()
+      form.Dispose()
+    End Try
+  End Sub
+
+  <Fact>
   Public Sub UnitsChangeRedrawsShownGraph()
     Dim form As New Form
     Dim graph As ctl_Graph2D = NewGraph(Curve("Line", 0, 0.1))
@@ -183,26 +236,36 @@ Public Class GraphingUITests
 
   <Fact>
   Public Sub GifHelpersWriteWholeGifs()
-    ' 256 colours, so the GIF holds a full colour table and is longer than the fixed offsets.
-    Dim frame As New Bitmap(64, 64)
-    Using graphics As Graphics = Graphics.FromImage(frame)
-      For n As Integer = 0 To 255
-        Using brush As New SolidBrush(Color.FromArgb(n, 255 - n, (n * 7) Mod 256))
-          graphics.FillRectangle(brush, (n Mod 16) * 4, (n \ 16) * 4, 4, 4)
-        End Using
-      Next
-    End Using
-    Dim gif() As Byte = GraphingUI.Utilities.ImageToGif(frame)
-    Using image As Image = Image.FromStream(New IO.MemoryStream(gif))
-      Assert.Equal(New Size(64, 64), image.Size)
-    End Using
-    Dim animation() As Byte = GraphingUI.Utilities.CreateGifAnimation(frame, 10)
-    Dim appended() As Byte = GraphingUI.Utilities.AppendToGifAnimation(frame, 10, animation)
-    For Each bytes As Byte() In New Byte()() {gif, animation, appended}
-      Assert.Equal(GraphingUI.Utilities.GifTrailer, bytes(bytes.Length - 1))
+    ' The first frame has 256 colours, so a full colour table; the others are under 800 bytes.
+    Dim frames(2) As Bitmap
+    For f As Integer = 0 To 2
+      frames(f) = New Bitmap(120, 80)
+      Using graphics As Graphics = Graphics.FromImage(frames(f))
+        For n As Integer = 0 To If(f = 0, 255, 0)
+          Using brush As New SolidBrush(Color.FromArgb(n, 255 - n, (n * 7) Mod 256))
+            graphics.FillRectangle(brush, (n Mod 16) * 5, (n \ 16) * 5, 5, 5)
+          End Using
+        Next
+      End Using
     Next
-    ' The new frame replaces the old trailer: its control extension, descriptor and data follow.
-    Assert.Equal(animation.Length - 1 + gif.Length - GraphingUI.Utilities.GifGraphicControlExtension, appended.Length)
+    Dim gif() As Byte = GraphingUI.Utilities.ImageToGif(frames(0))
+    Using image As Image = Image.FromStream(New IO.MemoryStream(gif))
+      Assert.Equal(New Size(120, 80), image.Size)
+    End Using
+    Dim animation() As Byte = GraphingUI.Utilities.CreateGifAnimation(frames(0), 50)
+    animation = GraphingUI.Utilities.AppendToGifAnimation(frames(1), 50, animation)
+    animation = GraphingUI.Utilities.AppendToGifAnimation(frames(2), 200, animation)
+    Assert.Equal(GraphingUI.Utilities.GifTrailer, animation(animation.Length - 1))
+    Using image As Image = Image.FromStream(New IO.MemoryStream(animation))
+      Assert.Equal(3, image.GetFrameCount(Imaging.FrameDimension.Time))
+      Dim delays As New List(Of Integer)
+      For f As Integer = 0 To 2
+        image.SelectActiveFrame(Imaging.FrameDimension.Time, f)
+        Assert.Equal(New Size(120, 80), image.Size)
+        delays.Add(BitConverter.ToInt32(image.GetPropertyItem(&H5100).Value, 0))
+      Next
+      Assert.Equal(New Integer() {50, 50, 200}, delays)
+    End Using
   End Sub
 
 End Class

@@ -44,7 +44,7 @@ Public Module Utilities
   ''' <summary>
   ''' Every offset from here on holds only when the saved GIF has exactly this 768-byte color table
   ''' followed directly by the graphic control extension. A smaller table, or any other block in
-  ''' between, shifts the real positions.
+  ''' between, shifts the real positions, so the GetGif functions read them from the frame.
   ''' </summary>
   Public Const GifGraphicControlExtension As Integer = GifGlobalColorTable + GifGlobalColorTableSize
   ''' <summary>
@@ -158,7 +158,7 @@ Public Module Utilities
       End While
       Dim _mainMenu As MainMenu = CType(_subMenu.Parent, MainMenu)
       Dim _form As Form = _mainMenu.GetForm
-      ' Matches the item text against AccessibleName or Text, and only visible controls are
+      ' Matches the item text against AccessibleName, Name or Text, and only visible controls are
       ' searched.
       Dim _PictureBox As PictureBox = FindPictureBox(_name, _form)
       If _PictureBox IsNot Nothing Then
@@ -243,7 +243,7 @@ Public Module Utilities
     ' whose name does not match is not searched inside.
     If _control.Visible Then
       If _control.GetType Is GetType(GraphingUI.ex_PictureBox) Or _control.GetType.IsSubclassOf(GetType(GraphingUI.ex_PictureBox)) Then
-        If _control.AccessibleName = _name Or _control.Text = _name Then
+        If _control.AccessibleName = _name Or _control.Name = _name Or _control.Text = _name Then
           Dim _PictureBox As GraphingUI.ex_PictureBox = CType(_control, GraphingUI.ex_PictureBox)
           Return _PictureBox
         End If
@@ -304,7 +304,7 @@ Public Module Utilities
     ' Same search rules as FindPictureBox.
     If _control.Visible Then
       If _control.GetType Is GetType(GraphingUI.ctl_Graph2D) Or _control.GetType.IsSubclassOf(GetType(GraphingUI.ctl_Graph2D)) Then
-        If _control.AccessibleName = _name Or _control.Text = _name Then
+        If _control.AccessibleName = _name Or _control.Name = _name Or _control.Text = _name Then
           Dim _ctlGraph2D As ctl_Graph2D = CType(_control, ctl_Graph2D)
           Return _ctlGraph2D
         End If
@@ -360,7 +360,7 @@ Public Module Utilities
   Public Function FindCtlContour2D(ByVal _name As String, ByVal _control As Control) As GraphingUI.ctl_Contour2D
     If _control.Visible Then
       If _control.GetType Is GetType(GraphingUI.ctl_Contour2D) Or _control.GetType.IsSubclassOf(GetType(GraphingUI.ctl_Contour2D)) Then
-        If _control.AccessibleName = _name Or _control.Text = _name Then
+        If _control.AccessibleName = _name Or _control.Name = _name Or _control.Text = _name Then
           Dim _ctlContour2D As ctl_Contour2D = CType(_control, ctl_Contour2D)
           Return _ctlContour2D
         End If
@@ -1205,9 +1205,8 @@ Public Module Utilities
   ''' </summary>
   Public Function CreateGifAnimation(ByVal image As Image, ByVal delayTime As Int16) As Byte()
     Dim gif() As Byte = ImageToGif(image)
-    ' Each Get call returns a zero-filled block when gif is too short to hold it. GetGifLzwData
-    ' returns Nothing instead, and lzwData.Length then throws.
-    Dim header() As Byte = GetGifHeader(gif)
+    ' Animations need GIF89a; Mono writes GIF87a.
+    Dim header() As Byte = System.Text.Encoding.ASCII.GetBytes("GIF89a")
     Dim logicalScreenDescriptor() As Byte = GetGifLogicalScreenDescriptor(gif)
     Dim globalColorTable() As Byte = GetGifGlobalColorTable(gif)
     Dim graphicControlExtension() As Byte = GetGifGraphicControlExtension(gif)
@@ -1282,9 +1281,8 @@ Public Module Utilities
   ''' GetGifHeader
   ''' </summary>
   Public Function GetGifHeader(ByVal gif() As Byte) As Byte()
-    ' Each GetGif function returns a zero-filled block of its fixed size when gif is shorter than
-    ' the block's end offset. The guard always tests the next block's start offset, so the copy
-    ' never reads past gif.
+    ' GetGifHeader and GetGifLogicalScreenDescriptor return a zero-filled block of their fixed size
+    ' when gif is shorter than the block's end offset, so the copy never reads past gif.
     Dim header(GifHeaderSize - 1) As Byte
     If GifHeaderSize <= gif.Length Then
       Array.Copy(gif, GifHeader, header, 0, GifHeaderSize)
@@ -1307,20 +1305,36 @@ Public Module Utilities
   ''' GetGifGlobalColorTable
   ''' </summary>
   Public Function GetGifGlobalColorTable(ByVal gif() As Byte) As Byte()
-    Dim globalColorTable(GifGlobalColorTableSize - 1) As Byte
-    If GifGraphicControlExtension <= gif.Length Then
-      Array.Copy(gif, GifGlobalColorTable, globalColorTable, 0, GifGlobalColorTableSize)
-    End If
+    Dim globalColorTable(GetGifColorTableEnd(gif) - GifGlobalColorTable - 1) As Byte
+    Array.Copy(gif, GifGlobalColorTable, globalColorTable, 0, globalColorTable.Length)
     Return globalColorTable
+  End Function
+
+  ''' <summary>
+  ''' The global color table holds 3 * 2^(n+1) bytes, n being the low 3 bits of byte 10.
+  ''' </summary>
+  Public Function GetGifColorTableEnd(ByVal gif() As Byte) As Integer
+    Return GifGlobalColorTable + 3 * 2 ^ ((gif(GifLsdPackedFields) And 7) + 1)
+  End Function
+
+  ''' <summary>
+  ''' The image descriptor follows the color table, or the graphic control extension when the
+  ''' frame has one there (GDI+ writes one, Mono does not).
+  ''' </summary>
+  Public Function GetGifImageStart(ByVal gif() As Byte) As Integer
+    Dim idx As Integer = GetGifColorTableEnd(gif)
+    If gif(idx) = GceIntroducer And gif(idx + 1) = GceLabel Then idx = idx + GifGraphicControlExtensionSize
+    Return idx
   End Function
 
   ''' <summary>
   ''' GetGifGraphicControlExtension
   ''' </summary>
   Public Function GetGifGraphicControlExtension(ByVal gif() As Byte) As Byte()
-    Dim graphicControlExtension(GifGraphicControlExtensionSize - 1) As Byte
-    If GifImageDescriptor <= gif.Length Then
-      Array.Copy(gif, GifGraphicControlExtension, graphicControlExtension, 0, GifGraphicControlExtensionSize)
+    ' A frame without one gets a new extension for SetDelayTime to fill.
+    Dim graphicControlExtension() As Byte = {GceIntroducer, GceLabel, GceBlockSize, 0, 0, 0, 0, 0}
+    If GetGifColorTableEnd(gif) < GetGifImageStart(gif) Then
+      Array.Copy(gif, GetGifColorTableEnd(gif), graphicControlExtension, 0, GifGraphicControlExtensionSize)
     End If
     Return graphicControlExtension
   End Function
@@ -1330,9 +1344,7 @@ Public Module Utilities
   ''' </summary>
   Public Function GetGifImageDescriptor(ByVal gif() As Byte) As Byte()
     Dim imageDescriptor(GifImageDescriptorSize - 1) As Byte
-    If GifLzwData <= gif.Length Then
-      Array.Copy(gif, GifImageDescriptor, imageDescriptor, 0, GifImageDescriptorSize)
-    End If
+    Array.Copy(gif, GetGifImageStart(gif), imageDescriptor, 0, GifImageDescriptorSize)
     Return imageDescriptor
   End Function
 
@@ -1340,14 +1352,11 @@ Public Module Utilities
   ''' GetGifLzwData
   ''' </summary>
   Public Function GetGifLzwData(ByVal gif() As Byte) As Byte()
-    Dim result() As Byte = Nothing
-    ' The strict comparison needs at least one byte past offset 799; otherwise the result is
-    ' Nothing, not an empty array. The copy runs to the end of gif, so it includes the trailer and
-    ' any bytes after it.
-    If GifLzwData < gif.Length Then
-      ReDim result(gif.Length - GifLzwData - 1)
-      Array.Copy(gif, GifLzwData, result, 0, gif.Length - GifLzwData)
-    End If
+    ' From the end of the image descriptor, local color table included, to the end of gif, so it
+    ' includes the trailer and any bytes after it.
+    Dim idx As Integer = GetGifImageStart(gif) + GifImageDescriptorSize
+    Dim result(gif.Length - idx - 1) As Byte
+    Array.Copy(gif, idx, result, 0, result.Length)
     Return result
   End Function
 

@@ -172,8 +172,8 @@ Partial Public Class ctl_Graph2D
     Set(ByVal Value As Double)
       If mMaxY < Value Then
         ' Unlike the other setters, this stores the new maximum with 5% headroom, matching
-        ' FindMinMax. Example: 100 becomes 105.
-        mMaxY = Value * 1.05
+        ' FindMinMax. Example: 100 becomes 105, -100 becomes -95.
+        mMaxY = Value * If(Value < 0, 0.95, 1.05)
         mRangeY = mMaxY - mMinY
       End If
     End Set
@@ -336,8 +336,8 @@ Partial Public Class ctl_Graph2D
         mMinY = 0.0#
       End If
       ' Adds 5% headroom above the highest Y value so the top of the curve does not sit on the
-      ' border. Example: a maximum of 200 gives 210.
-      mMaxY = mMaxY * 1.05
+      ' border. Example: a maximum of 200 gives 210, one of -200 gives -190.
+      mMaxY = mMaxY * If(mMaxY < 0, 0.95, 1.05)
       mRangeX = mMaxX - mMinX
       mRangeY = mMaxY - mMinY
     End If
@@ -1788,8 +1788,10 @@ Partial Public Class ctl_Graph2D
   Public Sub AddGrid(ByVal _grid As DataTable)
     If Not mDataSet Is Nothing AndAlso Not _grid Is Nothing Then
       RemoveGrid()
-      ' Stored under "Grid", the same key DrawGrid reads.
-      mDataSet.ExtendedProperties.Add("Grid", _grid)
+      ' Stored under "Grid" as the first table of a DataSet, the form DrawGrid reads.
+      Dim gridSet As New DataSet("Grid")
+      gridSet.Tables.Add(_grid.Copy())
+      mDataSet.ExtendedProperties.Add("Grid", gridSet)
       DrawImage()
     End If
   End Sub
