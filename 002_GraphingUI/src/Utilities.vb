@@ -1313,7 +1313,7 @@ Public Module Utilities
   ''' <summary>
   ''' The global color table holds 3 * 2^(n+1) bytes, n being the low 3 bits of byte 10.
   ''' </summary>
-  Public Function GetGifColorTableEnd(ByVal gif() As Byte) As Integer
+  Private Function GetGifColorTableEnd(ByVal gif() As Byte) As Integer
     Return GifGlobalColorTable + 3 * 2 ^ ((gif(GifLsdPackedFields) And 7) + 1)
   End Function
 
@@ -1321,7 +1321,7 @@ Public Module Utilities
   ''' The image descriptor follows the color table, or the graphic control extension when the
   ''' frame has one there (GDI+ writes one, Mono does not).
   ''' </summary>
-  Public Function GetGifImageStart(ByVal gif() As Byte) As Integer
+  Private Function GetGifImageStart(ByVal gif() As Byte) As Integer
     Dim idx As Integer = GetGifColorTableEnd(gif)
     If gif(idx) = GceIntroducer And gif(idx + 1) = GceLabel Then idx = idx + GifGraphicControlExtensionSize
     Return idx
