@@ -113,6 +113,17 @@ Public Class DataStoreTests
     End Sub
 
     <Fact>
+    Public Sub UndoAfterACommandRestoresTheValueBeforeIt()
+        Using form As New FieldForm
+            form.Length.Type("140")
+            form.Root.MarkForUndo("Command")
+            form.Root.ParseCommand("Field.Length 150")
+            form.Root.Undo()
+            Assert.Equal("140", form.Length.ValueText)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RecordedScriptPlaysBackThroughTheHost()
         Using form As New FieldForm, recorder As New ScriptRecorder
             recorder.Show()
@@ -425,6 +436,37 @@ Public Class DataStoreTests
             InsertNRowsAfter(row)
         End Sub
     End Class
+
+    <Fact>
+    Public Sub UndoLeavesNoCellEditorWithTheOldValue()
+        Dim root As ObjectNode = NewRoot("EditRoot")
+        root.EnableUndoRedo = True
+        Dim table As New DataTable("Table")
+        table.Columns.Add("X", GetType(Double))
+        table.Rows.Add(10.0)
+        table.Rows.Add(100.0)
+        Dim dtp As New DataTableParameter()
+        dtp.Value = table
+        root.AddObject("Field").AddProperty("Table", "Tb", dtp)
+        Dim grid As New TableControl()
+        Using host As New Form()
+            host.Controls.Add(grid)
+            host.Show()
+            grid.LinkToModel(root, root.GetProperty("Field.Table"))
+            grid.UpdateUI()
+            ' Edit 100 to 120, move on, then come back so the editor shows 120
+            grid.CurrentCell = New DataGridCell(1, 0)
+            Dim editors = grid.Controls.OfType(Of TextBox)()
+            editors.First(Function(t) t.Visible).Text = "120"
+            grid.CurrentCell = New DataGridCell(0, 0)
+            grid.CurrentCell = New DataGridCell(1, 0)
+            Assert.Equal("120", editors.First(Function(t) t.Visible).Text)
+
+            root.Undo()
+            Assert.Equal(100.0, CDbl(root.GetProperty("Field.Table").GetDataTableParameter().Value.Rows(1)(0)))
+            Assert.DoesNotContain(editors, Function(t) t.Visible AndAlso t.Text = "120")
+        End Using
+    End Sub
 
     <Fact>
     Public Sub InsertNRowsAsksForTheCountAndInterpolates()

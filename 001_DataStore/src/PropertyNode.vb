@@ -843,6 +843,9 @@ PropertyNodeDeserializationError:
                 End Select
             End If
 
+            ' The value is parsed into a copy made with the parameter's copy constructor, as the
+            ' typed getters return, so the history entry it came from is left as it was.
+            CurrentValue = Activator.CreateInstance(CurrentValue.GetType, Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic, Nothing, New Object() {CurrentValue}, Nothing)
             ' Only the exact Double and Single types receive mAltUnitSet. Subclasses fall to the
             ' untyped parse without a unit set.
             If CurrentValue.GetType Is GetType(DoubleParameter) Then
@@ -866,8 +869,6 @@ PropertyNodeDeserializationError:
                 If CurrentValue.ParseAndSetValue(command) = True Then
                     ' get parameter from list and set source to remote
                     CurrentValue.Source = Globals.ValueSources.Remote
-                    ' CurrentValue is the list entry itself, so it has already been changed by
-                    ' ParseAndSetValue before SetParameter records it.
                     SetParameter(CurrentValue)
                 Else
                     Return Globals.ParseError.BadValueType

@@ -514,6 +514,9 @@ Public Class ctl_DataTableParameter
             Next
 
             mAdjustingColumnSizes = True    ' Widths set by the binding below are not user resizes
+            ' An open cell editor is aborted first: under Mono it would stay on screen with its old
+            ' value once its column style is replaced.
+            Me.CancelEditing()
             Me.TableStyles.Clear()
             Me.TableStyles.Add(mTableStyle)
             Me.DataSource = mDataView
