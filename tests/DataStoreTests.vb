@@ -430,6 +430,17 @@ Public Class DataStoreTests
         End Using
     End Sub
 
+    ' A table of one column X holding 10 and the second value
+    Private Shared Function TwoRowTable(ByVal second As Double) As DataTableParameter
+        Dim table As New DataTable("Table")
+        table.Columns.Add("X", GetType(Double))
+        table.Rows.Add(10.0)
+        table.Rows.Add(second)
+        Dim dtp As New DataTableParameter()
+        dtp.Value = table
+        Return dtp
+    End Function
+
     Private Class TableControl
         Inherits ctl_DataTableParameter
         Public Sub InsertAfter(ByVal row As Integer)
@@ -441,13 +452,7 @@ Public Class DataStoreTests
     Public Sub UndoLeavesNoCellEditorWithTheOldValue()
         Dim root As ObjectNode = NewRoot("EditRoot")
         root.EnableUndoRedo = True
-        Dim table As New DataTable("Table")
-        table.Columns.Add("X", GetType(Double))
-        table.Rows.Add(10.0)
-        table.Rows.Add(100.0)
-        Dim dtp As New DataTableParameter()
-        dtp.Value = table
-        root.AddObject("Field").AddProperty("Table", "Tb", dtp)
+        root.AddObject("Field").AddProperty("Table", "Tb", TwoRowTable(100.0))
         Dim grid As New TableControl()
         Using host As New Form()
             host.Controls.Add(grid)
@@ -471,13 +476,7 @@ Public Class DataStoreTests
     <Fact>
     Public Sub InsertNRowsAsksForTheCountAndInterpolates()
         Dim root As ObjectNode = NewRoot("GridRoot")
-        Dim table As New DataTable("Table")
-        table.Columns.Add("X", GetType(Double))
-        table.Rows.Add(10.0)
-        table.Rows.Add(20.0)
-        Dim dtp As New DataTableParameter()
-        dtp.Value = table
-        root.AddProperty("Table", "Tb", dtp)
+        root.AddProperty("Table", "Tb", TwoRowTable(20.0))
 
         Dim grid As New TableControl()
         grid.LinkToModel(root, root.GetProperty("Table"))
