@@ -125,18 +125,24 @@ No_Data:
                     Dim _dt As DataTable = Me.Value.Tables(0)
                     Dim _existingName As String = _dt.TableName
                     _dt.TableName = Me.Name
-                    If (Not filename.Contains("\")) Then
-                        filename = DataStore.DefaultFilepath & "\" & filename
-                    End If
-                    _sr = New System.IO.StreamReader(filename)
-                    If (Not (_sr Is Nothing)) Then
-                        Utilities.ImportFromFile(_dt, _sr)
-                        _success = True
-                    End If
-                    _dt.TableName = _existingName
+                    Try
+                        If (Not filename.Contains("\")) Then
+                            filename = DataStore.DefaultFilepath & "\" & filename
+                        End If
+                        _sr = New System.IO.StreamReader(filename)
+                        If (Not (_sr Is Nothing)) Then
+                            Utilities.ImportFromFile(_dt, _sr)
+                            _success = True
+                        End If
+                    Finally
+                        _dt.TableName = _existingName
+                    End Try
                 End If
             End If
         Catch ex As Exception
+            'do nothing
+
+        Finally
             If (Not (_sr Is Nothing)) Then
                 _sr.Close()
                 _sr = Nothing
