@@ -131,7 +131,7 @@ DeserializeFailed:
         result = Double.NaN
         Try
             valSI = GetDoubleSI(_rowNo, _colName)
-            If valSI <> Double.NaN Then
+            If Not Double.IsNaN(valSI) Then
                 dataCol = Value.Columns(_colName)
                 ' The unit is parsed from the column name itself.
                 colUnits = UnitsDefinition.UnitsFromString(Utilities.ParseUnits(_colName))
@@ -197,7 +197,7 @@ DeserializeFailed:
         result = Double.NaN
         Try
             valSI = GetMaxDoubleSI(_colName)
-            If valSI <> Double.NaN Then
+            If Not Double.IsNaN(valSI) Then
                 dataCol = Value.Columns(_colName)
                 colUnits = UnitsDefinition.UnitsFromString(Utilities.ParseUnits(_colName))
                 If (dataCol.ExtendedProperties.Contains("AltUnitSet")) Then
