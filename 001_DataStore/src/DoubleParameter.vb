@@ -113,6 +113,9 @@ Imports DataStore.UnitsDefinition
         End Get
         Set(ByVal Value As Units)
             mUnits = Value
+            If mUnits <> UnitsDefinition.Units.Text Then
+                mTextUnits = UnitsDefinition.UnitsText(CInt(mUnits))
+            End If
         End Set
     End Property
 
@@ -208,6 +211,7 @@ Imports DataStore.UnitsDefinition
         mTextUnits = _parameter.TextUnits
         mLastValidSource = _parameter.mLastValidSource
         mAltFormat = _parameter.mAltFormat
+        mAltUnitSet = _parameter.mAltUnitSet
     End Sub
 
 #End Region
