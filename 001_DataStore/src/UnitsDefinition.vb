@@ -2776,10 +2776,11 @@ Public Module UnitsDefinition
 
         ' _time must not be Nothing, because Trim is called on it directly.
         _time = _time.Trim()
-        ' Drops exactly one trailing character when the text ends in "s" or "sec"; for
-        ' example, "90 s" becomes "90". The number is taken as seconds, whatever the display
-        ' unit is.
-        If _time.EndsWith("s") Or _time.EndsWith("sec") Then
+        ' Drops a trailing "sec" or "s"; for example, "90 s" and "90 sec" both become "90".
+        ' The number is taken as seconds, whatever the display unit is.
+        If _time.EndsWith("sec") Then
+            _time = _time.Substring(0, _time.Length - 3).Trim()
+        ElseIf _time.EndsWith("s") Then
             _time = _time.Substring(0, _time.Length - 1).Trim()
         End If
 
