@@ -94,7 +94,7 @@ Public Module Utilities
     ''' <summary>
     ''' Appends _dataTable's title, headings and cells to the strings in _stringArray, which must
     ''' hold at least Rows.Count + 2 entries. Columns within a table are joined by tabs. The
-    ''' terminator is not appended to any line; it only decides whether the lines are written.
+    ''' terminator ends each line of this table unless it is CrLf, which makes the lines be written.
     ''' </summary>
     Private Sub ExportToFile(ByVal _dataTable As DataTable, _
                              ByVal _stream As System.IO.StreamWriter, _
@@ -109,12 +109,15 @@ Public Module Utilities
         Dim column As Integer
         Dim dataColumn As DataColumn
         Dim str As String
-        ' The title is followed by Columns.Count - 1 tabs so that it spans the table's columns; a
-        ' three-column table named T gives T plus two tabs.
+        ' The title is followed by Columns.Count - 1 tabs so that it spans the table's columns,
+        ' then by the terminator unless it is CrLf; a three-column table named T gives T plus two
+        ' tabs when it is the last table.
         titleString += _dataTable.TableName
         For column = 0 To _dataTable.Columns.Count - 1
             If (column < _dataTable.Columns.Count - 1) Then
                 titleString += vbTab
+            ElseIf (_terminator <> vbCrLf) Then
+                titleString += _terminator
             End If
         Next column
         _stringArray.Item(0) = titleString
@@ -124,6 +127,8 @@ Public Module Utilities
             headingString += dataColumn.ColumnName
             If (column < _dataTable.Columns.Count - 1) Then
                 headingString += vbTab
+            ElseIf (_terminator <> vbCrLf) Then
+                headingString += _terminator
             End If
         Next column
         _stringArray.Item(1) = headingString
@@ -152,6 +157,8 @@ Public Module Utilities
                 End If
                 If (column < dataRow.ItemArray.Length - 1) Then
                     rowString += vbTab
+                ElseIf (_terminator <> vbCrLf) Then
+                    rowString += _terminator
                 End If
             Next column
             _stringArray.Item(row + 2) = rowString
@@ -291,7 +298,7 @@ Public Module Utilities
             ' rows are cleared, so a rejected file leaves the table as it was. String columns and
             ' other types are not checked.
             Dim tokens() As String = readStr.Split((vbTab + ",").ToCharArray)
-            For i As Integer = 0 To tokens.Length - 1
+            For i As Integer = 0 To Math.Min(tokens.Length, columns) - 1
                 Dim col As DataColumn = _siDataTable.Columns(i)
                 If (col.DataType Is GetType(Boolean)) Then
                     Try
@@ -332,13 +339,13 @@ Public Module Utilities
         _siDataTable.Rows.Clear()
         Dim readValue As Double
         Dim siResult As Double
-        Dim row As Integer = 1
+        Dim row As Integer = 0
         Dim hasData As Boolean = False
         Do While readStr IsNot Nothing
             Dim dataRow As DataRow = NewDataRow(_siDataTable)
             Dim validRow As Boolean = True
             readTokens = readStr.Trim.Split((vbTab + ",").ToCharArray)
-            For column As Integer = 0 To readTokens.Length - 1
+            For column As Integer = 0 To Math.Min(readTokens.Length, columns) - 1
                 Dim dataColumn As DataColumn = _siDataTable.Columns.Item(column)
                 ' Double cells accept a value followed by unit text through ParseDouble. The value
                 ' is converted from the column's display units, whatever that text says.
@@ -926,7 +933,8 @@ Public Module Utilities
     ''' <summary>
     ''' Reads tab- or comma-separated clipboard text. The layout is an optional title, an optional
     ''' heading with units, then data. The first data line is type-checked before anything changes.
-    ''' Every line is then tried as data, and a line is kept when all its Double cells parse.
+    ''' Every line is then tried as data, and a line is kept when it has a field for each column
+    ''' and all its Double cells parse.
     ''' </summary>
     Private Function PasteTextFromClipboard(ByVal _dataTable As DataTable, _
                                             ByVal _doPaste As Boolean) As Boolean
@@ -1087,13 +1095,14 @@ Public Module Utilities
         Dim siResult As Double
         Dim rows As Integer = 1
         Dim hasData As Boolean = False
-        ' Every line, title and heading included, is tried as data. Such lines are dropped when a
-        ' Double cell fails to parse.
+        ' Every line, title and heading included, is tried as data. A line is dropped when it has
+        ' fewer fields than the table has columns, or when a Double cell fails to parse.
         For Each textLine As String In textLines
 
             ' create a new data row for the table
             '
             headings = textLine.Trim.Split((vbTab + ",").ToCharArray)
+            If (headings.Length < pasteColumns) Then Continue For
             Dim dataRow As DataRow = NewDataRow(_dataTable)
             ' Unlike the CSV reader, one unparsable Double cell drops the row.
             Dim validRow As Boolean = True
@@ -1770,9 +1779,9 @@ Public Module Utilities
         ' 
         Dim arrayList As ArrayList = New ArrayList
         If (DataTableHasData(_table)) Then
-            ' By index, the last column is excluded, so with 3 columns only 0 and 1 are returned.
-            ' The name overload has no such limit.
-            If ((0 <= _col) And (_col < _table.Columns.Count - 1)) Then
+            ' By index, any column from 0 to Columns.Count - 1 is returned, as with the name
+            ' overload.
+            If ((0 <= _col) And (_col < _table.Columns.Count)) Then
                 For Each dataRow As DataRow In _table.Rows
                     arrayList.Add(dataRow(_col))
                 Next
