@@ -379,7 +379,7 @@ Public Class ctl_DataTableParameter
             Else
                 ' Find and replace using locations in mNativeText which was
                 ' set to Value above.
-                Dim i As Integer = mNativeText.IndexOf(mBaseText)
+                Dim i As Integer = If(mNativeText Is Nothing, -1, mNativeText.IndexOf(mBaseText))
                 ' If the base text is absent, the value is shown untranslated.
                 If 0 <= i Then
                     Dim s1 As String = mNativeText.Substring(0, i)
@@ -903,9 +903,9 @@ Public Class ctl_DataTableParameter
             If _dataTable.Columns.Count <= _column Then Return False
             ' Single row case
             ' Check to be sure the data is within bounds
-            If 2 <= _dataTable.Rows.Count Then ' Check values are in range
-                ' This point is reached only with two or more rows, so a table with a single row
-                ' passes whatever its value.
+            If 1 <= _dataTable.Rows.Count Then ' Check values are in range
+                ' This point is reached with one or more rows, so a single row is also range
+                ' checked.
                 Dim columnName As String = _dataTable.Columns(_column).ColumnName
                 ' Row 0 is checked on its own so its message can name the first value. It also
                 ' seeds the order check.
@@ -1497,6 +1497,7 @@ Public Class ctl_DataTableParameter
                 _editMenuItem.MenuItems(10).Enabled = False
             End If
         Else
+            _editMenuItem.MenuItems.Clear()
             _editMenuItem.MenuItems.Add(mTranslator.tCopyTable.Translated(0), AddressOf Me.Copy_Click)
             _editMenuItem.MenuItems.Add(mTranslator.tPasteTable.Translated(0), AddressOf Me.Paste_Click)
             If siDataTable.Rows.Count = 0 Then
