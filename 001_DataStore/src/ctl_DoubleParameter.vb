@@ -393,7 +393,7 @@ Public Class ctl_DoubleParameter
                 If Not p.Source = Globals.ValueSources.Constant Then
                     ' An empty box clears the value to 0.0 with source Undefined, which UpdateUI
                     ' shows as blank. Undo is marked before the parameter is stored.
-                    If (Me.TextBox.Text.Length = 0) Then
+                    If (Me.TextBox.Text.Length = 0) AndAlso (mTextBoxText.Length <> 0) Then
                         p.SetValue(0.0, displayUnit)
                         p.Source = Globals.ValueSources.Undefined
                         mMyStore.MarkForUndo(Translator.Instance.tClearValue.Translated(0))
@@ -509,10 +509,12 @@ Public Class ctl_DoubleParameter
                 sBackColor = Globals.BackColor_Errored
             End If
 
-            ' Maximum of 8 characters are to be displayed
+            ' Fractional digits beyond 8 characters are not displayed
             ' If the text is 8 characters or longer, it may use the last
             ' character for special processing
-            If sText.Length > 8 Then
+            Dim iDecimal As Integer = sText.IndexOf(System.Globalization.NumberFormatInfo.CurrentInfo.NumberDecimalSeparator)
+            If sText.Length > 8 AndAlso iDecimal >= 0 AndAlso iDecimal < 8 _
+                AndAlso sText.ToUpper().IndexOf("E") < 0 Then
                 ' Keeps the first 8 characters, so 12345.6789 becomes 12345.67. mTextBoxText
                 ' stores the shortened text.
                 sText = sText.Substring(0, 8)
