@@ -214,7 +214,7 @@ Public Class ctl_IntegerParameter
             'if this value is constant text can't be entered
             If param.Source <> ValueSources.Constant Then
                 'if the user has entered a new string value we need to save it
-                If TextBox.Text.Length = 0 Then
+                If TextBox.Text.Length = 0 AndAlso TextBox.Text <> mTextBoxText Then
                     'if the user has cleared the value, set it to zero and make it undefined
                     param.Value = 0
                     ' A cleared box becomes 0 with an Undefined source, which UpdateUI then shows
@@ -304,13 +304,6 @@ Public Class ctl_IntegerParameter
                 ' An error overrides the source colour, but the TBD step below can override it
                 ' again.
                 color = BackColor_Errored()
-            End If
-
-            'enforce max length of 7 characters for all values
-            If 7 < value.Length Then
-                ' Example: "-12345678" shows as "-123456". mTextBoxText keeps the cut text, so
-                ' leaving the box unedited saves nothing.
-                value = value.Substring(0, 7)
             End If
 
             'allow user edits by default
