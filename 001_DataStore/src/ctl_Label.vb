@@ -62,7 +62,7 @@ Public Class ctl_Label
                     mNativeAccDesc = Me.AccessibleDescription
                 Else
                     'we have recored some native text before so lets look for base text within this new native text
-                    Dim baseIndex As Integer = mNativeText.IndexOf(mBaseText)
+                    Dim baseIndex As Integer = If(mNativeText Is Nothing, -1, mNativeText.IndexOf(mBaseText))
                     ' Example: base "Size", native "Size:" gives Text = translation + ":". Without
                     ' a match the value is shown untranslated.
                     If 0 <= baseIndex Then
