@@ -64,13 +64,13 @@ Public Class ctl_TabControl
         For Each _ctrl As Control In Me.Controls
             If _ctrl.GetType() Is GetType(TabPage) _
             Or _ctrl.GetType().IsSubclassOf(GetType(TabPage)) Then
-                Dim _index As Integer = mNativeTabPageStrings.IndexOf(_ctrl.Name)
+                Dim _index As Integer = mNativeTabPageStrings.IndexOf(_ctrl)
                 If _index < 0 Then
-                    mNativeTabPageStrings.Add(_ctrl.Name)
+                    mNativeTabPageStrings.Add(_ctrl)
                     mNativeTabPageStrings.Add(_ctrl.Text)
                     mNativeTabPageStrings.Add(_ctrl.AccessibleName)
                     mNativeTabPageStrings.Add(_ctrl.AccessibleDescription)
-                    _index = mNativeTabPageStrings.IndexOf(_ctrl.Name)
+                    _index = mNativeTabPageStrings.IndexOf(_ctrl)
                 End If
 
                 Dim _translatedText As String = mTranslator.TranslateText(_ctrl, CStr(mNativeTabPageStrings(_index + 1)))
@@ -93,7 +93,7 @@ Public Class ctl_TabControl
         For Each _ctrl As Control In Me.Controls
             If _ctrl.GetType() Is GetType(TabPage) _
             Or _ctrl.GetType().IsSubclassOf(GetType(TabPage)) Then
-                Dim _index As Integer = mNativeTabPageStrings.IndexOf(_ctrl.Name)
+                Dim _index As Integer = mNativeTabPageStrings.IndexOf(_ctrl)
                 If (-1 < _index) Then
                     _ctrl.Text = CType(mNativeTabPageStrings(_index + 1), String)
                     _ctrl.AccessibleName = CType(mNativeTabPageStrings(_index + 2), String)
