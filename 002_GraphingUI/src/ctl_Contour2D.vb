@@ -419,6 +419,7 @@ Public Class ctl_Contour2D
 
                                     Dim minorPen As New Pen(FillColorN(n + 1), 1)
                                     DrawOverlayContours(minorContours, minorPen, False)
+                                    minorPen.Dispose()
                                 End If
 
                                 ' Load the overlay contours
@@ -432,6 +433,7 @@ Public Class ctl_Contour2D
                                     pen = New Pen(FillColorN(n + 1), 2)
                                 End If
                                 DrawOverlayContours(contours, pen, True)
+                                pen.Dispose()
 
                                 ' Only set the Title and units once
                                 If 0 < contours.Count Then
@@ -474,6 +476,7 @@ Public Class ctl_Contour2D
                                     brush = New SolidBrush(FillColorN(n + 1))
                                     AddText(dataTitle, mBold, FillColorN(n + 1), _
                                      startX, startY, False, False)
+                                    brush.Dispose()
 
                                     ' Measure the size of the guaranteed complete Title
                                     size = mGraphics.MeasureString(dataTitle, mBold)
@@ -875,6 +878,7 @@ Public Class ctl_Contour2D
                     ' Create the brush for all the points
                     fillBrush = New SolidBrush(FillColorN(contourN.Level))
                     backBrush = Utilities.WhiteSolidBrush()
+                    Dim whiteBrush As Brush = backBrush
                     ' The hole colour is the adjacent level on the side the values run: Level - 1
                     ' when bigger is better, Level + 1 otherwise. At level 0, or at the last
                     ' colour index, there is no neighbour and the hole stays white.
@@ -963,6 +967,9 @@ Public Class ctl_Contour2D
                         Catch ex As Exception
                         End Try ' one of the arrays failed
                     Next
+                    fillBrush.Dispose()
+                    backBrush.Dispose()
+                    If Not backBrush Is whiteBrush Then whiteBrush.Dispose()
                 End If
             Next
 
@@ -1123,6 +1130,7 @@ Public Class ctl_Contour2D
             Next
 
         Next
+        fillBrush.Dispose()
 
     End Sub
 
