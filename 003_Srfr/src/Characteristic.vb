@@ -357,7 +357,6 @@ Public NotInheritable Class Characteristic
                                     tx2 = ndnext.T + (tn.T - ndnext.T) * f
                                     nextnode = New XticNode(xx2, tx2, q2, V2, Y2, Zwp2, tadv2)
                                     nextnode.C = C
-                                    mXticCurve.Add(nextnode)
                                     success = ExtendCharacteristicCurve(nextnode)
                                     ' ... and we are done
                                     Return success
@@ -387,6 +386,9 @@ Public NotInheritable Class Characteristic
                     ' the new ts.
                     ndnext = ts.NodeAtX(xx)
                     tn = ts.NextNode(ndnext)
+                    If tn Is Nothing Then
+                        Return success
+                    End If
                 Loop
                 If tn Is Nothing Or ndprev Is Nothing Then
                     Return success
