@@ -178,10 +178,11 @@ Public Class CharacteristicInfiltrationTime
     End Function
 
     ''' <summary>
-    ''' Uses the stored mK, not a k derived from the characteristic depth and time.
+    ''' Uses a k derived from the characteristic depth and time.
     ''' </summary>
     Public Overrides Function InfiltrationTime(ByVal node As Node) As Double
-        Return SrfrAPI.InfiltrationTimeMK(node.Z, mK, mA, 0.0, 0.0)
+        Dim ks As Double = SrfrAPI.KostiakovK(CharInfiltrationDepth, CharInfiltrationTime, mA)
+        Return SrfrAPI.InfiltrationTimeMK(node.Z, ks, mA, 0.0, 0.0)
     End Function
 
     Protected Friend Overrides Function InfiltrationTime(ByVal node As Node, ByVal uRow As DataRow, ByVal dRow As DataRow) As Double
@@ -244,8 +245,14 @@ Public Class CharacteristicInfiltrationTime
                         ' check each row
                         Dim dr As DataRow
                         ' The time is checked before the depth in each row; the first failure
-                        ' stops the scan. CDbl throws on an empty (DBNull) cell.
+                        ' stops the scan. An empty (DBNull) time cell is rejected, while an empty
+                        ' depth cell makes CDbl throw.
                         For Each dr In dtCN.Rows
+                            If dr.IsNull("Char. Time (s)") Then
+                                SrfrAPI.SrfrErrorMsg = "Characteristic Infiltration Time variations 'Char. Time (s)' - value is missing"
+                                SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidVaryByLocTime
+                                Return False
+                            End If
                             Dim Tn1 As Double = CDbl(dr("Char. Time (s)"))
                             If Not SrfrAPI.ValidateTn(Tn1) Then
                                 SrfrAPI.SrfrErrorMsg = "Characteristic Infiltration Time variations 'Char. Time (s)' - " & SrfrAPI.SrfrErrorMsg
