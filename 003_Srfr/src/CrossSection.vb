@@ -572,6 +572,7 @@ Public MustInherit Class CrossSection
         Else
             MinElev = 0.0
         End If
+        If MinElev = Double.MaxValue Then MinElev = 0.0
         Return MinElev
     End Function
 
@@ -594,6 +595,7 @@ Public MustInherit Class CrossSection
         Else
             MaxElev = mS0 * mLength
         End If
+        If MaxElev = Double.MinValue Then MaxElev = mS0 * mLength
         Return MaxElev
     End Function
 
@@ -675,7 +677,8 @@ Public MustInherit Class CrossSection
 
     Protected Friend Function Slope(ByVal dist As Double, _
                                     ByVal uRow As DataRow, ByVal dRow As DataRow) As Double
-        If Not uRow Is Nothing And Not dRow Is Nothing Then
+        ' Past the last row both rows are that row, so the plane slope is used there.
+        If Not uRow Is Nothing And Not dRow Is Nothing AndAlso uRow IsNot dRow Then
             Dim uDist As Double = CDbl(uRow(0))
             Dim dDist As Double = CDbl(dRow(0))
             Dim uElev As Double = CDbl(uRow("Elevation (m)"))
@@ -892,7 +895,7 @@ Public MustInherit Class CrossSection
                 uRow = Nothing
                 dRow = Nothing
                 dTable.BoundingRows(dist, uRow, dRow)
-                Depth = Depth(dist, uRow, dRow)
+                If Not uRow Is Nothing And Not dRow Is Nothing Then Depth = Depth(dist, uRow, dRow)
             End If
         End If
     End Function
@@ -1241,10 +1244,10 @@ Public MustInherit Class CrossSection
         If VaryByLocTime.Validate(dataSet) Then
             'Check each table to verify it is a proper table
             For Each dTable In dataSet.Tables
-                'Verify dist column and depth column exist
+                'Verify dist column and elevation column exist
                 If dTable.Columns.Contains("Dist (m)") Then
-                    If dTable.Columns.Contains("Depth (mm)") Then
-                        'Verify dist column is monotonically increasing and within range and depth values are > 0 
+                    If dTable.Columns.Contains("Elevation (m)") Then
+                        'Verify dist column is monotonically increasing and within range and elevation values are valid
                         lastDist = -Double.Epsilon
                         For Each cRow In dTable.Rows
                             dist = CDbl(cRow(0))
@@ -1262,15 +1265,15 @@ Public MustInherit Class CrossSection
                                 SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidParameter
                                 Return False
                             End If
-                            Z0 = CDbl(cRow("Depth (mm)"))
+                            Z0 = CDbl(cRow("Elevation (m)"))
                             If Not SrfrAPI.ValidateY(Z0) Then
-                                SrfrAPI.SrfrErrorMsg = "Elevation variations 'Depth (mm)' - " + SrfrAPI.SrfrErrorMsg
+                                SrfrAPI.SrfrErrorMsg = "Elevation variations 'Elevation (m)' - " + SrfrAPI.SrfrErrorMsg
                                 SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidVaryByLocTime
                                 Return False
                             End If
                         Next
                     Else
-                        SrfrAPI.SrfrErrorMsg = "Elevation variations does not contain 'Depth (mm)' column"
+                        SrfrAPI.SrfrErrorMsg = "Elevation variations does not contain 'Elevation (m)' column"
                         SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidVaryByLocTime
                         Return False
                     End If
