@@ -180,7 +180,6 @@ Public Class InputsEditor
                 propInfo.GetIndexParameters()
 
 
-            propValue = propInfo.GetValue(propObj, Nothing)
             propString = Nothing
 
             propDouble = Nothing
@@ -193,6 +192,7 @@ Public Class InputsEditor
 
                 Try
 
+                    propValue = propInfo.GetValue(propObj, Nothing)
                     ' The getter is invoked again here. If it throws or returns Nothing, the Catch
                     ' drops the whole row, so only properties with a readable, non-null value
                     ' appear in the grid.
