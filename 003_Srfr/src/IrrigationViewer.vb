@@ -252,6 +252,9 @@ Public Class IrrigationViewer
         End Get
         Set(ByVal Value As String)
             mFontName = Value
+            mFont.Dispose()
+            mBold.Dispose()
+            mCourier.Dispose()
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
             mCourier = New Font("Courier New", mFontSize)
@@ -264,6 +267,9 @@ Public Class IrrigationViewer
         End Get
         Set(ByVal Value As Single)
             mFontSize = Value
+            mFont.Dispose()
+            mBold.Dispose()
+            mCourier.Dispose()
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
             mCourier = New Font("Courier New", mFontSize)
@@ -506,6 +512,7 @@ Public Class IrrigationViewer
     Private Sub GraphIrrigation()
         If GraphicsFrame.Width < 1 Or GraphicsFrame.Height < 1 Then Exit Sub
         mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
+        If mGraphics IsNot Nothing Then mGraphics.Dispose()
         mGraphics = Graphics.FromImage(mCanvas)
         mGraphics.Clear(Color.White)
         mWinRectF = New RectangleF(0, 0, mIrrigation.Plat.Length, mIrrigation.LastTimestep.T)
@@ -559,6 +566,7 @@ Public Class IrrigationViewer
                         Dim linePen As New Pen(Color.DarkBlue, 1)
                         linePen.DashStyle = Drawing2D.DashStyle.Dot
                         mView.DrawLine(linePen, startPoint, endPoint)
+                        linePen.Dispose()
                     End If
                 End If
             End If
@@ -585,6 +593,7 @@ Public Class IrrigationViewer
                 Dim endPoint As New PointF(distX, lastTime)
                 Dim linePen As New Pen(Color.Green, 2)
                 mView.DrawLine(linePen, startPoint, endPoint)
+                linePen.Dispose()
             End If
         End If
         If mProfileViewer IsNot Nothing Then
@@ -595,6 +604,7 @@ Public Class IrrigationViewer
                 Dim endPoint As New PointF(lastDist, selectedTime)
                 Dim linePen As New Pen(Color.Blue, 2)
                 mView.DrawLine(linePen, startPoint, endPoint)
+                linePen.Dispose()
             End If
         End If
         ' The image shown before is disposed first, then the new canvas is assigned and repainted.
