@@ -123,10 +123,10 @@ Public Class KinematicWave : Inherits SolutionModel
       node0.Y = Y
       node0.CHNLGZ()
     Else
-      node0.CHNLGZ()
       ' A left boundary away from the inlet is held dry.
       node0.Y = 0.0
       node0.Q = 0.0
+      node0.CHNLGZ()
     End If
   End Sub
 
@@ -704,7 +704,7 @@ Public Class KinematicWave : Inherits SolutionModel
 
               ' While the earlier step was advancing, the last node ends the stream. If it is
               ' dry, the stream ends one node earlier.
-              If KRB = NodeCount - 1 AndAlso PrevTimestep.RBFLG = SolutionModel.RBFLGS.Advance Then
+              If KRB = NodeCount - 1 AndAlso PrevTimestep IsNot Nothing AndAlso PrevTimestep.RBFLG = SolutionModel.RBFLGS.Advance Then
                 ' tRight is the last node and the last node indicated advance
                 If tRight.Y <= 0.0 Then
                   tRight.Y = 0.0
@@ -721,7 +721,7 @@ Public Class KinematicWave : Inherits SolutionModel
                   Exit For
                 End If
 
-              ElseIf PrevTimestep.RBFLG = SolutionModel.RBFLGS.Advance Then
+              ElseIf PrevTimestep IsNot Nothing AndAlso PrevTimestep.RBFLG = SolutionModel.RBFLGS.Advance Then
                 If tRight.Y <= mYmin Then
                   tRight.InfiltrateY(Tp1)
                   KRB -= 1
