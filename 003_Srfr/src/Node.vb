@@ -117,7 +117,7 @@ Public NotInheritable Class Node
         Dim deltaY As Double
         If (mEarlierNode IsNot Nothing) Then
             ' With no earlier node, the whole depth is returned.
-            deltaY = mEarlierNode.mFlowY - mFlowY   'Return dY = negative when infiltrating.
+            deltaY = mFlowY - mEarlierNode.mFlowY   'Return dY = negative when infiltrating.
         Else
             deltaY = mFlowY
         End If
@@ -559,13 +559,21 @@ Public NotInheritable Class Node
             Dim az2 As Double = mDlimit * mPlat.Width
             If (mAZ > az2) Then
                 mAZ = az2
-                ' When the cap applies, an earlier node is required; the increments are rebuilt
-                ' from it.
-                mDAZ = mAZ - mEarlierNode.AZ
+                ' When the cap applies, the increments are rebuilt from the earlier node, or from
+                ' zero when there is none.
+                If (mEarlierNode IsNot Nothing) Then
+                    mDAZ = mAZ - mEarlierNode.AZ
+                Else
+                    mDAZ = mAZ
+                End If
                 mdAZdT = 0
                 mdAZdY = 0
                 mZ = mAZ / WP2
-                mDZ = mZ - mEarlierNode.mZ
+                If (mEarlierNode IsNot Nothing) Then
+                    mDZ = mZ - mEarlierNode.mZ
+                Else
+                    mDZ = mZ
+                End If
             End If
         End If
     End Sub
