@@ -30,8 +30,8 @@ Friend Class Plat
     ''' The friction functions compare these exactly with dist and time. A match reuses mUErow
     ''' and mDErow without a new BoundingRows call.
     ''' </summary>
-    Private mCacheDist As Double
-    Private mCacheTime As Double
+    Private mCacheDist As Double = Double.NaN
+    Private mCacheTime As Double = Double.NaN
 
     Public ReadOnly Property Length() As Double
         Get
@@ -535,9 +535,8 @@ Friend Class Plat
 
             ElseIf 1 <= Tables.Count Then
 
-                ' Bounding rows always come from Tables(0). Time matters only for the cache
-                ' test and the fallback calls.
-                Dim V00 As VaryByLoc = CType(Tables(0), VaryByLoc)
+                ' Bounding rows come from the table in effect at this time.
+                Dim V00 As VaryByLoc = VaryByLocAtTime(time)
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
@@ -562,7 +561,8 @@ Friend Class Plat
     End Function
 
     ''' <summary>
-    ''' Same lookup order as CD: cached rows, then Tables(0), then the roughness's own lookup.
+    ''' Same lookup order as CD: cached rows, then the table at this time, then the roughness's
+    ''' own lookup.
     ''' </summary>
     Public Function dCDdY(ByVal B As Double, _
                           ByVal AY As Double, _
@@ -587,7 +587,7 @@ Friend Class Plat
 
             ElseIf 1 <= Tables.Count Then
 
-                Dim V00 As VaryByLoc = CType(Tables(0), VaryByLoc)
+                Dim V00 As VaryByLoc = VaryByLocAtTime(time)
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
@@ -635,7 +635,7 @@ Friend Class Plat
 
             ElseIf 1 <= Tables.Count Then
 
-                Dim V00 As VaryByLoc = CType(Tables(0), VaryByLoc)
+                Dim V00 As VaryByLoc = VaryByLocAtTime(time)
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
@@ -685,7 +685,7 @@ Friend Class Plat
 
             ElseIf 1 <= Tables.Count Then
 
-                Dim V00 As VaryByLoc = CType(Tables(0), VaryByLoc)
+                Dim V00 As VaryByLoc = VaryByLocAtTime(time)
                 If Not V00 Is Nothing Then
 
                     V00.BoundingRows(dist, mUErow, mDErow)
