@@ -441,7 +441,7 @@ Public Class ChezyC
                     ' False.
                     For Each row As DataRow In table.Rows
                         Dim dC As Double = CDbl(row.Item(sChezyC))
-                        If Not SrfrAPI.ValidateC(dC) Then
+                        If Not SrfrAPI.ValidateChezy(dC) Then
                             ' The validator's own message is kept, with a prefix that names where
                             ' it came from.
                             SrfrAPI.SrfrErrorMsg = "Roughness variations: " & SrfrAPI.SrfrErrorMsg
