@@ -891,7 +891,7 @@ Public MustInherit Class SolutionModel
                      End If
                      ' join the two adjacent readvancing streams
                      For Each item In rightStream.Nodes
-                        stream.Nodes.Add(item)
+                        If overGap OrElse item IsNot rightFirstNode Then stream.Nodes.Add(item)
                      Next
                      For Each item In rightStream.Cells
                         stream.Cells.Add(item)
