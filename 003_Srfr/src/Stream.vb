@@ -1389,7 +1389,7 @@ FoundCell:
             SfqLow = 0.00001
             YL = Y2L
             AYL = Me.Plat.AY(YL, Cell0.L.X, T)
-            For K = 0 To KC
+            For K = 0 To Math.Min(KC, cellCount - 1)
                 nowCell = mCells(K)
                 nodeR = nowCell.R
                 YR = nodeR.EarlierNode.Y
