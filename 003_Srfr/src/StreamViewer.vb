@@ -177,12 +177,12 @@ Partial Public Class StreamViewer
                 Else
                     Iteration = Math.Max(mStream.Iterations.Count - 1, 0)
                 End If
-                If 0 < mStream.Cells.Count Then
+                If 0 < mSelectedIteration.Cells.Count Then
                     ' The remembered cell position is kept inside the new cell count. For example,
                     ' position 12 with 8 cells becomes 7.
-                    If mSelectedCellIndex > (mStream.Cells.Count - 1) Then mSelectedCellIndex = mStream.Cells.Count - 1
+                    If mSelectedCellIndex > (mSelectedIteration.Cells.Count - 1) Then mSelectedCellIndex = mSelectedIteration.Cells.Count - 1
                     If mSelectedCellIndex < 0 Then mSelectedCellIndex = 0
-                    If 0 <= mSelectedCellIndex Then SelectedCell = mStream.Cells(mSelectedCellIndex)
+                    If 0 <= mSelectedCellIndex Then SelectedCell = mSelectedIteration.Cells(mSelectedCellIndex)
                 End If
             End If
         End Set
@@ -880,6 +880,7 @@ Partial Public Class StreamViewer
             ' The bitmap is sized to the frame at draw time, which is why every resize redraws. A
             ' zero width or height makes the Bitmap constructor throw.
             mCanvas = New Bitmap(GraphicsFrame.Width, GraphicsFrame.Height)
+            If mGraphics IsNot Nothing Then mGraphics.Dispose()
             mGraphics = Graphics.FromImage(mCanvas)
             mGraphics.Clear(SystemColors.Control)
             '   region for first graph: full width but half of the canvas height
@@ -912,6 +913,10 @@ Partial Public Class StreamViewer
             GraphicsFrame.Refresh()
         Catch ex As Exception
             Dim message As String = ex.Message
+            If mCanvas IsNot Nothing AndAlso mCanvas IsNot GraphicsFrame.Image Then
+                mCanvas.Dispose()
+                mCanvas = CType(GraphicsFrame.Image, Bitmap)
+            End If
         End Try
     End Sub
 
