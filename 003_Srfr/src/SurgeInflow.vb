@@ -480,7 +480,7 @@ Public Class SurgeInflow
 
                 Ton_time = mNextSurgeOnTime
                 ToffTime = Ton_time + mSurgeOnTime
-                While ToffTime < mTco
+                While 0 < mSurgeOnTime And ToffTime < mTco
                     NewTorF = mSimulationSurgeTable.NewRow
                     NewTorF.Item(sOnTime) = Ton_time
                     NewTorF.Item(sOffTime) = ToffTime
@@ -533,9 +533,10 @@ Public Class SurgeInflow
             End If
 
             simulationsurgerow = Nothing
+            Dim surgeMatched As Boolean = False
             ' A row matches when T lies between its on time and its off time plus an equal off
-            ' period, so on 0 and off 600 match T from 0 to 1200. With no match, the last
-            ' row's values are used.
+            ' period, so on 0 and off 600 match T from 0 to 1200. With no match, nothing is
+            ' added.
             For Each simulationsurgerow In mSurgeTimeTable.Rows
                 Ton_time = CDbl(simulationsurgerow.Item(sOnTime))
                 ToffTime = CDbl(simulationsurgerow.Item(sOffTime))
@@ -543,9 +544,11 @@ Public Class SurgeInflow
                 Qexisting = CDbl(simulationsurgerow.Item(sQin))
 
                 If (Ton_time <= T) And (T <= ToffTime + timedifference) Then
+                    surgeMatched = True
                     Exit For
                 End If
             Next
+            If Not surgeMatched Then Return TimeList
             ' A surge already copied, matched by exact on and off time, is not added again.
             For Each surgerow As DataRow In mSimulationSurgeTable.Rows
                 If Ton_time = CDbl(surgerow.Item(sOnTime)) And ToffTime = CDbl(surgerow.Item(sOffTime)) Then
