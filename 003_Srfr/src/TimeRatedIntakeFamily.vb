@@ -180,7 +180,12 @@ Public Class TimeRatedIntakeFamily
                 Return False
             End If
             For Each dataRow As DataRow In dataTable.Rows
-                ' A cell holding DBNull makes this CType throw instead of returning False.
+                ' A cell holding DBNull is rejected before the CType.
+                If dataRow.IsNull("Corr. Time (s)") Then
+                    SrfrAPI.SrfrErrorMsg = "Time-Rated Family variations 'Corr. Time (s)' - value is missing"
+                    SrfrAPI.SrfrErrorCode = SrfrAPI.SrfrErrorCodes.InvalidVaryByLocTime
+                    Return False
+                End If
                 Dim Tn As Double = CType(dataRow("Corr. Time (s)"), Double)
                 If Not SrfrAPI.ValidateTn(Tn) Then
                     SrfrAPI.SrfrErrorMsg = "Time-Rated Family variations 'Corr. Time (s)' - " & SrfrAPI.SrfrErrorMsg
