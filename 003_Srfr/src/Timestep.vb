@@ -200,15 +200,15 @@ Public NotInheritable Class Timestep
         Return id
     End Function
     ''' <summary>
-    ''' Matches by 1-based position in the prior timestep, and the position must be below the
-    ''' prior step's cell count.
+    ''' Matches by 1-based position in the prior timestep, and any position up to the prior
+    ''' step's cell count qualifies.
     ''' </summary>
     Public Function EarlierCell(cell As Cell) As Cell
         Dim returnCell As Cell = Nothing
         Dim priorTimestep As Timestep = mIrrigation.PrevTimestep(Me)
         If priorTimestep IsNot Nothing Then
             Dim n As Integer = CellNumber(cell)
-            If n > 0 And n < priorTimestep.Cells.Count Then
+            If n > 0 And n <= priorTimestep.Cells.Count Then
                 returnCell = priorTimestep.Cells(n - 1)
             End If
         End If
@@ -968,7 +968,7 @@ Public NotInheritable Class Timestep
             ' overwritten, and the exception is rethrown wrapped with the method name.
             If mErrCode = Stream.StreamErrorCodes.NoError Then
                 mErrCode = Stream.StreamErrorCodes.OperationFailed
-                mErrMsg = ex.Message & " - " & ex.InnerException.Message
+                mErrMsg = ex.Message & If(ex.InnerException IsNot Nothing, " - " & ex.InnerException.Message, "")
             End If
             Throw New Exception("Timestep:SolveTimestep()", ex)
         End Try
@@ -2950,7 +2950,7 @@ Public NotInheritable Class Timestep
                         mErrCode = Stream.StreamErrorCodes.OperationFailed
                     End If
                     If ex2.Message.StartsWith(desc) Then
-                        mErrMsg = ex.Message
+                        mErrMsg = ex2.Message
                     Else
                         mErrMsg = desc & " - " & ex2.Message
                     End If
