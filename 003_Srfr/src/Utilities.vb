@@ -275,6 +275,7 @@ Public Module Utilities
         DataRowAtValue = Nothing
 
         If table Is Nothing Then Exit Function
+        If table.Rows.Count <= 0 Then Exit Function
 
         DataRowAtValue = table.Rows(table.Rows.Count - 1)
         For Each row As DataRow In table.Rows
@@ -639,10 +640,10 @@ Public Module Utilities
             Dim memoryStream As New MemoryStream()
             image.Save(memoryStream, System.Drawing.Imaging.ImageFormat.Gif)
             gifLength = CInt(memoryStream.Length)
-            ReDim gif(gifLength)
+            ReDim gif(gifLength - 1)
             Array.Copy(memoryStream.GetBuffer(), 0, gif, 0, gifLength)
         Catch ex As Exception
-            Return (Nothing)
+            Throw
         End Try
 
         Return (gif)
@@ -670,7 +671,7 @@ Public Module Utilities
         ' The blocks are written in this order: header, screen descriptor, color table, NetAppEx,
         ' graphic control extension, image descriptor, LZW data. NetAppEx has to sit before the
         ' first frame's graphic control extension.
-        Dim gifAnimation(gifHeader.Length + gifLogicalScreenDescriptor.Length + gifGlobalColorTable.Length + NetAppEx.Length + gifGraphicControlExtension.Length + gifImageDescriptor.Length + gifLzwData.Length) As Byte
+        Dim gifAnimation(gifHeader.Length + gifLogicalScreenDescriptor.Length + gifGlobalColorTable.Length + NetAppEx.Length + gifGraphicControlExtension.Length + gifImageDescriptor.Length + gifLzwData.Length - 1) As Byte
 
         Dim p As Integer = 0
 
@@ -717,7 +718,7 @@ Public Module Utilities
             i -= 1
         End While
 
-        Dim newGifAnimation(gifAnimation.Length + gifGraphicControlExtension.Length + gifImageDescriptor.Length + gifLzwData.Length) As Byte
+        Dim newGifAnimation(i + gifGraphicControlExtension.Length + gifImageDescriptor.Length + gifLzwData.Length - 1) As Byte
 
         ' Copies bytes 0 to i - 1, so the old trailer is not copied. The trailer that ends the new
         ' frame's LZW slice becomes the animation's trailer.
