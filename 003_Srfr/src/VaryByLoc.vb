@@ -4,8 +4,8 @@ Imports System.Data
 
 ''' <summary>
 ''' A DataTable whose column 0 holds distance, with rows expected in strictly increasing
-''' distance from 0.0 (see Validate). Lookups are cached in the fields below, and OnRowChanged
-''' clears them on any row change.
+''' distance from 0.0 (see Validate). Lookups are cached in the fields below, and any row
+''' change, delete or clear drops them.
 ''' </summary>
 Public Class VaryByLoc
     Inherits DataTable
@@ -193,8 +193,8 @@ Public Class VaryByLoc
                         End If ' still searching
                     Next ' index
                     ' if dist is above highest dist, assume value equals that of highest dist
-                    mLoRow = MyBase.Rows(MyBase.Rows.Count - 2)
-                    mLoDist = CDbl(mLoRow(DistIdx))
+                    mLoRow = mHiRow
+                    mLoDist = mHiDist
                 End If ' new LoRow not cached
             ElseIf 1 = MyBase.Rows.Count Then
                 ' With one row both outputs are that row. Interpolate returns its value for
@@ -526,6 +526,18 @@ Public Class VaryByLoc
         MyBase.OnRowChanged(e)
 
         ' remove the cached results
+        ClearCache()
+    End Sub
+
+    Protected Overrides Sub OnRowDeleted(ByVal e As System.Data.DataRowChangeEventArgs)
+        MyBase.OnRowDeleted(e)
+
+        ClearCache()
+    End Sub
+
+    Protected Overrides Sub OnTableCleared(ByVal e As System.Data.DataTableClearEventArgs)
+        MyBase.OnTableCleared(e)
+
         ClearCache()
     End Sub
 
