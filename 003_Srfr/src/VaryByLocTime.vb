@@ -105,10 +105,14 @@ Public Class VaryByLocTime
         ' Set before the lookup so that the next call with the same time hits.
         mAtTime = time
         mVaryByLocAtTime = Nothing
-        ' The time only keys the cache: the result is always Tables(0), or Nothing when there
-        ' are no tables.
+        ' The result is the last table whose time is not after the given time, Tables(0) for
+        ' earlier times, or Nothing when there are no tables.
         If 0 < MyBase.Tables.Count Then
-            mVaryByLocAtTime = CType(MyBase.Tables(0), VaryByLoc)
+            Dim index As Integer = 0
+            While index + 1 < mTimes.Count AndAlso index + 1 < MyBase.Tables.Count AndAlso mTimes(index + 1) <= time
+                index += 1
+            End While
+            mVaryByLocAtTime = CType(MyBase.Tables(index), VaryByLoc)
         End If
         Return mVaryByLocAtTime
     End Function
