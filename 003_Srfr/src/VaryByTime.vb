@@ -208,6 +208,12 @@ Public Class VaryByTime
 
     ' The result takes table1's schema and row count. table2 needs at least as many rows, and each
     ' column's type is taken from table1.
+    If (table2.Rows.Count < table1.Rows.Count) Then
+      SrfrErrorMsg = "table2 has fewer rows than table1"
+      SrfrErrorCode = InvalidParameter
+      Return Nothing
+    End If
+
     Dim result As VaryByTime = CType(table1.Copy(), VaryByTime)
 
     For iRow As Integer = 0 To result.Rows.Count - 1
@@ -317,6 +323,20 @@ Public Class VaryByTime
     ClearCache()
 
     ' Could change the data so tables are no longer validated.
+    Me.Validated = False
+  End Sub
+
+  Protected Overrides Sub OnRowDeleted(ByVal e As System.Data.DataRowChangeEventArgs)
+    MyBase.OnRowDeleted(e)
+
+    ClearCache()
+    Me.Validated = False
+  End Sub
+
+  Protected Overrides Sub OnTableCleared(ByVal e As System.Data.DataTableClearEventArgs)
+    MyBase.OnTableCleared(e)
+
+    ClearCache()
     Me.Validated = False
   End Sub
 
