@@ -38,6 +38,7 @@ Public Class Viewport
       ' Only the Graphics follows the new bitmap; the canvas size, view rectangle and origin stay
       ' as computed by the constructor.
       mCanvas = value
+      If mGraphics IsNot Nothing Then mGraphics.Dispose()
       mGraphics = System.Drawing.Graphics.FromImage(mCanvas)
     End Set
   End Property
@@ -68,6 +69,9 @@ Public Class Viewport
       mFontName = value
       ' Every font change rebuilds all three fonts; the fixed-face font is always Courier New and
       ' only follows the size.
+      If mFont IsNot Nothing Then mFont.Dispose()
+      If mBold IsNot Nothing Then mBold.Dispose()
+      If mCourier IsNot Nothing Then mCourier.Dispose()
       mFont = New Font(mFontName, mFontSize)
       mBold = New Font(mFont, FontStyle.Bold)
       mCourier = New Font("Courier New", mFontSize)
@@ -80,6 +84,9 @@ Public Class Viewport
     End Get
     Set(ByVal value As Single)
       mFontSize = value
+      If mFont IsNot Nothing Then mFont.Dispose()
+      If mBold IsNot Nothing Then mBold.Dispose()
+      If mCourier IsNot Nothing Then mCourier.Dispose()
       mFont = New Font(mFontName, mFontSize)
       mBold = New Font(mFont, FontStyle.Bold)
       mCourier = New Font("Courier New", mFontSize)
@@ -397,8 +404,9 @@ Public Class Viewport
           ' DrawString puts the text's top-left corner at pos. With posUp True the label hangs
           ' below the line; False lifts it by one text height so it sits above.
           If Not posUp Then pos.Y -= CInt(stringSize.Height)
-          Dim brush As Brush = New SolidBrush(pen.Color)
-          mGraphics.DrawString(label, mFont, brush, pos)
+          Using brush As Brush = New SolidBrush(pen.Color)
+            mGraphics.DrawString(label, mFont, brush, pos)
+          End Using
         End If
       End If
     Catch e As System.Exception
