@@ -586,14 +586,16 @@ Partial Public Class XYGraph
 
                 ' Fill
                 If Cell.FillFrame = True Then
-                    Dim FillBrush As New SolidBrush(Cell.FillColor)
-                    mViewport.FillRectangle(FillBrush, Cell.Frame)
+                    Using FillBrush As New SolidBrush(Cell.FillColor)
+                        mViewport.FillRectangle(FillBrush, Cell.Frame)
+                    End Using
                 End If
                 ' Outline
                 If Cell.DrawFrame = True Then
                     ' Each cell gets its own pen, so cells can differ in width and colour.
-                    Dim LinePen As New Pen(Cell.LineColor, Cell.LineWidth)
-                    mViewport.DrawRectangle(LinePen, Cell.Frame)
+                    Using LinePen As New Pen(Cell.LineColor, Cell.LineWidth)
+                        mViewport.DrawRectangle(LinePen, Cell.Frame)
+                    End Using
                 End If
 
             Next
@@ -608,6 +610,7 @@ Partial Public Class XYGraph
         Dim colExProp As Object
         Dim HighlightCol As Integer
         Dim CurvePen2 As Pen
+        Dim OwnPen2 As Boolean = False
         Dim CurveColor As Color
 
         ' Look for Curve to plot in blue highlight from GraphTable ExtendedProperties
@@ -629,6 +632,7 @@ Partial Public Class XYGraph
                    colExProp.GetType Is GetType(Color) Then
                     CurveColor = CType(colExProp, Color)
                     CurvePen2 = New Pen(CurveColor, 2)
+                    OwnPen2 = True
                 End If
             End If
 
@@ -645,6 +649,7 @@ Partial Public Class XYGraph
                     mViewport.DrawCurve(CurvePen2, mGraphTable, col)
                 End If
             Next
+            If OwnPen2 Then CurvePen2.Dispose()
         Else
             For col = 1 To n - 1 - 0
                 mViewport.DrawCurve(mCurvePen, mGraphTable, col)
@@ -745,9 +750,10 @@ Partial Public Class XYGraph
 
     Public Overridable Sub DrawZeroLine(ByVal pen As Pen)
         ' Draws with a copy so that the caller's pen keeps its own dash style.
-        Dim p As New Pen(pen.Color, pen.Width)
-        p.DashStyle = Drawing2D.DashStyle.Dash
-        DrawHorzLine(p, 0)
+        Using p As New Pen(pen.Color, pen.Width)
+            p.DashStyle = Drawing2D.DashStyle.Dash
+            DrawHorzLine(p, 0)
+        End Using
     End Sub
 
     Public Overridable Sub DrawHorzLine(ByVal pen As Pen, ByVal Y As Double)
