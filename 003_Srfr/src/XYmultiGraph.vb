@@ -61,6 +61,9 @@ Public Class XYmultiGraph
         End Get
         Set(ByVal value As String)
             mFontName = value
+            mFont.Dispose()
+            mBold.Dispose()
+            mCourier.Dispose()
             ' mBold is built from mFont, so mFont must be replaced first.
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
@@ -73,6 +76,9 @@ Public Class XYmultiGraph
         End Get
         Set(ByVal value As Single)
             mFontSize = value
+            mFont.Dispose()
+            mBold.Dispose()
+            mCourier.Dispose()
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
             mCourier = New Font("Courier New", CSng(mFontSize))
@@ -208,6 +214,7 @@ Public Class XYmultiGraph
 
         Catch ex As Exception
         End Try
+        If mGraphics IsNot Nothing Then mGraphics.Dispose()
 
     End Sub
 
@@ -229,5 +236,6 @@ Public Class XYmultiGraph
             GraphRectTop += GraphRect.Height
         Next
         GraphRect.Height -= GraphRectTop - graphHeight
+        If mGraphRegions.Count > 0 Then mGraphRegions(mGraphRegions.Count - 1) = GraphRect
     End Sub
 End Class
