@@ -70,7 +70,7 @@ Public Class ctl_RadioButton
                 mNativeAccDesc = Me.AccessibleDescription
             Else
                 'we have recored some native text before so lets look for base text within this new native text
-                Dim baseIndex As Integer = mNativeText.IndexOf(mBaseText)
+                Dim baseIndex As Integer = If(mNativeText Is Nothing, -1, mNativeText.IndexOf(mBaseText))
                 ' Only the base text is translated and surrounding characters are kept. Example:
                 ' base "Size", native "Size:" gives prefix "", suffix ":" and Text = translation +
                 ' ":". Without a match the value is shown untranslated.
