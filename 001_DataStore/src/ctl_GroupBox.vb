@@ -90,7 +90,7 @@ Public Class ctl_GroupBox
                 mNativeAccDesc = AccessibleDescription
             Else
                 '   Perform native language translation for pieces that match the base
-                Dim idx As Integer = mNativeText.IndexOf(mBaseText)
+                Dim idx As Integer = If(mNativeText Is Nothing, -1, mNativeText.IndexOf(mBaseText))
                 '   If the base text is a substring in the native language text
                 '   then replace it with the native language version of the baase text
                 If 0 <= idx Then
