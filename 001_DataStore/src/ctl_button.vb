@@ -51,7 +51,7 @@ Public Class ctl_Button
                 mNativeAccName = MyBase.AccessibleName
                 mNativeAccDesc = MyBase.AccessibleDescription
             Else
-                Dim i As Integer = mNativeText.IndexOf(mBaseText)
+                Dim i As Integer = If(mNativeText Is Nothing, -1, mNativeText.IndexOf(mBaseText))
                 If i >= 0 Then
                     Dim nativePreText As String = mNativeText.Substring(0, i)
                     Dim translatedText As String = mTranslator.TranslateText(Me, mBaseText)
