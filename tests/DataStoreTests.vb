@@ -503,4 +503,140 @@ Public Class DataStoreTests
         Assert.Equal({10.0, 12.0, 14.0, 16.0, 18.0, 20.0}, result.Rows.Cast(Of DataRow).Select(Function(r) CDbl(r(0))).ToArray())
     End Sub
 
+    <Fact>
+    Public Sub LeavingAnEmptyUndefinedBoxAddsNoUndoStep()
+        Using form As New FieldForm
+            form.Length.Type("")
+            form.Length.Type("")
+            form.Root.Undo()
+            Assert.Equal("100", form.Length.ValueText)
+            form.Count.Type("")
+            form.Count.Type("")
+            form.Root.Undo()
+            Assert.Equal(20, form.Field.GetIntegerParameter("Count").Value)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub LongNumbersAreShownWhole()
+        Using form As New FieldForm
+            form.Field.SetParameter("Length", New DoubleParameter(123456789.0, UnitsDefinition.Units.Meters))
+            form.Field.SetParameter("Count", New IntegerParameter(12345678))
+            Assert.Equal("123456789", form.Length.ValueText)
+            Assert.Equal("12345678", form.Count.Controls.OfType(Of TextBox)().First().Text)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TablesExportedSideBySideKeepTheirColumnsAndTheFirstImportsBack()
+        Dim inflow As New DataTable("Inflow")
+        inflow.Columns.Add("X (m)", GetType(Double))
+        inflow.Columns.Add("Y (m)", GetType(Double))
+        inflow.Rows.Add(1.0, 2.0)
+        inflow.Rows.Add(3.0, 4.0)
+        Dim outflow As New DataTable("Outflow")
+        outflow.Columns.Add("U (m)", GetType(Double))
+        outflow.Columns.Add("V (m)", GetType(Double))
+        outflow.Rows.Add(5.0, 6.0)
+        outflow.Rows.Add(7.0, 8.0)
+        Dim tables As New DataSet()
+        tables.Tables.Add(inflow)
+        tables.Tables.Add(outflow)
+        Dim root As ObjectNode = NewRoot("ExportRoot")
+        root.AddProperty("Inflows", New DataSetParameter(tables))
+        Dim parameter As DataSetParameter = root.GetProperty("Inflows").GetDataSetParameter()
+        inflow = parameter.Value.Tables(0)
+        Dim folder As String = System.IO.Path.Combine(System.IO.Path.GetTempPath(), "Tables" & Guid.NewGuid().ToString("N"))
+        Directory.CreateDirectory(folder)
+        Try
+            Assert.True(parameter.Export(folder & "\tables.txt"))
+            Dim lines() As String = File.ReadAllLines(System.IO.Path.Combine(folder, "tables.txt"))
+            Assert.Equal({"X (m)", "Y (m)", "U (m)", "V (m)"}, lines(1).Split(ControlChars.Tab))
+            Assert.Equal({"1", "2", "5", "6"}, lines(2).Split(ControlChars.Tab))
+
+            ' The second table's columns are extra fields for the first table
+            inflow.Rows.Clear()
+            Assert.True(parameter.Import(folder & "\tables.txt"))
+            Assert.Equal({1.0, 2.0, 3.0, 4.0}, inflow.Rows.Cast(Of DataRow).SelectMany(Function(r) {CDbl(r(0)), CDbl(r(1))}).ToArray())
+            ' A failed import, as of a missing file, leaves the table its own name
+            Assert.False(parameter.Import(folder & "\missing.txt"))
+            Assert.Equal("Inflow", inflow.TableName)
+
+            ' A file with a title and headings but no data lines is no table
+            File.WriteAllLines(System.IO.Path.Combine(folder, "empty.txt"), {"Inflow", "X (m)" & ControlChars.Tab & "Y (m)"})
+            Using reader As New StreamReader(System.IO.Path.Combine(folder, "empty.txt"))
+                Assert.False(DataStore.Utilities.ImportFromFile(inflow.Copy(), reader))
+            End Using
+        Finally
+            Directory.Delete(folder, True)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub PastedTextSkipsATitleEndingInAValue()
+        Dim table As New DataTable("Advance")
+        table.Columns.Add("X (m)", GetType(Double))
+        table.Columns.Add("Z (m)", GetType(Double))
+        table.Rows.Add(0.0, 0.0)
+        Clipboard.SetText("Run 2 m" & vbCrLf & "X (m)" & vbTab & "Z (m)" & vbCrLf & "10" & vbTab & "60" & vbCrLf & "20" & vbTab & "150")
+        Assert.True(DataStore.Utilities.PasteFromClipboard(table, True))
+        Assert.Equal({10.0, 60.0, 20.0, 150.0}, table.Rows.Cast(Of DataRow).SelectMany(Function(r) {CDbl(r(0)), CDbl(r(1))}).ToArray())
+        ' Data with an extra column keeps its first line, though that line is taken for a title
+        Clipboard.SetText("10" & vbTab & "60" & vbTab & "1" & vbCrLf & "20" & vbTab & "150" & vbTab & "2")
+        Assert.True(DataStore.Utilities.PasteFromClipboard(table, True))
+        Assert.Equal({10.0, 60.0, 20.0, 150.0}, table.Rows.Cast(Of DataRow).SelectMany(Function(r) {CDbl(r(0)), CDbl(r(1))}).ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub TranslatedControlsTakeNothingAsText()
+        Dim controls() As Control = {New ctl_Label, New ctl_button, New ctl_CheckParameter, New ctl_GroupBox, New ctl_RadioButton}
+        For Each control As Control In controls
+            control.Text = "Length"
+            control.Text = Nothing
+            Assert.True(String.IsNullOrEmpty(control.Text))
+        Next
+        Dim grid As New ctl_DataTableParameter
+        grid.CaptionText = "Advance"
+        grid.CaptionText = Nothing
+        Assert.True(String.IsNullOrEmpty(grid.CaptionText))
+    End Sub
+
+    <Fact>
+    Public Sub UnnamedTabPagesKeepTheirOwnTextsWhenTranslated()
+        Using tabs As New ctl_TabControl
+            tabs.TabPages.Add(New TabPage("Inputs"))
+            tabs.TabPages.Add(New TabPage("Results"))
+            tabs.StartTranslation()
+            Assert.Equal({"Inputs", "Results"}, tabs.TabPages.Cast(Of TabPage).Select(Function(p) p.Text).ToArray())
+            tabs.StopTranslation()
+            Assert.Equal({"Inputs", "Results"}, tabs.TabPages.Cast(Of TabPage).Select(Function(p) p.Text).ToArray())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TableControlRangeChecksASingleRowAndKeepsItsFixedMenuShort()
+        Dim root As ObjectNode = NewRoot("RangeRoot")
+        Dim table As New DataTable("Table")
+        table.Columns.Add("X", GetType(Double))
+        table.Rows.Add(10.0)
+        Dim dtp As New DataTableParameter()
+        dtp.Value = table
+        root.AddProperty("Table", "Tb", dtp)
+        Using host As New Form()
+            Dim grid As New TableControl()
+            host.Controls.Add(grid)
+            host.Show()
+            grid.LinkToModel(root, root.GetProperty("Table"))
+            grid.UpdateUI()
+            grid.FirstColumnMaximum = 5.0
+            Assert.NotEqual(String.Empty, grid.ErrorProvider.GetError(grid))
+
+            grid.AllRowsFixed = True
+            Dim edit As New MenuItem("Edit")
+            grid.EditMenu_Popup(edit)
+            grid.EditMenu_Popup(edit)
+            Assert.Equal(2, edit.MenuItems.Count)
+        End Using
+    End Sub
+
 End Class
