@@ -378,4 +378,94 @@ Public Class SrfrEngineTests
         Return PF
     End Function
 
+    ' Chezy C tables pass validation, and a roughness table for a later time applies from then on:
+    ' n 0.15 at the start and 0.04 from 60 s advance about as fast as 0.04 throughout
+    <Fact>
+    Public Sub RoughnessVariationsAreApplied()
+        Dim api As SrfrAPI = Inputs(False)
+        Dim chezy As New ChezyC()
+        chezy.d = 10.0
+        Dim table As VaryByLoc = chezy.AddRoughnessTable(VaryByLoc.LocTypes.ByDist, 0.0)
+        table.Rows.Add(0.0, 10.0, 0.0)
+        table.Rows.Add(100.0, 10.0, 0.0)
+        api.Roughness = chezy
+        Run(api, New ZeroInertia())
+
+        Dim advanceTimes As New List(Of Double)
+        For Each useTables As Boolean In {False, True}
+            api = Inputs(False)
+            Dim manning As New ManningN()
+            manning.n = 0.04
+            If useTables Then
+                table = manning.AddRoughnessTable(VaryByLoc.LocTypes.ByDist, 0.0)
+                table.Rows.Add(0.0, 0.15, 0.0)
+                table.Rows.Add(100.0, 0.15, 0.0)
+                table = manning.AddRoughnessTable(VaryByLoc.LocTypes.ByDist, 60.0)
+                table.Rows.Add(0.0, 0.04, 0.0)
+                table.Rows.Add(100.0, 0.04, 0.0)
+            End If
+            api.Roughness = manning
+            For Each ts As Timestep In Run(api, New ZeroInertia()).Timesteps
+                If 100.0 <= ts.XA Then advanceTimes.Add(ts.T) : Exit For
+            Next
+        Next
+        Assert.InRange(advanceTimes(1), advanceTimes(0) * 0.98, advanceTimes(0) * 1.02)
+    End Sub
+
+    ' Surges after gaps longer than a surge are applied and counted in turn
+    <Fact>
+    Public Sub SurgesAfterLongGapsAreCountedInOrder()
+        Dim api As SrfrAPI = Inputs(False)
+        Dim surges As New SurgeInflow()
+        surges.AddSurgeTimeEntry(0, 300, 0.03)
+        surges.AddSurgeTimeEntry(1200, 1500, 0.03)
+        surges.AddSurgeTimeEntry(2400, 2700, 0.03)
+        api.Inflow = surges
+        Run(api, New ZeroInertia())
+        Assert.Equal(18.0, surges.AppliedVolume(2000.0), 6)
+        Assert.Equal(2, surges.SurgeNumber(2000.0))
+    End Sub
+
+    ' An empty time cell in an infiltration variation table is reported, not thrown
+    <Fact>
+    Public Sub EmptyVariationTimeCellsAreReported()
+        Dim timeRated As New TimeRatedIntakeFamily()
+        timeRated.CorrInfiltrationTime = 3600.0
+        Dim table As VaryByLoc = timeRated.AddInfiltrationTable(VaryByLoc.LocTypes.ByDist, 0.0)
+        table.Rows.Add(0.0, 3600.0, 0.0)
+        table.Rows.Add(100.0, DBNull.Value, 0.0)
+        Dim characteristic As New CharacteristicInfiltrationTime()
+        characteristic.CharInfiltrationTime = 3600.0 : characteristic.CharInfiltrationDepth = 0.05
+        table = characteristic.AddInfiltrationTable(VaryByLoc.LocTypes.ByDist, 0.0)
+        table.Rows.Add(0.0, 0.05, 3600.0, 0.5, 0.0)
+        table.Rows.Add(100.0, 0.05, DBNull.Value, 0.5, 0.0)
+        For Each family As Infiltration In New Infiltration() {timeRated, characteristic}
+            family.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
+            Dim api As SrfrAPI = Inputs(False)
+            api.Infiltration = family
+            api.Simulate(New ZeroInertia(), "empty cell")
+            Assert.Equal(SrfrAPI.SrfrErrorCodes.InvalidVaryByLocTime, SrfrAPI.SrfrErrorCode)
+            Assert.Contains("value is missing", SrfrAPI.SrfrErrorMsg)
+        Next
+    End Sub
+
+    ' With an intake c above the limiting depth, the limit applies as the front wets each node
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub LimitingDepthReachedOnWettingStillAdvances(ByVal kinematicWave As Boolean)
+        Dim api As SrfrAPI = Inputs(False)
+        Dim kostiakov As New ModifiedKostiakov() : kostiakov.k = 0.0006 : kostiakov.a = 0.4 : kostiakov.c = 0.01
+        kostiakov.WettedPerimeterMethod = Infiltration.WettedPerimeterMethods.BorderWidth
+        kostiakov.DlimitIsEnabled = True : kostiakov.Dlimit = 0.005
+        api.Infiltration = kostiakov
+        Dim solmod As SolutionModel = New ZeroInertia()
+        If kinematicWave Then solmod = New KinematicWave()
+        Dim maxXA As Double = 0
+        For Each ts As Timestep In Run(api, solmod).Timesteps
+            maxXA = Math.Max(maxXA, ts.XA)
+        Next
+        Assert.Equal(100.0, maxXA, 6)
+    End Sub
+
 End Class
