@@ -90,6 +90,45 @@ Public Class SrfrViewer2Tests
         End Using
     End Sub
 
+    ' The graph regions of a multi-graph, as DrawGraphs lays them out
+    Private Class RegionsGraph
+        Inherits XYmultiGraph
+        Public Sub New(ByVal canvas As Bitmap)
+            MyBase.New(canvas)
+        End Sub
+        Public ReadOnly Property Regions() As List(Of Rectangle)
+            Get
+                Return mGraphRegions
+            End Get
+        End Property
+        Public Function FooterHeight() As Single
+            Using g As Graphics = Graphics.FromImage(mCanvas)
+                Return g.MeasureString(mGraphs(0).GraphTable.Columns(0).ColumnName, mBold).Height
+            End Using
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub MultiGraphRegionsFillTheHeightBetweenHeaderAndFooter()
+        For graphCount As Integer = 2 To 3
+            For height As Integer = 300 To 305
+                Dim multiGraph As New RegionsGraph(New Bitmap(400, height))
+                multiGraph.Graphs = New List(Of XYmultiGraph.Graph)
+                For n As Integer = 1 To graphCount
+                    Dim table As New DataTable
+                    table.Columns.Add("X (m)", GetType(Double))
+                    table.Columns.Add("Y" & n, GetType(Double))
+                    table.Rows.Add(0.0, 0.0)
+                    table.Rows.Add(100.0, 1.0)
+                    multiGraph.Graphs.Add(New XYmultiGraph.Graph(table, New RectangleF(0, 0, 100, 1)))
+                Next
+                multiGraph.DrawGraphs()
+                Assert.Equal(CInt(height - multiGraph.FooterHeight()), multiGraph.Regions.Sum(Function(r) r.Height))
+                multiGraph.Canvas.Dispose()
+            Next
+        Next
+    End Sub
+
     <Fact>
     Public Sub AnimationStepsToALaterFrameAndOpensTwice()
         Using irrigationViewer As New IrrigationViewer()
