@@ -1194,9 +1194,7 @@ Public Module Utilities
       Array.Copy(memoryStream.GetBuffer, 0, result, 0, length)
       Return result
     Catch ex As Exception
-      ' Any failure from Save returns Nothing; CreateGifAnimation and AppendToGifAnimation then
-      ' throw on the first gif.Length access.
-      Return Nothing
+      Throw
     End Try
   End Function
 
