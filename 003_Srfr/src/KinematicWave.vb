@@ -528,7 +528,7 @@ Public Class KinematicWave : Inherits SolutionModel
   Friend Overrides Function LocateStream(ByVal timestep As Timestep, _
                 ByRef KLB As Integer, ByRef KRB As Integer, ByRef ForceFER As Boolean) As Boolean
     Dim ans As Boolean = False
-    Dim sCdde As String = "KinematicWave:LocateStream()"
+    Dim ProcName As String = "KinematicWave:LocateStream()"
     ForceFER = False
     Dim CellCount As Integer
     Dim NodeCount As Integer
@@ -819,10 +819,10 @@ Public Class KinematicWave : Inherits SolutionModel
       End If
       ' This keeps the method prefix from being added twice when a nested failure is thrown
       ' again.
-      If ex.Message.StartsWith(sCdde) Then
+      If ex.Message.StartsWith(ProcName) Then
         mErrMsg = ex.Message
       Else
-        mErrMsg = sCdde & " - " & ex.Message
+        mErrMsg = ProcName & " - " & ex.Message
       End If
       Throw New Exception(mErrMsg)
     End Try
