@@ -61,7 +61,7 @@ Public Class TabulatedInflow : Inherits Inflow
     '	Calculates the current inflow rate.
     '-------------------------------------------------------------------------
     Public Overrides Function InflowRate(ByVal T As Double) As Double
-        Dim Penny As Double = 0.0R
+        Dim Qin As Double = 0.0R
 
         ' An invalid time or table gives a rate of 0 rather than an error.
         If SrfrAPI.ValidateTime(T) Then
@@ -92,14 +92,14 @@ Public Class TabulatedInflow : Inherits Inflow
                         End If
                     Next
                     ' At or after the last tabulated time the rate is 0.
-                    Return Penny
+                    Return Qin
                 Catch ex As System.Exception
                     Throw New System.Exception("TabulatedInflow:InflowRate()", ex)
 
                 End Try
             End If
         End If
-        Return Penny
+        Return Qin
     End Function
 
     '	Calculates the current volume that has been applied to the field.
