@@ -139,17 +139,17 @@ Public Class ModifiedKostiakov
     ByRef C As Double, ByRef Z As Double, ByRef dZdT As Double, ByRef Dlimit As Double)
         Try
             Dim dist As Double = node.X
-            Dim p As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
-            Dim I As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
-            Dim bValue As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
+            Dim locK As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
+            Dim locA As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
+            Dim locB As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
             C = VaryByLoc.Interpolate(dist, "c (mm)", mDistInterpolation, uRow, dRow)
             Dlimit = VaryByLoc.Interpolate(dist, "Limit (mm)", mDistInterpolation, uRow, dRow)
             If (SrfrAPI.Optimized) Then
-                SrfrAPI.InfiltrationPropertiesMK(node.Tau, p, I, bValue, C, Z, dZdT)
+                SrfrAPI.InfiltrationPropertiesMK(node.Tau, locK, locA, locB, C, Z, dZdT)
                 Return
             End If
-            Z = SrfrAPI.InfiltrationDepthMK(node.Tau, p, I, bValue, C)
-            dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, p, I, bValue)
+            Z = SrfrAPI.InfiltrationDepthMK(node.Tau, locK, locA, locB, C)
+            dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, locK, locA, locB)
         Catch ex As Exception
             ' The original exception stays as InnerException; the message only names this method.
             Throw New Exception("ModifiedKostiakov:InfiltrationProperties()", ex)
@@ -170,11 +170,11 @@ Public Class ModifiedKostiakov
         Dim z As Double = Double.NaN
         Dim dist As Double = node.X
         Try
-            Dim p As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
-            Dim I As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
-            Dim bValue As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
+            Dim locK As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
+            Dim locA As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
+            Dim locB As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
             Dim cValue As Double = VaryByLoc.Interpolate(dist, "c (mm)", mDistInterpolation, uRow, dRow)
-            z = SrfrAPI.InfiltrationDepthMK(node.Tau, p, I, bValue, cValue)
+            z = SrfrAPI.InfiltrationDepthMK(node.Tau, locK, locA, locB, cValue)
         Catch ex As Exception
             Throw New Exception("ModifiedKostiakov:InfiltrationDepth()", ex)
         End Try
@@ -192,11 +192,11 @@ Public Class ModifiedKostiakov
         Dim dist As Double = node.X
         Try
             ' c is interpolated here but never passed on, because the rate call takes no c.
-            Dim p As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
-            Dim I As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
-            Dim bValue As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
+            Dim locK As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
+            Dim locA As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
+            Dim locB As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
             Dim cValue As Double = VaryByLoc.Interpolate(dist, "c (mm)", mDistInterpolation, uRow, dRow)
-            dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, p, I, bValue)
+            dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, locK, locA, locB)
         Catch ex As Exception
             Throw New Exception("ModifiedKostiakov:InfiltrationRate()", ex)
         End Try
@@ -215,11 +215,11 @@ Public Class ModifiedKostiakov
         Dim timeTau As Double = Double.NaN
         Dim dist As Double = node.X
         Try
-            Dim p As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
-            Dim I As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
-            Dim bValue As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
+            Dim locK As Double = VaryByLoc.Interpolate(dist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
+            Dim locA As Double = VaryByLoc.Interpolate(dist, "a", mDistInterpolation, uRow, dRow)
+            Dim locB As Double = VaryByLoc.Interpolate(dist, "b (m/s)", mDistInterpolation, uRow, dRow)
             Dim cValue As Double = VaryByLoc.Interpolate(dist, "c (mm)", mDistInterpolation, uRow, dRow)
-            timeTau = SrfrAPI.InfiltrationTimeMK(node.Z, p, I, bValue, cValue)
+            timeTau = SrfrAPI.InfiltrationTimeMK(node.Z, locK, locA, locB, cValue)
         Catch ex As Exception
             Throw New Exception("ModifiedKostiakov:InfiltrationTime()", ex)
         End Try
