@@ -516,7 +516,7 @@ Public Class ProfileViewer
     ''' <summary>
     ''' Resizing redraws through UpdateUI without recomputing the axis range.
     ''' </summary>
-    Private Sub HydrographViewer_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
+    Private Sub ProfileViewer_Resize(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Resize
         UpdateUI()
     End Sub
 
