@@ -1185,7 +1185,7 @@ Partial Public Class StreamViewer
         Return MyBase.ProcessCmdKey(msg, keyData)
     End Function
 
-    Private Sub CopyDataContextItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CopyGraphDataContextItem.Click
+    Private Sub CopyGraphDataContextItem_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles CopyGraphDataContextItem.Click
         CopyDataToClipboard()
     End Sub
 
