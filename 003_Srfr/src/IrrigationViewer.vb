@@ -557,10 +557,10 @@ Public Class IrrigationViewer
                 ' For advance and readvance streams, a dotted line runs from the LastNode of the
                 ' stream straight down to time zero.
                 If (mSelectedStream.RBFLG = SolutionModel.RBFLGS.Advance) Or (mSelectedStream.RBFLG = SolutionModel.RBFLGS.Readvance) Then
-                    Dim firstNode As Node = mSelectedStream.LastNode
-                    If firstNode IsNot Nothing Then
-                        Dim x As Single = firstNode.X
-                        Dim t As Single = firstNode.T
+                    Dim lastNode As Node = mSelectedStream.LastNode
+                    If lastNode IsNot Nothing Then
+                        Dim x As Single = lastNode.X
+                        Dim t As Single = lastNode.T
                         Dim startPoint As New PointF(x, t)
                         Dim endPoint As New PointF(x, 0)
                         Dim linePen As New Pen(Color.DarkBlue, 1)
