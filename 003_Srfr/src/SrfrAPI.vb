@@ -1296,7 +1296,7 @@ Public Class SrfrAPI
                 If 0 < VegDensity Then
                     ' Vegetation drag VegDensity/(2*g*A), with g = 9.80665, is added to CD. Its
                     ' derivative is -cf*B/A because dA/dY = B.
-                    Dim cf As Double = VegDensity / (9.80665 * 2 * A)
+                    Dim cf As Double = VegDensity / (G * 2 * A)
                     CD = CD + cf
                     dCDdY = dCDdY - cf * BdY
                 End If
@@ -1354,7 +1354,7 @@ Public Class SrfrAPI
 
                 ' t1 = 6.06*Sqrt(g) scales the log law. Every Sayre-Chi routine computes it the
                 ' same way.
-                t1 = 6.06 * Math.Sqrt(9.80665)
+                t1 = 6.06 * Math.Sqrt(G)
                 t3 = A / P
 
                 ' Chi is clipped to 0.8*RH, so Log10(RH/Chi) is at least Log10(1.25), about 0.097,
@@ -1382,7 +1382,7 @@ Public Class SrfrAPI
                 End If
 
                 If 0 < VegDensity Then
-                    Dim cf As Double = VegDensity / (9.80665 * 2 * A)
+                    Dim cf As Double = VegDensity / (G * 2 * A)
                     CD = CD + cf
                     dCDdY = dCDdY - cf * BdY
                 End If
@@ -1438,7 +1438,7 @@ Public Class SrfrAPI
                 dCDdY = CD * (PdY - 2 * BdY)
 
                 If 0 < VegDensity Then
-                    Dim cf As Double = VegDensity / (9.80665 * 2 * A)
+                    Dim cf As Double = VegDensity / (G * 2 * A)
                     CD = CD + cf
                     dCDdY = dCDdY - cf * BdY
                 End If
@@ -1484,7 +1484,7 @@ Public Class SrfrAPI
             myCD = (1 / (ReF ^ 2 * AY * RH))
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCD += cf
             End If
         End If
@@ -1530,7 +1530,7 @@ Public Class SrfrAPI
 
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCDdY -= cf * BdY
             End If
 
@@ -1545,7 +1545,7 @@ Public Class SrfrAPI
         ' A dry section (AY or WP not positive) returns Double.MaxValue here, not 0 as the Manning
         ' and Chezy drag functions do.
         Dim myCD As Double = Double.MaxValue
-        Dim t1 As Double = 6.06 * Math.Sqrt(9.80665)
+        Dim t1 As Double = 6.06 * Math.Sqrt(G)
         If 0 < AY And 0 < WP Then
             Dim t3 As Double = AY / WP
             If Chi > t3 * 0.8 Then Chi = t3 * 0.8
@@ -1556,7 +1556,7 @@ Public Class SrfrAPI
             End If
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCD += cf
             End If
         End If
@@ -1571,7 +1571,7 @@ Public Class SrfrAPI
         'Roughness of Sayre and Chi local variable object
 
         Dim myCDdY As Double = 0
-        Dim t1 As Double = 6.06 * Math.Sqrt(9.80665)
+        Dim t1 As Double = 6.06 * Math.Sqrt(G)
 
         If 0 < AY And 0 < WP Then
             Dim BdY As Double = B / AY
@@ -1589,7 +1589,7 @@ Public Class SrfrAPI
             End If
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCDdY = myCDdY - cf * BdY
             End If
         End If
@@ -1612,7 +1612,7 @@ Public Class SrfrAPI
             Dim RH As Double = AY / WP
             myCD = (1 / (ChezyC ^ 2 * AY * RH))
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCD += cf
             End If
         End If
@@ -1644,7 +1644,7 @@ Public Class SrfrAPI
             myCDdY = CD * (PdY - 2 * BdY)
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 myCDdY -= cf * BdY
             End If
         End If
@@ -1672,7 +1672,7 @@ Public Class SrfrAPI
             Dim CD As Double = (1 / (ReF ^ 2 * AY * RH))
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 CD += cf
             End If
 
@@ -1722,7 +1722,7 @@ Public Class SrfrAPI
             myCNVdY = myCNV * ReFdY
 
             If 0 < VegDensity Then
-                Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                Dim cf As Double = VegDensity / (G * 2 * AY)
                 CD = CD + cf
                 CnVdY = CnVdY - cf * BdY
                 myCNV = Math.Sqrt(AY / CD)
@@ -1737,7 +1737,7 @@ Public Class SrfrAPI
                                     Optional ByVal VegDensity As Double = 0) As Double
 
         Dim myCNV As Double = 0
-        Dim t1 As Double = 6.06 * Math.Sqrt(9.80665)
+        Dim t1 As Double = 6.06 * Math.Sqrt(G)
         If 0 < AY And 0 < WP Then
             Dim t3 As Double = AY / WP
             If Chi > t3 * 0.8 Then Chi = t3 * 0.8
@@ -1749,7 +1749,7 @@ Public Class SrfrAPI
                 Dim ut As Double = 1 / (URough ^ 2 * AY * t3)
 
                 If 0 < VegDensity Then
-                    Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                    Dim cf As Double = VegDensity / (G * 2 * AY)
                     ut += cf
                 End If
 
@@ -1765,7 +1765,7 @@ Public Class SrfrAPI
                                         ByVal Chi As Double, _
                                         Optional ByVal VegDensity As Double = 0) As Double
         Dim myCNVdY As Double = 0
-        Dim t1 As Double = 6.06 * Math.Sqrt(9.80665)
+        Dim t1 As Double = 6.06 * Math.Sqrt(G)
         If 0 < AY And 0 < WP Then
             Dim BdY As Double = B / AY
             Dim PdY As Double = dWPdY / WP
@@ -1784,7 +1784,7 @@ Public Class SrfrAPI
                 Dim utdy As Double = ut * (BdY - 2 * myCNVdY / MyCNV)
 
                 If 0 < VegDensity Then
-                    Dim cf As Double = VegDensity / (9.80665 * 2 * AY)
+                    Dim cf As Double = VegDensity / (G * 2 * AY)
                     ut += cf
                     utdy -= cf * BdY
                     MyCNV = Math.Sqrt(AY / ut)
