@@ -356,12 +356,12 @@ Public MustInherit Class SolutionModel
             ' NaN marks WPUP as not yet computed. It is computed once, capped at the width, and
             ' reused on every later call for this instance.
             If Double.IsNaN(WPUP) Then
-               Dim V0 As Double = mInflow.NominalAverageInflowRate / mPlat.FurrowsPerSet
-               Dim Q0 As Double
+               Dim Q0 As Double = mInflow.NominalAverageInflowRate / mPlat.FurrowsPerSet
                Dim Y0 As Double
                Dim AY0 As Double
-               Dim TCO As Double
-               mPlat.UpstreamParameters(V0, Q0, Y0, AY0, WPUP, TCO)
+               Dim R0 As Double
+               Dim Sf0 As Double
+               mPlat.UpstreamParameters(Q0, Y0, AY0, R0, WPUP, Sf0)
                If WPUP > mPlat.Width Then
                   Debug.WriteLine("Limiting representative upstream wetted perimeter to border width")
                   WPUP = mPlat.Width
