@@ -96,7 +96,7 @@ Imports System.Runtime.Serialization
          Dim lastName As String = " "
          Dim eachContour As Object
          For Each eachContour In MajorContours
-            If CType(eachContour.GetType, Type) Is GetType(ContourPolygons) Then
+            If eachContour.GetType Is GetType(ContourPolygons) Then
                Dim eachCP As ContourPolygons = CType(eachContour, ContourPolygons)
                If lastName <> eachCP.Name Then
                   lastName = eachCP.Name
@@ -216,7 +216,7 @@ Imports System.Runtime.Serialization
          If Not mValueNames Is Nothing Then
             If (0 <= idx And idx < mValueNames.Count) Then
                Dim val As Object = mValueNames(idx)
-               If CType(val.GetType, Type) Is GetType(String) Then
+               If val.GetType Is GetType(String) Then
                   Return DirectCast(val, String)
                End If
             End If
@@ -334,7 +334,7 @@ EH:
             If Not (sansError And pt.HasError) Then
                If (0 <= idx And idx < pt.Z.Count) Then
                   Dim anz As Object = pt.Z(idx)
-                  If CType(anz.GetType, Type) Is GetType(SingleParameter) Then
+                  If anz.GetType Is GetType(SingleParameter) Then
                      Dim sp As SingleParameter = CType(anz, SingleParameter)
                      If min > sp.Value Then min = sp.Value
                      If max < sp.Value Then max = sp.Value
@@ -419,14 +419,14 @@ EH:
                         For i As Integer = 0 To countZ - 1
                            Dim o1 As Object = arrZ(i)
                            Dim anz1 As SingleParameter
-                           If CType(o1.GetType, Type) Is GetType(SingleParameter) Then
+                           If o1.GetType Is GetType(SingleParameter) Then
                               anz1 = CType(o1, SingleParameter)
                            Else
                               Return False
                            End If
                            Dim o2 As Object = pointZ(i)
                            Dim anz2 As SingleParameter
-                           If CType(o2.GetType, Type) Is GetType(SingleParameter) Then
+                           If o2.GetType Is GetType(SingleParameter) Then
                               anz2 = CType(o2, SingleParameter)
                            Else
                               Return False

@@ -18,7 +18,7 @@ Public Class ContourParameter
 #Region "Properties"
     Public Property Value() As ContourGrid
         Get
-            Return CType(mValue, ContourGrid)
+            Return mValue
         End Get
         Set(ByVal Value As ContourGrid)
             mValue = Value
@@ -26,7 +26,7 @@ Public Class ContourParameter
     End Property
     Public Property TuningPoint() As ContourPoint
         Get
-            Return CType(mTuningPoint, ContourPoint)
+            Return mTuningPoint
         End Get
         Set(ByVal Value As ContourPoint)
             mTuningPoint = Value
@@ -34,7 +34,7 @@ Public Class ContourParameter
     End Property
     Public Property ContourPoint() As ContourPoint
         Get
-            Return CType(mContourPoint, ContourPoint)
+            Return mContourPoint
         End Get
         Set(ByVal Value As ContourPoint)
             mContourPoint = Value

@@ -108,13 +108,13 @@ Friend Class Plat
         If mInfiltration.GetType() Is GetType(ModifiedKostiakov) Or _
            mInfiltration.GetType().IsSubclassOf(GetType(ModifiedKostiakov)) Then
 
-            Dim MK As ModifiedKostiakov = CType(CObj(mInfiltration), ModifiedKostiakov)
+            Dim MK As ModifiedKostiakov = CType(mInfiltration, ModifiedKostiakov)
             A = MK.a
 
         ElseIf mInfiltration.GetType() Is GetType(BranchFunction) Or _
                mInfiltration.GetType().IsSubclassOf(GetType(BranchFunction)) Then
 
-            Dim BF As BranchFunction = CType(CObj(mInfiltration), BranchFunction)
+            Dim BF As BranchFunction = CType(mInfiltration, BranchFunction)
             A = BF.a
 
         End If

@@ -762,28 +762,28 @@ Partial Public Class StreamViewer
                 ' as DRCDYL, or the loop throws.
                 For index = 0 To mSelectedIteration.DRCDYL.Length - 1
                     Dim row As DataRow = mEQStable.NewRow
-                    row.Item(sDRCDYL) = CType(mSelectedIteration.DRCDYL(index), Double)
-                    row.Item(sDRCDQL) = CType(mSelectedIteration.DRCDQL(index), Double)
-                    row.Item(sDRCDYR) = CType(mSelectedIteration.DRCDYR(index), Double)
-                    row.Item(sDRCDQR) = CType(mSelectedIteration.DRCDQR(index), Double)
-                    row.Item(sDRCDPS) = CType(mSelectedIteration.DRCDPS(index), Double)
-                    rowRC = CType(mSelectedIteration.RC(index), Double)
+                    row.Item(sDRCDYL) = mSelectedIteration.DRCDYL(index)
+                    row.Item(sDRCDQL) = mSelectedIteration.DRCDQL(index)
+                    row.Item(sDRCDYR) = mSelectedIteration.DRCDYR(index)
+                    row.Item(sDRCDQR) = mSelectedIteration.DRCDQR(index)
+                    row.Item(sDRCDPS) = mSelectedIteration.DRCDPS(index)
+                    rowRC = mSelectedIteration.RC(index)
                     row.Item(sRC) = rowRC
                     totalRC += rowRC
 
-                    row.Item(sDRMDYL) = CType(mSelectedIteration.DRMDYL(index), Double)
-                    row.Item(sDRMDQL) = CType(mSelectedIteration.DRMDQL(index), Double)
-                    row.Item(sDRMDYR) = CType(mSelectedIteration.DRMDYR(index), Double)
-                    row.Item(sDRMDQR) = CType(mSelectedIteration.DRMDQR(index), Double)
-                    row.Item(sDRMDPS) = CType(mSelectedIteration.DRMDPS(index), Double)
-                    rowRM = CType(mSelectedIteration.RM(index), Double)
+                    row.Item(sDRMDYL) = mSelectedIteration.DRMDYL(index)
+                    row.Item(sDRMDQL) = mSelectedIteration.DRMDQL(index)
+                    row.Item(sDRMDYR) = mSelectedIteration.DRMDYR(index)
+                    row.Item(sDRMDQR) = mSelectedIteration.DRMDQR(index)
+                    row.Item(sDRMDPS) = mSelectedIteration.DRMDPS(index)
+                    rowRM = mSelectedIteration.RM(index)
                     row.Item(sRM) = rowRM
                     totalRM += rowRM
 
-                    rowY = CType(mSelectedIteration.DY(index), Double)
+                    rowY = mSelectedIteration.DY(index)
                     row.Item(sDY) = rowY
                     totalY += rowY
-                    rowQ = CType(mSelectedIteration.DQ(index), Double)
+                    rowQ = mSelectedIteration.DQ(index)
                     row.Item(sDQ) = rowQ
                     totalQ += rowQ
 
@@ -824,16 +824,16 @@ Partial Public Class StreamViewer
             ' This is an exact type test, so classes derived from KinematicWave hide the wavefront
             ' panel.
             If mSolutionModel.GetType Is GetType(KinematicWave) Then
-                DRSDYRvalue.Text = Format(CType(mSelectedIteration.DRSDYR, Double), OutputFormatE13)
+                DRSDYRvalue.Text = Format(mSelectedIteration.DRSDYR, OutputFormatE13)
                 DRSDYRvalue.Refresh()
 
-                DRSDQRvalue.Text = Format(CType(mSelectedIteration.DRSDQR, Double), OutputFormatE13)
+                DRSDQRvalue.Text = Format(mSelectedIteration.DRSDQR, OutputFormatE13)
                 DRSDQRvalue.Refresh()
 
-                DRSDPSvalue.Text = Format(CType(mSelectedIteration.DRSDPS, Double), OutputFormatE13)
+                DRSDPSvalue.Text = Format(mSelectedIteration.DRSDPS, OutputFormatE13)
                 DRSDPSvalue.Refresh()
 
-                RSvalue.Text = Format(CType(mSelectedIteration.RS, Double), OutputFormatE13)
+                RSvalue.Text = Format(mSelectedIteration.RS, OutputFormatE13)
                 ' RS turns pink when its magnitude exceeds the stream's RSMAX. For example, RSMAX
                 ' 1E-6 with RS -2E-6 is pink.
                 If mStream.RSMAX < Math.Abs(mSelectedIteration.RS) Then
@@ -843,7 +843,7 @@ Partial Public Class StreamViewer
                 End If
                 RSvalue.Refresh()
 
-                RSMAXvalue.Text = "(" & Format(CType(mStream.RSMAX, Double), OutputFormatE13) & ")"
+                RSMAXvalue.Text = "(" & Format(mStream.RSMAX, OutputFormatE13) & ")"
                 RSMAXvalue.Refresh()
                 WavefrontAdvancePanel.Show()
             Else
@@ -855,15 +855,15 @@ Partial Public Class StreamViewer
             ' VY and VZ are sums of the per-cell VYLR and VZLR over the selected iteration's
             ' cells.
             For Each iterationCell As Cell In mSelectedIteration.Cells
-                sumVY += CType(iterationCell.VYLR, Double)
-                sumVZ += CType(iterationCell.VZLR, Double)
+                sumVY += iterationCell.VYLR
+                sumVZ += iterationCell.VZLR
             Next
 
-            VYvalue.Text = Format(CType(sumVY, Double), OutputFormatE13)
-            VZvalue.Text = Format(CType(sumVZ, Double), OutputFormatE13)
+            VYvalue.Text = Format(sumVY, OutputFormatE13)
+            VZvalue.Text = Format(sumVZ, OutputFormatE13)
 
-            RCtotalValue.Text = Format(CType(mSelectedIteration.TotalRC, Double), OutputFormatE13)
-            RMtotalValue.Text = Format(CType(mSelectedIteration.TotalRM, Double), OutputFormatE13)
+            RCtotalValue.Text = Format(mSelectedIteration.TotalRC, OutputFormatE13)
+            RMtotalValue.Text = Format(mSelectedIteration.TotalRM, OutputFormatE13)
 
             ' Entry 0 holds the initial values, so it is not counted. For example, 5 entries read
             ' "4 Iterations".

@@ -42,7 +42,7 @@ Public Class XYmultiGraph
     ''' </summary>
     Protected mFont As Font = New Font(mFontName, mFontSize)
     Protected mBold As Font = New Font(mFont, FontStyle.Bold)
-    Protected mCourier As Font = New Font("Courier New", CSng(mFontSize))
+    Protected mCourier As Font = New Font("Courier New", mFontSize)
 
 
     Public Class Graph
@@ -67,7 +67,7 @@ Public Class XYmultiGraph
             ' mBold is built from mFont, so mFont must be replaced first.
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
-            mCourier = New Font("Courier New", CSng(mFontSize))
+            mCourier = New Font("Courier New", mFontSize)
         End Set
     End Property
     Public Property FontSize() As Single
@@ -81,7 +81,7 @@ Public Class XYmultiGraph
             mCourier.Dispose()
             mFont = New Font(mFontName, mFontSize)
             mBold = New Font(mFont, FontStyle.Bold)
-            mCourier = New Font("Courier New", CSng(mFontSize))
+            mCourier = New Font("Courier New", mFontSize)
         End Set
     End Property
 
