@@ -21,7 +21,7 @@ Public Module Utilities
   ''' background index 11 and aspect ratio 12, a size of 7.
   ''' </summary>
   Public Const GifLogicalScreenDescriptor As Integer = GifHeader + GifHeaderSize
-  Public Const GifLsdLogicalScreenWidth As Integer = &H6
+  Public Const GifLsdLogicalScreenWidth As Integer = GifLogicalScreenDescriptor
   Public Const GifLsdLogicalScreenWidthSize As Integer = 2
   Public Const GifLsdLogicalScreenHeight As Integer = GifLsdLogicalScreenWidth + GifLsdLogicalScreenWidthSize
   Public Const GifLsdLogicalScreenHeightSize As Integer = 2
@@ -48,10 +48,9 @@ Public Module Utilities
   ''' </summary>
   Public Const GifGraphicControlExtension As Integer = GifGlobalColorTable + GifGlobalColorTableSize
   ''' <summary>
-  ''' This literal equals GifGraphicControlExtension (13 + 768 = 781). The extension spans bytes
-  ''' 781-788, a size of 8.
+  ''' The extension spans bytes 781-788, a size of 8.
   ''' </summary>
-  Public Const GifGceIntroducer As Integer = &H30D
+  Public Const GifGceIntroducer As Integer = GifGraphicControlExtension
   Public Const GifGceIntroducerSize As Integer = 1
   Public Const GifGceLabel As Integer = GifGceIntroducer + GifGceIntroducerSize
   Public Const GifGceLabelSize As Integer = 1
@@ -74,10 +73,9 @@ Public Module Utilities
   ' IMAGE DESCRIPTOR Constants
   Public Const GifImageDescriptor As Integer = GifGraphicControlExtension + GifGraphicControlExtensionSize
   ''' <summary>
-  ''' This literal equals GifImageDescriptor (781 + 8 = 789). The descriptor spans bytes 789-798, a
-  ''' size of 10.
+  ''' The descriptor spans bytes 789-798, a size of 10.
   ''' </summary>
-  Public Const GifIdSeparator As Integer = 789
+  Public Const GifIdSeparator As Integer = GifImageDescriptor
   Public Const GifIdSeparatorSize As Integer = 1
   Public Const GifIdLeftPosition As Integer = GifIdSeparator + GifIdSeparatorSize
   Public Const GifIdLeftPositionSize As Integer = 2
