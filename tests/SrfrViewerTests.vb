@@ -38,7 +38,7 @@ Public Class SrfrViewerTests
     <Fact>
     Public Sub IrrigationViewerDrawsTheIrrigation()
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
+        viewer.Irrigation = StreamCellAnimationViewerTests.FinishedRun()
         Dim counts As Dictionary(Of Integer, Integer) = ColourCounts(Member(Of PictureBox)(viewer, "GraphicsFrame").Image)
         ' The cells in dark grey, the advance line in dark blue and the recession line in brown
         For Each colour As Color In {Color.DarkGray, Color.DarkBlue, Color.Brown}
@@ -52,7 +52,7 @@ Public Class SrfrViewerTests
     <InlineData(False)>
     Public Sub HydrographAndProfileViewersDrawTheChosenProperty(ByVal hydrograph As Boolean)
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
+        viewer.Irrigation = StreamCellAnimationViewerTests.FinishedRun()
         viewer.Show()
         Dim graphViewer As Form
         If hydrograph Then
@@ -77,7 +77,7 @@ Public Class SrfrViewerTests
     <Fact>
     Public Sub ViewInputsFillsTheFourGrids()
         Dim viewer As New IrrigationViewer()
-        viewer.Irrigation = SrfrViewer2Tests.FinishedRun()
+        viewer.Irrigation = StreamCellAnimationViewerTests.FinishedRun()
         viewer.Show()
         Member(Of ToolStripMenuItem)(viewer, "ViewInputsToolStripMenuItem").PerformClick()
         For Each grid As String In {"CrossSectionGridView", "InfiltrationGridView", "RoughnessGridView", "VariationsGridView"}
@@ -88,7 +88,7 @@ Public Class SrfrViewerTests
 
     <Fact>
     Public Sub MouseMoveAndClickSelectTheCellUnderTheMouse()
-        Dim irrigation As Irrigation = SrfrViewer2Tests.FinishedRun()
+        Dim irrigation As Irrigation = StreamCellAnimationViewerTests.FinishedRun()
         Dim viewer As New IrrigationViewer()
         viewer.Irrigation = irrigation
         viewer.Show()

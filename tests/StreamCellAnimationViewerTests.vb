@@ -4,7 +4,7 @@ Imports Srfr
 ''' The stream, cell and animation viewers over a finished run (the program's default inputs,
 ''' ZeroInertia with diagnostics so that streams keep their iterations).
 ''' </summary>
-Public Class SrfrViewer2Tests
+Public Class StreamCellAnimationViewerTests
 
     Private Shared mIrrigation As Irrigation
 
