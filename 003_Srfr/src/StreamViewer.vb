@@ -1099,7 +1099,7 @@ Partial Public Class StreamViewer
     ''' <summary>
     ''' This is a second Load handler, alongside StreamViewer_Load.
     ''' </summary>
-    Private Sub IrrigationViewer_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub StreamViewer_LoadTooltips(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         UpdateShowTooltips()
     End Sub
 
