@@ -251,9 +251,9 @@ Public Class SrfrAPI
                 ' left out.
                 Dim getMethod As MethodInfo = propInfo.GetGetMethod(False)
                 If Not getMethod Is Nothing Then
-                    Dim name As String = propInfo.Name
+                    Dim symbol As String = propInfo.Name
                     Dim propertyType As Type = propInfo.PropertyType
-                    Dim symbol As String = String.Empty
+                    Dim name As String = String.Empty
                     Dim unit As String = String.Empty
                     Dim access As Globals.PropAccess = Globals.PropAccess.RW
                     If propInfo.CanRead And Not propInfo.CanWrite Then
@@ -261,8 +261,8 @@ Public Class SrfrAPI
                     ElseIf propInfo.CanWrite And Not propInfo.CanRead Then
                         access = Globals.PropAccess.WO
                     End If
-                    ' Symbol and unit are passed empty for every detail built here.
-                    Dim j As New Globals.PropertyDetail(name, symbol, unit, propertyType, access, getMethod)
+                    ' Name and unit are passed empty for every detail built here.
+                    Dim j As New Globals.PropertyDetail(symbol, name, unit, propertyType, access, getMethod)
                     mNodeDetails.Add(j)
                 End If
             Next
