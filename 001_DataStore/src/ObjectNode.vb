@@ -325,10 +325,10 @@ compact:
 		If IsPath(_path) Then
 			Dim id As String = Nothing
 			Dim subpath As String = Nothing
-			SplitLast(_path, id, subpath)
-			Dim o As ObjectNode = GetObject(id)
+			SplitLast(_path, subpath, id)
+			Dim o As ObjectNode = GetObject(subpath)
 			If o IsNot Nothing Then
-				Return o.GetProperty(subpath)
+				Return o.GetProperty(id)
 			End If
 		ElseIf IsID(_path) Then
 			Dim p As PropertyNode
@@ -348,10 +348,10 @@ compact:
 		If IsPath(_path) Then
 			Dim id As String = Nothing
 			Dim subpath As String = Nothing
-			SplitLast(_path, id, subpath)
-			Dim o As ObjectNode = GetObject(id)
+			SplitLast(_path, subpath, id)
+			Dim o As ObjectNode = GetObject(subpath)
 			If o IsNot Nothing Then
-				Return o.AddProperty(subpath, _symbol, _parameter, _queryOnly)
+				Return o.AddProperty(id, _symbol, _parameter, _queryOnly)
 			End If
 		ElseIf IsID(_path) Then
 			Dim p As PropertyNode = GetProperty(_path)
