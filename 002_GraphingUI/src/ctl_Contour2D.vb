@@ -298,7 +298,7 @@ Public Class ctl_Contour2D
     ''' <summary>
     ''' Appends to mClipboardText, so callers clear it first. Writes a header of column, row and
     ''' parameter names with units taken from point (0,0), then one tab-separated line per point,
-    ''' with LF endings. The outer loop runs over rows (dimension 1) and the inner loop over columns
+    ''' with LF endings. The outer loop runs over columns (dimension 1) and the inner loop over rows
     ''' (dimension 0). If the grid fails validation, nothing is appended.
     ''' </summary>
     Protected Sub CopyContourGridAsText( _
@@ -330,9 +330,9 @@ Public Class ctl_Contour2D
 
                 Dim row As Integer
                 Dim col As Integer
-                For row = 0 To points.GetUpperBound(1)
-                    For col = 0 To points.GetUpperBound(0)
-                        With points(col, row)
+                For col = 0 To points.GetUpperBound(1)
+                    For row = 0 To points.GetUpperBound(0)
+                        With points(row, col)
                             ' You must use 'SingleParameter' here rather than 'Parameter' because
                             '  Iff(,,,) does not return the proper polymorphic value for subtypes
                             '  depending on which object is passed in.
@@ -661,8 +661,8 @@ Public Class ctl_Contour2D
         Dim pointRadius As Integer = (pointDiameter + 1) \ 2
 
         ' These are upper bounds, not counts, so the loops run up to and including them.
-        Dim numberColumns As Integer = mContourGrid.PointArray.GetUpperBound(0)
-        Dim numberRows As Integer = mContourGrid.PointArray.GetUpperBound(1)
+        Dim numberRows As Integer = mContourGrid.PointArray.GetUpperBound(0)
+        Dim numberColumns As Integer = mContourGrid.PointArray.GetUpperBound(1)
 
         Try
 
@@ -672,11 +672,11 @@ Public Class ctl_Contour2D
             Dim mathY As Double
             Dim canvasX As Integer
             Dim canvasY As Integer
-            For columnIndex = 0 To numberColumns
-                For rowIndex = 0 To numberRows
+            For rowIndex = 0 To numberRows
+                For columnIndex = 0 To numberColumns
 
-                    mathX = mContourGrid.Point(columnIndex, rowIndex).X.Value
-                    mathY = mContourGrid.Point(columnIndex, rowIndex).Y.Value
+                    mathX = mContourGrid.Point(rowIndex, columnIndex).X.Value
+                    mathY = mContourGrid.Point(rowIndex, columnIndex).Y.Value
                     ' Maps data to pixels, flipping Y so that larger values are drawn higher. With
                     ' a zero range the division gives infinity or NaN, CInt throws, and the catch
                     ' skips the remaining points.
