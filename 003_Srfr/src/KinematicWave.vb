@@ -544,7 +544,7 @@ Public Class KinematicWave : Inherits SolutionModel
     Dim PrevTimestep As Timestep
     Dim prev As Node
     Dim node2 As Node
-    Dim foldNode As Node
+    Dim ScanNode As Node
     Try
       Tp1 = timestep.T
       Q0 = mInflow.InflowRate(Tp1) / mPlat.FurrowsPerSet
@@ -770,18 +770,18 @@ Public Class KinematicWave : Inherits SolutionModel
               If KLB = 0 And 0.0 < Q0 Then
                 ans = True
               Else
-                Dim FldCount As Integer = 0
-                For ZoneOfInterest As Integer = KLB To KRB
-                  foldNode = Nodes(ZoneOfInterest)
-                  ' Count columns with a fold
-                  If 0.002 <= foldNode.Y Then
+                Dim NStrmShallow As Integer = 0
+                For NodeID As Integer = KLB To KRB
+                  ScanNode = Nodes(NodeID)
+                  ' Count nodes at least 2·mYmin but less than 2 mm deep
+                  If 0.002 <= ScanNode.Y Then
                     ans = True
                     Exit For
-                  ElseIf mYmin * 2 <= foldNode.Y Then
-                    FldCount += 1
+                  ElseIf mYmin * 2 <= ScanNode.Y Then
+                    NStrmShallow += 1
                   End If
                 Next
-                If (KRB - KLB) / 2.0 < FldCount Then
+                If (KRB - KLB) / 2.0 < NStrmShallow Then
                   ans = True
                 End If
               End If
