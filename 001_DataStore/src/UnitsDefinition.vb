@@ -23,10 +23,9 @@ Public Module UnitsDefinition
     ''' <summary>
     ''' Each family is a contiguous block bracketed by its XxxLow and XxxHigh aliases, which
     ''' share values with the family's first and last real members. Every member's numeric value
-    ''' is used as an index into UnitsText, UnitsFormat, SiPrecision and UnitPrecision. SiValue,
-    ''' UnitValue and UnitStrings also test hard-coded integer ranges, from Meters = 2 through
-    ''' Fraction = 83. Inserting or reordering a member therefore shifts every later value, and
-    ''' all of those places need matching edits. Within a family the metric members come first,
+    ''' is used as an index into UnitsText, UnitsFormat, SiPrecision and UnitPrecision. Inserting
+    ''' or reordering a member therefore shifts every later value, and all of those tables need
+    ''' matching edits. Within a family the metric members come first,
     ''' and the Low member is what SiUnits reports as the family's internal unit.
     ''' </summary>
     Public Enum Units
@@ -910,132 +909,132 @@ Public Module UnitsDefinition
 
         Select Case _units
             Case Units.None
-                _lowUnits = 0
-                _highUnits = 0
+                _lowUnits = Units.None
+                _highUnits = Units.None
 
             Case Units.Text
-                _lowUnits = 1
-                _highUnits = 1
+                _lowUnits = Units.Text
+                _highUnits = Units.Text
 
             Case Units.LengthLow To Units.LengthHigh
-                _lowUnits = 2
-                _highUnits = 3
+                _lowUnits = Units.LengthLow
+                _highUnits = Units.LengthHigh
 
             Case Units.DepthLow To Units.DepthHigh
-                _lowUnits = 4
-                _highUnits = 6
+                _lowUnits = Units.DepthLow
+                _highUnits = Units.DepthHigh
 
             Case Units.ParticleLow To Units.ParticleHigh
-                _lowUnits = 7
-                _highUnits = 7
+                _lowUnits = Units.ParticleLow
+                _highUnits = Units.ParticleHigh
 
             Case Units.AreaLow To Units.AreaHigh
-                _lowUnits = 8
-                _highUnits = 13
+                _lowUnits = Units.AreaLow
+                _highUnits = Units.AreaHigh
 
             Case Units.SideSlopeLow To Units.SideSlopeHigh
-                _lowUnits = 14
-                _highUnits = 14
+                _lowUnits = Units.SideSlopeLow
+                _highUnits = Units.SideSlopeHigh
 
             Case Units.SlopeLow To Units.SlopeHigh
-                _lowUnits = 15
-                _highUnits = 18
+                _lowUnits = Units.SlopeLow
+                _highUnits = Units.SlopeHigh
 
             Case Units.VelocityLow To Units.VelocityHigh
-                _lowUnits = 22
-                _highUnits = 29
+                _lowUnits = Units.VelocityLow
+                _highUnits = Units.VelocityHigh
 
             Case Units.FlowRateLow To Units.FlowRateHigh
-                _lowUnits = 34
-                _highUnits = 38
+                _lowUnits = Units.FlowRateLow
+                _highUnits = Units.FlowRateHigh
 
             Case Units.WaterCostLow To Units.WaterCostAreaHigh
-                _lowUnits = 30
-                _highUnits = 31
+                _lowUnits = Units.WaterCostLow
+                _highUnits = Units.WaterCostAreaHigh
 
             Case Units.WaterCostVolumeLow To Units.WaterCostVolumeHigh
-                _lowUnits = 32
-                _highUnits = 33
+                _lowUnits = Units.WaterCostVolumeLow
+                _highUnits = Units.WaterCostVolumeHigh
 
             Case Units.TimeLow To Units.TimeHigh
-                _lowUnits = 19
-                _highUnits = 21
+                _lowUnits = Units.TimeLow
+                _highUnits = Units.TimeHigh
 
             Case Units.DragLow To Units.DragHigh
-                _lowUnits = 39
-                _highUnits = 40
+                _lowUnits = Units.DragLow
+                _highUnits = Units.DragHigh
 
             Case Units.PercentLow To Units.PercentHigh
-                _lowUnits = 41
-                _highUnits = 41
+                _lowUnits = Units.PercentLow
+                _highUnits = Units.PercentHigh
 
             Case Units.VolumeLow To Units.VolumeHigh
-                _lowUnits = 42
-                _highUnits = 47
+                _lowUnits = Units.VolumeLow
+                _highUnits = Units.VolumeHigh
 
             Case Units.CapacityLow To Units.CapacityHigh
-                _lowUnits = 48
-                _highUnits = 49
+                _lowUnits = Units.CapacityLow
+                _highUnits = Units.CapacityHigh
 
             Case Units.MassLow To Units.MassHigh
-                _lowUnits = 50
-                _highUnits = 53
+                _lowUnits = Units.MassLow
+                _highUnits = Units.MassHigh
 
             Case Units.FlowRateMassLow To Units.FlowRateMassHigh
-                _lowUnits = 54
-                _highUnits = 58
+                _lowUnits = Units.FlowRateMassLow
+                _highUnits = Units.FlowRateMassHigh
 
             Case Units.KinematicViscosityLow To Units.KinematicViscosityHigh
-                _lowUnits = 59
-                _highUnits = 59
+                _lowUnits = Units.KinematicViscosityLow
+                _highUnits = Units.KinematicViscosityHigh
 
             Case Units.MassDensityLow To Units.MassDensityHigh
-                _lowUnits = 60
-                _highUnits = 61
+                _lowUnits = Units.MassDensityLow
+                _highUnits = Units.MassDensityHigh
 
             Case Units.MassAreaLow To Units.MassAreaHigh
-                _lowUnits = 62
-                _highUnits = 63
+                _lowUnits = Units.MassAreaLow
+                _highUnits = Units.MassAreaHigh
 
             Case Units.MassLengthLow To Units.MassLengthHigh
-                _lowUnits = 64
-                _highUnits = 66
+                _lowUnits = Units.MassLengthLow
+                _highUnits = Units.MassLengthHigh
 
             Case Units.PressureLow To Units.PressureHigh
-                _lowUnits = 67
-                _highUnits = 67
+                _lowUnits = Units.PressureLow
+                _highUnits = Units.PressureHigh
 
             Case Units.TonsLow To Units.TonsHigh
-                _lowUnits = 68
-                _highUnits = 69
+                _lowUnits = Units.TonsLow
+                _highUnits = Units.TonsHigh
 
             Case Units.TonsAreaLow To Units.TonsAreaHigh
-                _lowUnits = 70
-                _highUnits = 71
+                _lowUnits = Units.TonsAreaLow
+                _highUnits = Units.TonsAreaHigh
 
             Case Units.ConcentrationLow To Units.ConcentrationHigh
-                _lowUnits = 72
-                _highUnits = 74
+                _lowUnits = Units.ConcentrationLow
+                _highUnits = Units.ConcentrationHigh
 
             Case Units.TemperatureLow To Units.TemperatureHigh
-                _lowUnits = 75
-                _highUnits = 76
+                _lowUnits = Units.TemperatureLow
+                _highUnits = Units.TemperatureHigh
 
             Case Units.SlownessLow To Units.SlownessHigh
-                _lowUnits = 77
-                _highUnits = 77
+                _lowUnits = Units.SlownessLow
+                _highUnits = Units.SlownessHigh
 
             Case Units.KostiakovLow To Units.KostiakovHigh
-                _lowUnits = 78
-                _highUnits = 80
+                _lowUnits = Units.KostiakovLow
+                _highUnits = Units.KostiakovHigh
 
             Case Units.ConcentrationLengthLow To Units.ConcentrationLengthHigh
-                _lowUnits = 81
-                _highUnits = 82
+                _lowUnits = Units.ConcentrationLengthLow
+                _highUnits = Units.ConcentrationLengthHigh
 
             Case Units.FractionLow To Units.FractionHigh
-                _lowUnits = 83
-                _highUnits = 83
+                _lowUnits = Units.FractionLow
+                _highUnits = Units.FractionHigh
 
             ' LowLimit, HighLimit or any other value outside the families gets the whole label
             ' table, including both empty entries.
@@ -2116,26 +2115,24 @@ Public Module UnitsDefinition
     ''' </summary>
     Public Function SiValue(ByVal _unitValue As Double, ByVal _units As Units) As Double
 
-        ' The integer bounds are the enum values of each family's Low and High members,
-        ' written as literals. They must be edited by hand whenever the Units enum is
-        ' renumbered. The branches do not overlap except for the area case below, so their
-        ' order matters only there.
-        If 2 <= _units And _units <= 3 Then '  LengthLow To Units.LengthHigh		'  m / ft
+        ' The bounds are each family's Low and High members. The branches do not overlap
+        ' except for the area case below, so their order matters only there.
+        If Units.LengthLow <= _units And _units <= Units.LengthHigh Then '  m / ft
             Return SiLength(_unitValue, _units)
 
-        ElseIf 4 <= _units And _units <= 6 Then '  DepthLow To Units.DepthHigh		'  mm / cm / in
+        ElseIf Units.DepthLow <= _units And _units <= Units.DepthHigh Then '  mm / cm / in
             Return SiDepth(_unitValue, _units)
 
-        ElseIf 7 <= _units And _units <= 7 Then ' ParticleLow To ParticleHigh  ' microns
+        ElseIf Units.ParticleLow <= _units And _units <= Units.ParticleHigh Then ' microns
             Return SiParticle(_unitValue, _units)
 
-        ElseIf 41 <= _units And _units <= 41 Then '  PercentLow To _ PercentHigh
+        ElseIf Units.PercentLow <= _units And _units <= Units.PercentHigh Then
             Return SiPercent(_unitValue, _units)
 
-        ElseIf 19 <= _units And _units <= 21 Then '  TimeLow To Units.TimeHigh		' Seconds / Minutes / Hours
+        ElseIf Units.TimeLow <= _units And _units <= Units.TimeHigh Then ' Seconds / Minutes / Hours
             Return SiTime(_unitValue, _units)
 
-        ElseIf 34 <= _units And _units <= 38 Then '  FlowRateLow To Units.FlowRateHigh ' cms / lps / lpm / cfs / gpm
+        ElseIf Units.FlowRateLow <= _units And _units <= Units.FlowRateHigh Then ' cms / lps / lpm / cfs / gpm
             Return SiFlowRate(_unitValue, _units)
 
         ElseIf _units = Units.AreaLow Or _units = Units.SquareFeet _
@@ -2145,70 +2142,70 @@ Public Module UnitsDefinition
             ' give the same result; for example, 10.76391 ft² becomes 1 m² either way.
             Return SiFlowArea(_unitValue, _units)
 
-        ElseIf 8 <= _units And _units <= 13 Then '  AreaLow To Units.AreaHigh		'  m^2 - Hectares - ft^2 - mi^2 - acres
+        ElseIf Units.AreaLow <= _units And _units <= Units.AreaHigh Then '  m^2 - Hectares - ft^2 - mi^2 - acres
             Return SiArea(_unitValue, _units)
 
-        ElseIf 15 <= _units And _units <= 18 Then '  SlopeLow To SlopeHigh 
+        ElseIf Units.SlopeLow <= _units And _units <= Units.SlopeHigh Then
             Return SiSlope(_unitValue, _units)
 
-        ElseIf 22 <= _units And _units <= 29 Then '  VelocityLow To Units.VelocityHigh		'  
+        ElseIf Units.VelocityLow <= _units And _units <= Units.VelocityHigh Then
             Return SiVelocity(_unitValue, _units)
 
-        ElseIf 30 <= _units And _units <= 31 Then '  WaterCostLow To Units.WaterCostAreaHigh	'  $/Ha - $/Ac
+        ElseIf Units.WaterCostLow <= _units And _units <= Units.WaterCostAreaHigh Then '  $/Ha - $/Ac
             Return SiWaterCostArea(_unitValue, _units)
 
-        ElseIf 32 <= _units And _units <= 33 Then '  WaterCostVolumeLow To  Units.WaterCostVolumeHigh	'  $/ML - $/Ac-foot
+        ElseIf Units.WaterCostVolumeLow <= _units And _units <= Units.WaterCostVolumeHigh Then '  $/ML - $/Ac-foot
             Return SiWaterCostVolume(_unitValue, _units)
 
-        ElseIf 42 <= _units And _units <= 47 Then '  VolumeLow To Units.VolumeHigh
+        ElseIf Units.VolumeLow <= _units And _units <= Units.VolumeHigh Then
             Return SiVolume(_unitValue, _units)
 
-        ElseIf 39 <= _units And _units <= 40 Then '  DragLow To Units.DragHigh
+        ElseIf Units.DragLow <= _units And _units <= Units.DragHigh Then
             Return SiDrag(_unitValue, _units)
 
-        ElseIf 48 <= _units And _units <= 49 Then '  CapacityLow To Units.CapacityHigh	'  mm/m - in/ft
+        ElseIf Units.CapacityLow <= _units And _units <= Units.CapacityHigh Then '  mm/m - in/ft
             Return SiCapacity(_unitValue, _units)
 
-        ElseIf 50 <= _units And _units <= 53 Then '  MassLow To Units.MassHigh			' kg g lb oz
+        ElseIf Units.MassLow <= _units And _units <= Units.MassHigh Then ' kg g lb oz
             Return SiMass(_unitValue, _units)
 
-        ElseIf 54 <= _units And _units <= 58 Then '  FlowRateMassLow To Units. FlowRateMassHigh	' kg/s kgs/hr g/s lb/s lbs/hr
+        ElseIf Units.FlowRateMassLow <= _units And _units <= Units.FlowRateMassHigh Then ' kg/s kgs/hr g/s lb/s lbs/hr
             Return SiFlowRateMass(_unitValue, _units)
 
-        ElseIf 59 <= _units And _units <= 59 Then '  KinematicViscosityLow To Units. KinematicViscosityHigh		' m^2/Sec
+        ElseIf Units.KinematicViscosityLow <= _units And _units <= Units.KinematicViscosityHigh Then ' m^2/Sec
             Return SiKinematicViscosity(_unitValue, _units)
 
-        ElseIf 60 <= _units And _units <= 61 Then '  MassDensityLow To Units. MassDensityHigh	' g/l  lb/ft^3
+        ElseIf Units.MassDensityLow <= _units And _units <= Units.MassDensityHigh Then ' g/l  lb/ft^3
             Return SiMassDensity(_unitValue, _units)
 
-        ElseIf 62 <= _units And _units <= 63 Then '  MassAreaLow To Units. MassAreaHigh	' kg/m^2  lb/ft^2 
+        ElseIf Units.MassAreaLow <= _units And _units <= Units.MassAreaHigh Then ' kg/m^2  lb/ft^2 
             Return SiMassArea(_unitValue, _units)
 
-        ElseIf 64 <= _units And _units <= 66 Then '  MassLengthLow To Units. MassLengthHigh		' kg/m g/m lb/ft
+        ElseIf Units.MassLengthLow <= _units And _units <= Units.MassLengthHigh Then ' kg/m g/m lb/ft
             Return SiMassLength(_unitValue, _units)
 
-        ElseIf 67 <= _units And _units <= 67 Then '  PressureLow To Units. PressureHigh	' N/M^2
+        ElseIf Units.PressureLow <= _units And _units <= Units.PressureHigh Then ' N/M^2
             Return SiPressure(_unitValue, _units)
 
-        ElseIf 68 <= _units And _units <= 69 Then '  TonsLow To Units. TonsHigh	' metric tons tons
+        ElseIf Units.TonsLow <= _units And _units <= Units.TonsHigh Then ' metric tons tons
             Return SiTons(_unitValue, _units)
 
-        ElseIf 70 <= _units And _units <= 71 Then '  TonsAreaLow To Units. TonsAreaHigh	' metric tons / ha tons / ac
+        ElseIf Units.TonsAreaLow <= _units And _units <= Units.TonsAreaHigh Then ' metric tons / ha tons / ac
             Return SiTonsArea(_unitValue, _units)
 
-        ElseIf 72 <= _units And _units <= 74 Then '  ConcentrationLow To Units. ConcentrationHigh	' l / l ml / l gal / gal
+        ElseIf Units.ConcentrationLow <= _units And _units <= Units.ConcentrationHigh Then ' l / l ml / l gal / gal
             Return SiConcentration(_unitValue, _units)
 
-        ElseIf 75 <= _units And _units <= 76 Then '  TemperatureLow To Units. TemperatureHigh	'' deg C 	deg F
+        ElseIf Units.TemperatureLow <= _units And _units <= Units.TemperatureHigh Then '' deg C 	deg F
             Return SiTemperature(_unitValue, _units)
 
-        ElseIf 77 <= _units And _units <= 77 Then '  SlownessLow To Units. SlownessHigh	' s/m
+        ElseIf Units.SlownessLow <= _units And _units <= Units.SlownessHigh Then ' s/m
             Return SiSlowness(_unitValue, _units)
 
-        ElseIf 81 <= _units And _units <= 82 Then '	ConcentrationLengthLow To Units.ConcentrationLengthHigh	' m/m ' in/in
+        ElseIf Units.ConcentrationLengthLow <= _units And _units <= Units.ConcentrationLengthHigh Then ' m/m ' in/in
             Return SiConcentrationLength(_unitValue, _units)
 
-        ElseIf 83 <= _units And _units <= 83 Then ' Fraction low to high
+        ElseIf Units.FractionLow <= _units And _units <= Units.FractionHigh Then
             Return SiFraction(_unitValue, _units)
 
         Else
@@ -2218,24 +2215,24 @@ Public Module UnitsDefinition
     End Function
 
     ''' <summary>
-    ''' Inverse of SiValue, with the same literal ranges and the same pass-through cases, so the
+    ''' Inverse of SiValue, with the same ranges and the same pass-through cases, so the
     ''' two methods must be kept in step. Kostiakov k again comes back unchanged and needs
     ''' UnitKostiakovK with the exponent.
     ''' </summary>
     Public Function UnitValue(ByVal _siValue As Double, ByVal _units As Units) As Double
-        If 2 <= _units And _units <= 3 Then '  LengthLow To LengthHigh 
+        If Units.LengthLow <= _units And _units <= Units.LengthHigh Then
             Return UnitLength(_siValue, _units)
 
-        ElseIf 4 <= _units And _units <= 6 Then '  DepthLow To DepthHigh 
+        ElseIf Units.DepthLow <= _units And _units <= Units.DepthHigh Then
             Return UnitDepth(_siValue, _units)
 
-        ElseIf 7 <= _units And _units <= 7 Then ' ParticleLow To ParticleHigh  ' microns
+        ElseIf Units.ParticleLow <= _units And _units <= Units.ParticleHigh Then ' microns
             Return UnitParticle(_siValue, _units)
 
-        ElseIf 19 <= _units And _units <= 21 Then 'TimeLow To TimeHigh 
+        ElseIf Units.TimeLow <= _units And _units <= Units.TimeHigh Then
             Return UnitTime(_siValue, _units)
 
-        ElseIf 34 <= _units And _units <= 38 Then 'FlowRateLow To Units.FlowRateHigh 
+        ElseIf Units.FlowRateLow <= _units And _units <= Units.FlowRateHigh Then
             Return UnitFlowRate(_siValue, _units)
 
         ElseIf _units = Units.AreaLow Or _units = Units.SquareFeet _
@@ -2244,73 +2241,73 @@ Public Module UnitsDefinition
             ' range is tested.
             Return UnitFlowArea(_siValue, _units)
 
-        ElseIf 8 <= _units And _units <= 13 Then 'AreaLow To Units.AreaHigh 
+        ElseIf Units.AreaLow <= _units And _units <= Units.AreaHigh Then
             Return UnitArea(_siValue, _units)
 
-        ElseIf 15 <= _units And _units <= 18 Then 'SlopeLow To SlopeHigh 
+        ElseIf Units.SlopeLow <= _units And _units <= Units.SlopeHigh Then
             Return UnitSlope(_siValue, _units)
 
-        ElseIf 41 <= _units And _units <= 41 Then '  PercentLow To _ PercentHigh
+        ElseIf Units.PercentLow <= _units And _units <= Units.PercentHigh Then
             Return UnitPercent(_siValue, _units)
 
-        ElseIf 22 <= _units And _units <= 29 Then 'VelocityLow To Units.VelocityHigh 
+        ElseIf Units.VelocityLow <= _units And _units <= Units.VelocityHigh Then
             Return UnitVelocity(_siValue, _units)
 
-        ElseIf 30 <= _units And _units <= 31 Then 'WaterCostLow To Units.WaterCostAreaHigh 
+        ElseIf Units.WaterCostLow <= _units And _units <= Units.WaterCostAreaHigh Then
             Return UnitWaterCostArea(_siValue, _units)
 
-        ElseIf 32 <= _units And _units <= 33 Then 'WaterCostVolumeLow To  Units.WaterCostVolumeHigh 
+        ElseIf Units.WaterCostVolumeLow <= _units And _units <= Units.WaterCostVolumeHigh Then
             Return UnitWaterCostVolume(_siValue, _units)
 
-        ElseIf 42 <= _units And _units <= 47 Then 'VolumeLow To Units.VolumeHigh
+        ElseIf Units.VolumeLow <= _units And _units <= Units.VolumeHigh Then
             Return UnitVolume(_siValue, _units)
 
-        ElseIf 39 <= _units And _units <= 40 Then 'DragLow To Units.DragHigh
+        ElseIf Units.DragLow <= _units And _units <= Units.DragHigh Then
             Return UnitDrag(_siValue, _units)
 
-        ElseIf 48 <= _units And _units <= 49 Then 'CapacityLow To Units.CapacityHigh 
+        ElseIf Units.CapacityLow <= _units And _units <= Units.CapacityHigh Then
             Return UnitCapacity(_siValue, _units)
 
-        ElseIf 50 <= _units And _units <= 53 Then '  MassLow To Units.MassHigh 
+        ElseIf Units.MassLow <= _units And _units <= Units.MassHigh Then
             Return UnitMass(_siValue, _units)
 
-        ElseIf 54 <= _units And _units <= 58 Then '  FlowRateMassLow To Units. FlowRateMassHigh 
+        ElseIf Units.FlowRateMassLow <= _units And _units <= Units.FlowRateMassHigh Then
             Return UnitFlowRateMass(_siValue, _units)
 
-        ElseIf 59 <= _units And _units <= 59 Then '  KinematicViscosityLow To Units. KinematicViscosityHigh		' m^2/Sec
+        ElseIf Units.KinematicViscosityLow <= _units And _units <= Units.KinematicViscosityHigh Then ' m^2/Sec
             Return UnitKinematicViscosity(_siValue, _units)
 
-        ElseIf 60 <= _units And _units <= 61 Then '  MassDensityLow To Units. MassDensityHigh	' g/l  lb/ft^3
+        ElseIf Units.MassDensityLow <= _units And _units <= Units.MassDensityHigh Then ' g/l  lb/ft^3
             Return UnitMassDensity(_siValue, _units)
 
-        ElseIf 62 <= _units And _units <= 63 Then '  MassAreaLow To Units. MassAreaHigh	' kg/m^2  lb/ft^2 
+        ElseIf Units.MassAreaLow <= _units And _units <= Units.MassAreaHigh Then ' kg/m^2  lb/ft^2 
             Return UnitMassArea(_siValue, _units)
 
-        ElseIf 64 <= _units And _units <= 66 Then '  MassLengthLow To Units. MassLengthHigh		' kg/m g/m lb/ft
+        ElseIf Units.MassLengthLow <= _units And _units <= Units.MassLengthHigh Then ' kg/m g/m lb/ft
             Return UnitMassLength(_siValue, _units)
 
-        ElseIf 67 <= _units And _units <= 67 Then '  PressureLow To Units. PressureHigh	' N/M^2
+        ElseIf Units.PressureLow <= _units And _units <= Units.PressureHigh Then ' N/M^2
             Return UnitPressure(_siValue, _units)
 
-        ElseIf 68 <= _units And _units <= 69 Then '  TonsLow To Units. TonsHigh	' metric tons tons
+        ElseIf Units.TonsLow <= _units And _units <= Units.TonsHigh Then ' metric tons tons
             Return UnitTons(_siValue, _units)
 
-        ElseIf 70 <= _units And _units <= 71 Then '  TonsAreaLow To Units. TonsAreaHigh	' metric tons / ha tons / ac
+        ElseIf Units.TonsAreaLow <= _units And _units <= Units.TonsAreaHigh Then ' metric tons / ha tons / ac
             Return UnitTonsArea(_siValue, _units)
 
-        ElseIf 72 <= _units And _units <= 74 Then '  ConcentrationLow To Units. ConcentrationHigh	' l / l ml / l gal / gal
+        ElseIf Units.ConcentrationLow <= _units And _units <= Units.ConcentrationHigh Then ' l / l ml / l gal / gal
             Return UnitConcentration(_siValue, _units)
 
-        ElseIf 75 <= _units And _units <= 76 Then '  TemperatureLow To Units. TemperatureHigh	' deg C 	deg F
+        ElseIf Units.TemperatureLow <= _units And _units <= Units.TemperatureHigh Then ' deg C 	deg F
             Return UnitTemperature(_siValue, _units)
 
-        ElseIf 77 <= _units And _units <= 77 Then '  SlownessLow To Units. SlownessHigh	' s/m
+        ElseIf Units.SlownessLow <= _units And _units <= Units.SlownessHigh Then ' s/m
             Return UnitSlowness(_siValue, _units)
 
-        ElseIf 81 <= _units And _units <= 82 Then '	ConcentrationLengthLow To Units.ConcentrationLengthHigh	' m/m ' in/in
+        ElseIf Units.ConcentrationLengthLow <= _units And _units <= Units.ConcentrationLengthHigh Then ' m/m ' in/in
             Return UnitConcentrationLength(_siValue, _units)
 
-        ElseIf 83 <= _units And _units <= 83 Then ' Fraction low to high
+        ElseIf Units.FractionLow <= _units And _units <= Units.FractionHigh Then
             Return UnitFraction(_siValue, _units)
 
         Else
