@@ -676,14 +676,14 @@ compact1:
 		' object live at every level, so purging afterwards would bring hidden ones back.
 		DeleteObjects()
 		For Each o As ObjectNode In mObjectList
-			o.ClearUndoRedo1()
+			o.ClearChildUndoRedo()
 		Next
 		mReasonList.Clear()
 		MyBase.ClearUndoRedo()
 
 	End Sub
 
-	Private Sub ClearUndoRedo1()
+	Private Sub ClearChildUndoRedo()
 
 		' First, clear all property undo info
 		For Each p As PropertyNode In mPropertyList
@@ -695,7 +695,7 @@ compact1:
 		If EnableUndoRedo = False Then
 			DeleteObjects()
 			For Each o As ObjectNode In mObjectList
-				o.ClearUndoRedo1()
+				o.ClearChildUndoRedo()
 			Next
 			MyBase.ClearUndoRedo()
 		End If
