@@ -128,20 +128,20 @@ Public Class BranchFunction
                                                           ByRef C As Double, ByRef Z As Double, _
                                                           ByRef dZdT As Double, ByRef Dlimit As Double)
         Try
-            Dim ks, ass As Double
+            Dim ks, locA As Double
             Dim bs As Double
 
             Dim Ddist As Double = node.X
             ks = VaryByLoc.Interpolate(Ddist, "k (m/s^a)", mDistInterpolation, uRow, dRow)
-            ass = VaryByLoc.Interpolate(Ddist, "a", mDistInterpolation, uRow, dRow)
+            locA = VaryByLoc.Interpolate(Ddist, "a", mDistInterpolation, uRow, dRow)
             bs = VaryByLoc.Interpolate(Ddist, "b (m/s)", mDistInterpolation, uRow, dRow)
             C = VaryByLoc.Interpolate(Ddist, "c (mm)", mDistInterpolation, uRow, dRow)
             Dlimit = VaryByLoc.Interpolate(Ddist, "Limit (mm)", mDistInterpolation, uRow, dRow)
             If SrfrAPI.Optimized Then
-                SrfrAPI.InfiltrationPropertiesBF(node.Tau, ks, ass, bs, C, Z, dZdT)
+                SrfrAPI.InfiltrationPropertiesBF(node.Tau, ks, locA, bs, C, Z, dZdT)
             Else
-                Z = SrfrAPI.InfiltrationDepthBF(node.Tau, ks, ass, bs, C)
-                dZdT = SrfrAPI.InfiltrationRateBF(node.Tau, ks, ass, bs)
+                Z = SrfrAPI.InfiltrationDepthBF(node.Tau, ks, locA, bs, C)
+                dZdT = SrfrAPI.InfiltrationRateBF(node.Tau, ks, locA, bs)
             End If
         Catch ex As Exception
             ' Any failure is rethrown with the method name, and the original is kept as the inner

@@ -84,11 +84,11 @@ Public Class CharacteristicInfiltrationTime
                                                 ByRef dZdT As Double, ByRef Dlimit As Double)
         Dim ks As Double
         Dim Zo As Double = CharInfiltrationDepth
-        Dim to2 As Double = CharInfiltrationTime
+        Dim Tn As Double = CharInfiltrationTime
 
         ' KostiakovK takes the characteristic depth, the characteristic time and a. Here a is read
         ' through the property, while the calls below pass mA.
-        ks = SrfrAPI.KostiakovK(Zo, to2, Me.a)
+        ks = SrfrAPI.KostiakovK(Zo, Tn, Me.a)
         Zo = 0
         ' C is returned as 0 regardless of any stored C value.
         C = 0
@@ -110,14 +110,14 @@ Public Class CharacteristicInfiltrationTime
                                                           ByVal dRow As DataRow, ByRef C As Double, _
                                                           ByRef Z As Double, ByRef dZdT As Double, ByRef Dlimit As Double)
         Try
-            Dim ks, Zo, to2, ass As Double
+            Dim ks, Zo, Tn, locA As Double
 
             Dim Ddist As Double = node.X
             Zo = VaryByLoc.Interpolate(Ddist, "Char. Depth (mm)", mDistInterpolation, uRow, dRow)
 
-            to2 = VaryByLoc.Interpolate(Ddist, "Char. Time (s)", mDistInterpolation, uRow, dRow)
-            ass = VaryByLoc.Interpolate(Ddist, "a", mDistInterpolation, uRow, dRow)
-            ks = SrfrAPI.KostiakovK(Zo, to2, ass)
+            Tn = VaryByLoc.Interpolate(Ddist, "Char. Time (s)", mDistInterpolation, uRow, dRow)
+            locA = VaryByLoc.Interpolate(Ddist, "a", mDistInterpolation, uRow, dRow)
+            ks = SrfrAPI.KostiakovK(Zo, Tn, locA)
             Zo = 0.0
 
             C = 0.0
@@ -125,10 +125,10 @@ Public Class CharacteristicInfiltrationTime
             Dlimit = VaryByLoc.Interpolate(Ddist, "Limit (mm)", mDistInterpolation, uRow, dRow)
 
             If SrfrAPI.Optimized Then
-                SrfrAPI.InfiltrationPropertiesMK(node.Tau, ks, ass, Zo, C, Z, dZdT)
+                SrfrAPI.InfiltrationPropertiesMK(node.Tau, ks, locA, Zo, C, Z, dZdT)
             Else
-                Z = SrfrAPI.InfiltrationDepthMK(node.Tau, ks, ass, Zo, C)
-                dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, ks, ass, Zo)
+                Z = SrfrAPI.InfiltrationDepthMK(node.Tau, ks, locA, Zo, C)
+                dZdT = SrfrAPI.InfiltrationRateMK(node.Tau, ks, locA, Zo)
             End If
         Catch ex As Exception
             Throw New Global.System.Exception("CharacteristicInfiltrationTime:InfiltrationProperties()", ex)
@@ -144,12 +144,12 @@ Public Class CharacteristicInfiltrationTime
         Dim Distance As Double = node.X
 
         Try
-            Dim ks, zo, to2, ass As Double
+            Dim ks, zo, Tn, locA As Double
             zo = VaryByLoc.Interpolate(Distance, "Char. Depth (mm)", mDistInterpolation, uRow, dRow)
-            to2 = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
-            ass = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
-            ks = SrfrAPI.KostiakovK(zo, to2, ass)
-            depth = SrfrAPI.InfiltrationDepthMK(node.Tau, ks, ass, 0.0, 0.0)
+            Tn = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
+            locA = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
+            ks = SrfrAPI.KostiakovK(zo, Tn, locA)
+            depth = SrfrAPI.InfiltrationDepthMK(node.Tau, ks, locA, 0.0, 0.0)
         Catch ex As Exception
             Throw New Global.System.Exception("CharacteristicInfiltrationTime:InfiltrationDepth()", ex)
         End Try
@@ -162,14 +162,14 @@ Public Class CharacteristicInfiltrationTime
         Dim Distance As Double = node.X
 
         Try
-            Dim ks, zo, to2, ass As Double
+            Dim ks, zo, Tn, locA As Double
             zo = VaryByLoc.Interpolate(Distance, "Char. Depth (mm)", mDistInterpolation, uRow, dRow)
-            to2 = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
-            ass = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
-            ks = SrfrAPI.KostiakovK(zo, to2, ass)
+            Tn = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
+            locA = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
+            ks = SrfrAPI.KostiakovK(zo, Tn, locA)
 
             ' The rate call also gets Zo = 0, matching the depth call.
-            rate = SrfrAPI.InfiltrationRateMK(node.Tau, ks, ass, 0.0)
+            rate = SrfrAPI.InfiltrationRateMK(node.Tau, ks, locA, 0.0)
         Catch ex As Exception
             Throw New Global.System.Exception("CharacteristicInfiltrationTime:InfiltrationRate()", ex)
         End Try
@@ -190,13 +190,13 @@ Public Class CharacteristicInfiltrationTime
         Dim Distance As Double = node.X
 
         Try
-            Dim ks, zo, to2, ass As Double
+            Dim ks, zo, Tn, locA As Double
             zo = VaryByLoc.Interpolate(Distance, "Char. Depth (mm)", mDistInterpolation, uRow, dRow)
-            to2 = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
-            ass = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
-            ks = SrfrAPI.KostiakovK(zo, to2, ass)
+            Tn = VaryByLoc.Interpolate(Distance, "Char. Time (s)", mDistInterpolation, uRow, dRow)
+            locA = VaryByLoc.Interpolate(Distance, "a", mDistInterpolation, uRow, dRow)
+            ks = SrfrAPI.KostiakovK(zo, Tn, locA)
 
-            ITime = SrfrAPI.InfiltrationTimeMK(node.Z, ks, ass, 0.0, 0.0)
+            ITime = SrfrAPI.InfiltrationTimeMK(node.Z, ks, locA, 0.0, 0.0)
         Catch ex As Exception
             Throw New Global.System.Exception("CharacteristicInfiltrationTime:InfiltrationTime()", ex)
         End Try
