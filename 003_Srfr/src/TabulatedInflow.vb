@@ -256,12 +256,12 @@ Public Class TabulatedInflow : Inherits Inflow
                     Dim dL As Double = dQ0 / width
                     Dim myV As Double = dL / dT
                     ' Steep segments are split into at most 8 equal parts. With dT = 600, a
-                    ' change of 0.05 m³/s and width 1, myV ≈ 8.3e-5 exceeds dt7 ≈ 2.1e-7. The
+                    ' change of 0.05 m³/s and width 1, myV ≈ 8.3e-5 exceeds maxV ≈ 2.1e-7. The
                     ' target step is then 1.5 s, NumCells is capped at 8, and times 75, 150 …
                     ' 525 are added before 600.
-                    Dim dt7 As Double = 0.001 / dT / 8
-                    If dt7 < myV Then
-                        Dim TargDeltatime As Double = dT * dt7 / myV
+                    Dim maxV As Double = 0.001 / dT / 8
+                    If maxV < myV Then
+                        Dim TargDeltatime As Double = dT * maxV / myV
                         Dim NumCells As Integer = Math.Min(CInt(dT / TargDeltatime), 8)
                         TargDeltatime = dT / NumCells
                         For j As Integer = 1 To NumCells - 1
