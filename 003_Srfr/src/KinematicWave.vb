@@ -391,12 +391,12 @@ Public Class KinematicWave : Inherits SolutionModel
     Dim ans As Boolean = False
     DT = 0.0
     Dim cell As Cell = stream.LastCell
-    Dim F5 As Double = cell.VYLR
+    Dim surfaceVolume As Double = cell.VYLR
     ' Yellow Book defines FLW = 0.0004. FLW is the flow in one timestep.
     Const FLW As Double = 0.0004
     ' Readvance needs more than FLW of surface volume in the last cell. Otherwise the next check
     ' waits four times the earlier DT, so an earlier DT of 10 gives 40.
-    If FLW < F5 Then
+    If FLW < surfaceVolume Then
       ans = True
       Dim t1 As Timestep = stream.Timestep
       DT = t1.EarlierTimestep.DT
