@@ -610,7 +610,6 @@ Partial Public Class XYGraph
         Dim colExProp As Object
         Dim HighlightCol As Integer
         Dim CurvePen2 As Pen
-        Dim OwnPen2 As Boolean = False
         Dim CurveColor As Color
 
         ' Look for Curve to plot in blue highlight from GraphTable ExtendedProperties
@@ -632,7 +631,6 @@ Partial Public Class XYGraph
                    colExProp.GetType Is GetType(Color) Then
                     CurveColor = CType(colExProp, Color)
                     CurvePen2 = New Pen(CurveColor, 2)
-                    OwnPen2 = True
                 End If
             End If
 
@@ -649,7 +647,7 @@ Partial Public Class XYGraph
                     mViewport.DrawCurve(CurvePen2, mGraphTable, col)
                 End If
             Next
-            If OwnPen2 Then CurvePen2.Dispose()
+            CurvePen2.Dispose()
         Else
             For col = 1 To n - 1 - 0
                 mViewport.DrawCurve(mCurvePen, mGraphTable, col)
