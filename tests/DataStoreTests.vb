@@ -250,6 +250,21 @@ Public Class DataStoreTests
         Assert.Equal(0.25, CDbl(read.GetProperty("Tables").GetDataSetParameter().Value.Tables(0).Rows(0)(0)))
         Assert.Equal(New Rectangle(1, 2, 30, 40), read.GetProperty("Box").GetRectangleParameter().Value)
 
+        ' A file holding a type that no parameter keeps is refused before that type is built
+        listParameter.Array.Add(New Uri("file:///field"))
+        read.AddProperty("Other", listParameter)
+        Try
+            Using fs As New FileStream(path, FileMode.Create)
+                store.WriteToFile(fs)
+            End Using
+            Using fs As New FileStream(path, FileMode.Open)
+                Assert.Throws(Of Runtime.Serialization.SerializationException)(Sub() store.ReadFromFile(fs))
+            End Using
+        Finally
+            File.Delete(path)
+        End Try
+        Assert.Same(read, store.GetObject("FileRoot"))
+
         ' The error log counts each error, repeats included
         ErrorHandler.DeserializationError(read, "Member not found")
         Assert.Equal(1, ErrorHandler.ErrorCount)
@@ -264,6 +279,7 @@ Public Class DataStoreTests
         Assert.Equal(3600.0, si, 6)
         Assert.Equal(60.0, UnitsDefinition.UnitValue(si, UnitsDefinition.Units.Minutes), 6)
         Assert.Equal(0.0254, UnitsDefinition.SiValue(1.0, UnitsDefinition.Units.Inches), 9)
+        Assert.Equal("50 microns", UnitsDefinition.UnitTextWithUnits(0.00005, UnitsDefinition.Units.Microns))
     End Sub
 
     <Fact>

@@ -86,6 +86,38 @@ Public Class GraphingUITests
     graph.RemoveData("Large")
     Assert.Equal(100.0, graph.MaxX)
     Assert.Equal(0.105, graph.MaxY, 6)
+
+    ' A table of another data set is refused at once, not renamed for ever
+    Dim other As DataTable = New DataSet().Tables.Add("Other")
+    Dim refused As Exception = Nothing
+    Dim adding As New Threading.Thread(Sub()
+                                         Try
+                                           graph.AddData(other)
+                                         Catch ex As Exception
+                                           refused = ex
+                                         End Try
+                                       End Sub)
+    adding.IsBackground = True
+    adding.Start()
+    Assert.True(adding.Join(5000))
+    Assert.IsType(Of ArgumentException)(refused)
+  End Sub
+
+  ' Each keyed curve has the colour of its key, whether or not an earlier one has its own
+  <Fact>
+  Public Sub KeyedCurvesTakeTheColoursOfTheirKeys()
+    Dim first As DataTable = Curve("First", 0, 0.1)
+    Dim second As DataTable = Curve("Second", 0, 0.05)
+    second.ExtendedProperties.Remove("Color")
+    first.ExtendedProperties.Add("Key", True)
+    second.ExtendedProperties.Add("Key", True)
+    Dim graph As ctl_Graph2D = NewGraph(first, second)
+    Dim plot As Rectangle = graph.GraphRect
+    Dim x As Integer = CInt(plot.Left + 0.5 * plot.Width)
+    Dim y As Integer = CInt(plot.Bottom - 0.025 / 0.105 * plot.Height)
+    Dim near As IEnumerable(Of Color) = From dx In Enumerable.Range(-2, 5) From dy In Enumerable.Range(-2, 5)
+                                        Select CType(graph.Image, Bitmap).GetPixel(x + dx, y + dy)
+    Assert.Contains(graph.Color(2).ToArgb(), near.Select(Function(c) c.ToArgb()))
   End Sub
 
   <Fact>

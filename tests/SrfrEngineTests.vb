@@ -249,6 +249,16 @@ Public Class SrfrEngineTests
             Assert.Equal(SrfrAPI.SrfrErrorCodes.InvalidVaryByTime, SrfrAPI.SrfrErrorCode)
             Assert.NotEqual(String.Empty, SrfrAPI.SrfrErrorMsg)
         Next
+        ' No table at all gives a zero rate and no volume
+        Dim empty As New TabulatedInflow()
+        Assert.Equal(0.0, empty.InflowRate(600.0))
+        Assert.True(Double.IsNaN(empty.AppliedVolume(600.0)))
+        ' A time cutback's flow ratio is checked
+        Dim hydrograph As New StandardHydrograph()
+        hydrograph.CutbackMethod = StandardHydrograph.CutbackMethods.TimeBased
+        hydrograph.RQcb = -0.5
+        Assert.False(hydrograph.ValidateProperties())
+        Assert.StartsWith("RQcb", SrfrAPI.SrfrErrorMsg)
     End Sub
 
     ' An exception before the first timestep is reported as a failed simulation
@@ -356,6 +366,14 @@ Public Class SrfrEngineTests
         Assert.Equal(irrigation.Timesteps.Count, frames.Tables.Count)
         Dim frame As DataTable = frames.Tables(irrigation.TimestepNumber(middle))
         Assert.Equal(node.Z * 1000.0, CDbl(frame.Rows(middle.Nodes.Count \ 2)("Z (mm)")), 6)
+
+        ' Lower-quarter depth of a two-row profile: its one segment
+        Dim flat As New DataTable()
+        flat.Columns.Add("X", GetType(Double))
+        flat.Columns.Add("Y", GetType(Double))
+        flat.Rows.Add(0.0, 0.1)
+        flat.Rows.Add(100.0, 0.1)
+        Assert.Equal(0.1, SrfrAPI.ProfileLQ(flat), 9)
     End Sub
 
     <Fact>
@@ -424,6 +442,14 @@ Public Class SrfrEngineTests
         Run(api, New ZeroInertia())
         Assert.Equal(18.0, surges.AppliedVolume(2000.0), 6)
         Assert.Equal(2, surges.SurgeNumber(2000.0))
+
+        ' A table starting with no flow: its first rise is the first surge
+        Dim tabulated As New TabulatedInflow()
+        tabulated.AddInflowChange(0, 0.0)
+        tabulated.AddInflowChange(300, 0.03)
+        tabulated.AddInflowChange(600, 0.0)
+        Assert.True(tabulated.ValidateProperties())
+        Assert.Equal({1, 1}, {tabulated.NumberOfSurges, tabulated.SurgeNumber(450.0)})
     End Sub
 
     ' An empty time cell in an infiltration variation table is reported, not thrown

@@ -75,6 +75,7 @@ Public Class DataStore
     Public Sub ReadFromFile(ByVal _fs As FileStream)
         Dim _bf As New System.Runtime.Serialization.Formatters.Binary.BinaryFormatter()
         _bf.TypeFormat = System.Runtime.Serialization.Formatters.FormatterTypeStyle.TypesAlways
+        _bf.Binder = New StoredTypesBinder()
 
         Dim _st As DataStore = CType(_bf.Deserialize(_fs), DataStore)
 

@@ -345,6 +345,7 @@ Public Class Translator
       Stream = New FileStream(Path, FileMode.Open)
       Formatter = New BinaryFormatter
       Formatter.TypeFormat = FormatterTypeStyle.TypesAlways
+      Formatter.Binder = New StoredTypesBinder()
       OldHash = CType(Formatter.Deserialize(Stream), Byte())
       Position = CInt(Stream.Position)
       NewHash = Hasher.ComputeHash(Stream)

@@ -2408,9 +2408,9 @@ Public Module UnitsDefinition
         ' volume, mass and mass flow branches do, so only they take part in the zero check
         ' after the Select.
         Dim _preciseValue As Double = 0.0#
-        ' Units with no Case below keep this placeholder as their text: Microns and the three
-        ' Kostiakov units, plus LowLimit or HighLimit when a format is passed in explicitly.
-        ' Through UnitTextWithUnits a Microns value therefore shows as "##### microns".
+        ' Units with no Case below keep this placeholder as their text: the three Kostiakov
+        ' units, whose conversion needs the exponent a, plus LowLimit or HighLimit when a format
+        ' is passed in explicitly.
         Dim _unitsText As String = "#####"
 
         Select Case _units
@@ -2448,6 +2448,9 @@ Public Module UnitsDefinition
             Case Units.Centimeters
                 _preciseValue = UnitDepth(_siValue, Units.Centimeters)
                 _unitsText = Format(_preciseValue, _format)
+
+            Case Units.Microns
+                _unitsText = Format(UnitParticle(_siValue, Units.Microns), _format)
 
             Case Units.Inches
                 _preciseValue = UnitDepth(_siValue, Units.Inches)

@@ -1344,18 +1344,13 @@ Partial Public Class ctl_Graph2D
 
   Protected Overridable Sub DrawCurves()
     If mDataSet Is Nothing Then Exit Sub
-    ' The palette index restarts on every draw. A table with its own "Color" uses it. A keyed
-    ' table without one moves to the next palette entry. Any other table reuses the colour of the
-    ' previous table.
+    ' The palette index restarts on every draw. A keyed table moves to the next palette entry,
+    ' as its key and label do, and a table with its own "Color" then uses that colour. Any other
+    ' table reuses the colour of the previous table.
     mColorNo = 0
     Dim curveColor As Color = Me.Color(mColorNo)
     For Each table As DataTable In mDataSet.Tables
-      If table.ExtendedProperties.Contains("Color") Then
-        Dim obj As Object = table.ExtendedProperties.Item("Color")
-        If obj.GetType Is GetType(Color) Then
-          curveColor = CType(obj, Color)
-        End If
-      ElseIf table.ExtendedProperties.Contains("Key") Then
+      If table.ExtendedProperties.Contains("Key") Then
         Dim value As Object = table.ExtendedProperties.Item("Key")
         Dim flagKey As Boolean = False
         If value.GetType Is GetType(Boolean) Then
@@ -1366,6 +1361,12 @@ Partial Public Class ctl_Graph2D
         If flagKey Then
           mColorNo = mColorNo + 1
           curveColor = Me.Color(mColorNo)
+        End If
+      End If
+      If table.ExtendedProperties.Contains("Color") Then
+        Dim obj As Object = table.ExtendedProperties.Item("Color")
+        If obj.GetType Is GetType(Color) Then
+          curveColor = CType(obj, Color)
         End If
       End If
       ' DrawCurve may change the colour per column, but that change is not passed back, so the
@@ -1393,12 +1394,7 @@ Partial Public Class ctl_Graph2D
       ' Column-level colour and key work like the table-level ones and carry on into later columns
       ' of the same table. mColorNo is shared so keyed columns across all tables get successive
       ' palette entries.
-      If column.ExtendedProperties.Contains("Color") Then
-        Dim obj As Object = column.ExtendedProperties.Item("Color")
-        If obj.GetType Is GetType(Color) Then
-          _color = CType(obj, Color)
-        End If
-      ElseIf column.ExtendedProperties.Contains("Key") Then
+      If column.ExtendedProperties.Contains("Key") Then
         Dim value As Object = column.ExtendedProperties.Item("Key")
         Dim flagKey As Boolean = False
         If value.GetType Is GetType(Boolean) Then
@@ -1409,6 +1405,12 @@ Partial Public Class ctl_Graph2D
         If flagKey Then
           mColorNo = mColorNo + 1
           _color = Me.Color(mColorNo)
+        End If
+      End If
+      If column.ExtendedProperties.Contains("Color") Then
+        Dim obj As Object = column.ExtendedProperties.Item("Color")
+        If obj.GetType Is GetType(Color) Then
+          _color = CType(obj, Color)
         End If
       End If
       Dim curvePen As New Pen(_color, 2)
@@ -1569,7 +1571,7 @@ Partial Public Class ctl_Graph2D
           curveColor = Me.Color(colorNo)
         End If
       End If
-      ' Unlike DrawCurves, the key is checked first and an explicit "Color" then overrides it,
+      ' As in DrawCurves, the key is checked first and an explicit "Color" then overrides it,
       ' while the keyed entry still advances colorNo.
       If table.ExtendedProperties.Contains("Color") Then
         obj = table.ExtendedProperties.Item("Color")
@@ -1816,9 +1818,10 @@ Partial Public Class ctl_Graph2D
       Do
         Try
           mDataSet.Tables.Add(_curve)
-        Catch ex As Exception
-          ' A rejected add is retried with a space appended to the name. A duplicate name "Curve"
-          ' becomes "Curve ", then "Curve  ", until the add succeeds.
+        Catch ex As DuplicateNameException
+          ' An add rejected for a duplicate name is retried with a space appended to the name.
+          ' "Curve" becomes "Curve ", then "Curve  ", until the add succeeds. Any other failure,
+          ' such as a table that already belongs to a DataSet, goes to the caller.
           _curve.TableName &= " "
           Continue Do
         End Try

@@ -3093,7 +3093,7 @@ Public Class SrfrAPI
             Next
 
             Dim SummationF As Double = 0
-            For i As Integer = 0 To NEnd - 2
+            For i As Integer = 0 To NEnd - 1
                 Dim dFi As Double = Fs(i)
                 Dim YC As Double = Ys(i)
                 ' Lengths of the shallowest segments are added until they reach q, and the

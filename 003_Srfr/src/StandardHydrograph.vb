@@ -693,8 +693,8 @@ Public Class StandardHydrograph
                      SrfrAPI.SrfrErrorMsg = "RTcb - " & SrfrAPI.SrfrErrorMsg
                      Return False
                   End If
-                  If Not SrfrAPI.ValidateRatio(mRXcb) Then
-                     SrfrAPI.SrfrErrorMsg = "Rcb - " & SrfrAPI.SrfrErrorMsg
+                  If Not SrfrAPI.ValidateRatio(mRQcb) Then
+                     SrfrAPI.SrfrErrorMsg = "RQcb - " & SrfrAPI.SrfrErrorMsg
                      Return False
                   End If
 

@@ -156,7 +156,8 @@ Public Class TabulatedInflow : Inherits Inflow
         Dim Tf As Double
         Dim Tt As Double
         ' The count starts at 1 for the first surge. Each later rise from zero to a positive
-        ' rate adds one, once T is past that point's time.
+        ' rate adds one, once T is past that point's time. When the first rate is zero, the
+        ' first rise is that first surge.
         Dim Surges As Integer = 1
 
         ' mInflowTable must not be Nothing here, and a one-row table gives 1.
@@ -165,6 +166,7 @@ Public Class TabulatedInflow : Inherits Inflow
                 Tt = CDbl(.Item(0))
                 Q0t = CDbl(.Item(1))
             End With
+            If Q0t <= 0 Then Surges = 0
 
             For i As Integer = 1 To mInflowTable.Rows.Count - 1
                 With mInflowTable.Rows(i)
@@ -182,7 +184,7 @@ Public Class TabulatedInflow : Inherits Inflow
                 End With
             Next
         End If
-        Return Surges
+        Return Math.Max(Surges, 1)
     End Function
 
     '    Creates a copy of the inflow table as pairs of times and inflow rates.
@@ -320,8 +322,8 @@ Public Class TabulatedInflow : Inherits Inflow
     '-------------------------------------------------------------------------
     Protected Shared Function ValidateInflowTable(ByVal inflowTable As VaryByTime) As Boolean
         ' A table already marked Validated is accepted without rechecking, and errors are
-        ' cleared.
-        If inflowTable.Validated Then
+        ' cleared. No table at all fails in VaryByTime.Validate.
+        If inflowTable IsNot Nothing AndAlso inflowTable.Validated Then
             SrfrAPI.ClearSrfrErrors()
             Return True
         End If
